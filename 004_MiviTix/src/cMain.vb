@@ -170,7 +170,7 @@ L0:
                                         ' hyphen. For example, "P123-Halle" gives "Halle". A
                                         ' folder name without a hyphen is kept whole, because
                                         ' IndexOf returns -1 and the substring starts at 0.
-                                        Planordner = Planordner.Substring(Planordner.LastIndexOf("\") + 1)
+                                        Planordner = Planordner.Substring(Planordner.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
                                         Planordner = Planordner.Substring(Planordner.IndexOf("-") + 1)
 
                                         BlockRefSetAttValue(ta, entblk.AttributeCollection, "FMSANLEGEN", "JA", False, False)
@@ -192,7 +192,7 @@ L0:
                                         BlockRefSetAttValue(ta, entblk.AttributeCollection, "DWFNAME", BlockRefGetAttValue(ta, bl.AttributeCollection, "PROJEKTNR") & "-" & IO.Path.GetFileNameWithoutExtension(doc.Name), False, False)
                                         'FMSORGNAME ist das Laufwerk 
                                         Dim fmsorgname As String = IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(doc.Name))
-                                        fmsorgname = fmsorgname.Substring(fmsorgname.LastIndexOf("\") + 1)
+                                        fmsorgname = fmsorgname.Substring(fmsorgname.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
                                         BlockRefSetAttValue(ta, entblk.AttributeCollection, "FMSORGNAME", fmsorgname, False, False)
                                         ' VB does not escape backslashes, so the value keeps a
                                         ' double backslash. For example:
@@ -313,10 +313,10 @@ L0:
                     Dim lay As Layout = ta.GetObject(blktbl.LayoutId, OpenMode.ForRead)
                     subs = ""
                     ' Collects the trailing digits of the layout name one character at a time,
-                    ' growing the suffix while it still compares between "0" and "9". For example
-                    ' "A3_100" gives "100" and so "1:100". A name with no trailing digit gives
-                    ' "1:" alone.
-                    While ((Len(subs) < Len(lay.LayoutName)) And (Strings.Right(lay.LayoutName, Len(subs) + 1) >= "0") And (Strings.Right(lay.LayoutName, Len(subs) + 1) <= "9"))
+                    ' growing the suffix while its next character is between "0" and "9". For
+                    ' example "A3_100" gives "100" and so "1:100". A name with no trailing digit
+                    ' gives "1:" alone.
+                    While ((Len(subs) < Len(lay.LayoutName)) And (Strings.Left(Strings.Right(lay.LayoutName, Len(subs) + 1), 1) >= "0") And (Strings.Left(Strings.Right(lay.LayoutName, Len(subs) + 1), 1) <= "9"))
                         subs = Strings.Right(lay.LayoutName, Len(subs) + 1)
                     End While
                     get_auto_string = "1:" & subs
@@ -332,7 +332,7 @@ L0:
                 Case "PROJEKTNR"
                     get_auto_string = doc.Name
                     get_auto_string = IO.Path.GetDirectoryName(get_auto_string)
-                    get_auto_string = get_auto_string.Substring(get_auto_string.LastIndexOf("\") + 1)
+                    get_auto_string = get_auto_string.Substring(get_auto_string.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
                     ' The project number is the part of the folder name before the first hyphen.
                     ' For example, "P123-Halle" gives "P123". A folder without a hyphen gives an
                     ' empty string.
@@ -341,7 +341,7 @@ L0:
                     get_auto_string = IO.Path.GetDirectoryName(doc.Name)
                     get_auto_string = IO.Path.GetDirectoryName(get_auto_string)
                     ' Name of the folder two levels above the file, the same value as FMSORGNAME.
-                    get_auto_string = get_auto_string.Substring(get_auto_string.LastIndexOf("\") + 1)
+                    get_auto_string = get_auto_string.Substring(get_auto_string.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
                 Case "INDEX", "DATUMGEZ" 'Datum index
                     Dim Tabellen As ObjectIdCollection = SolnoRel.TORTERIOAcTools.getDBObjIDCol_ByBlockNamesLayoutsOnly(doc, "*INDEX*", "*")
                     If Tabellen IsNot Nothing AndAlso Tabellen.Count > 0 Then

@@ -1,4 +1,4 @@
-Module TORTERIO_STRING
+Public Module TORTERIOString
     Public Const TORTERIO_CHARSET As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZ"
     Public Const TORTERIO_CHARSETGER As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZÖÄÜß"
     ''' <summary>
