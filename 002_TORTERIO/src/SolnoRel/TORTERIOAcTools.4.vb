@@ -695,10 +695,10 @@ Partial Public Class TORTERIOAcTools
                             ' not touch the last collected point is walked from its end back to
                             ' its start.
                             If (CurveToPoints_SegArcsOnly IsNot Nothing) AndAlso (CurveToPoints_SegArcsOnly.Count > 0) Then
-                                If acArc.StartPoint.DistanceTo(CurveToPoints_SegArcsOnly(CurveToPoints_SegArcsOnly.Count - 1)) < bearbeiten_Dist Then
+                                If acArc.StartPoint.DistanceTo(CurveToPoints_SegArcsOnly.Item(CurveToPoints_SegArcsOnly.Count - 1)) < bearbeiten_Dist Then
                                     CurveToPoints_SegArcsOnly.Add(acArc.StartPoint)
                                 Else
-                                    If acArc.StartPoint.DistanceTo(CurveToPoints_SegArcsOnly(CurveToPoints_SegArcsOnly.Count - 1)) > bearbeiten_Dist Then
+                                    If acArc.StartPoint.DistanceTo(CurveToPoints_SegArcsOnly.Item(CurveToPoints_SegArcsOnly.Count - 1)) > bearbeiten_Dist Then
                                         pStart = pEnd
                                         pEnd = 0
                                         pDist = -1 * pDist
@@ -732,7 +732,7 @@ Partial Public Class TORTERIOAcTools
                     iVIdx += 1
                 Next
                 ' A closed curve repeats its first point so the ring is closed.
-                If (Curve.Closed AndAlso CurveToPoints_SegArcsOnly(CurveToPoints_SegArcsOnly.Count - 1).DistanceTo(CurveToPoints_SegArcsOnly(0)) > bearbeiten_Dist) Then CurveToPoints_SegArcsOnly.Add(CurveToPoints_SegArcsOnly(0))
+                If (Curve.Closed AndAlso CurveToPoints_SegArcsOnly.Item(CurveToPoints_SegArcsOnly.Count - 1).DistanceTo(CurveToPoints_SegArcsOnly.Item(0)) > bearbeiten_Dist) Then CurveToPoints_SegArcsOnly.Add(CurveToPoints_SegArcsOnly.Item(0))
             Catch ex As Exception
                 Call TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error calculating segmentation for curve &h" & Hex(Curve.Handle.Value), ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Kill, False, Nothing)
             Finally

@@ -283,11 +283,11 @@ Partial Public Class TORTERIOAcTools
             For Each Pnt As Point3d In PntColl
                 ' Each point is compared only with the last kept point, e.g. X = 0, 0.5, 1.2 with
                 ' Tolerance 1 keeps 0 and 1.2.
-                If cleanDuplicatePoints.Count = 0 OrElse Pnt.DistanceTo(cleanDuplicatePoints(cleanDuplicatePoints.Count - 1)) > Tolerance Then cleanDuplicatePoints.Add(Pnt)
+                If cleanDuplicatePoints.Count = 0 OrElse Pnt.DistanceTo(cleanDuplicatePoints.Item(cleanDuplicatePoints.Count - 1)) > Tolerance Then cleanDuplicatePoints.Add(Pnt)
             Next
         End If
         ' Drops a closing point that repeats the start, for callers that build closed shapes.
-        If RemoveLastIfEqualsStart AndAlso cleanDuplicatePoints(cleanDuplicatePoints.Count - 1).DistanceTo(cleanDuplicatePoints(0)) <= Tolerance Then
+        If RemoveLastIfEqualsStart AndAlso cleanDuplicatePoints.Item(cleanDuplicatePoints.Count - 1).DistanceTo(cleanDuplicatePoints.Item(0)) <= Tolerance Then
             cleanDuplicatePoints.RemoveAt(cleanDuplicatePoints.Count - 1)
         End If
     End Function
