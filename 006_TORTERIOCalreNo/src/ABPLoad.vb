@@ -69,7 +69,7 @@ Public Class ABPLoad
 
                 ' Names starting with "*" include model and paper space, so model space
                 ' entities are not touched here but in the loop below.
-                If Left(tmpBlk.Name, 1) <> "*" And Left(tmpBlk.Name, 3) <> "TORTERIO" Then
+                If Left(tmpBlk.Name, 1) <> "*" And Left(tmpBlk.Name, 8) <> "TORTERIO" Then
 
                     For Each Ent In tmpBlk
 

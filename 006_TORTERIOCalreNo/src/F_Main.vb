@@ -60,7 +60,7 @@ Partial Friend Class F_Main
 
         ' CheckState goes through as a number: Unchecked 0, Checked 1, Indeterminate 2.
         Application.BlScaleMode = CHK_BlScaleMode.CheckState
-        Application.ELVONIAProperties = CHK_ELVONIAProperties.CheckState
+        Application.OMVProperties = CHK_ELVONIAProperties.CheckState
         Application.FileUnitsStr = COMB_FileUnits.Text
 
         Dummy = Application.Main_ExportAll(TXT_ExportSymbolDirName.Text, Me.CHK_Export_BlGroupToSubdir.CheckState, WipeOut, Me.TXT_ExportWipeoutLayerName.Text, Me.TXT_ExportBlockGroupFilter.Text, CHK_BlSortEnts.CheckState = CheckState.Checked, CHK_FbxExport.Checked, Me.CHK_ExportMarkedBlocksOnly.CheckState = CheckState.Checked, Me.TXT_ExportMarkLayerName.Text)

@@ -46,7 +46,7 @@ Module M_FbxExport
         Dim MatObjId As ObjectId
 
         Try
-            AcadDoc = AcadVersionSpecific.openAcadDocument(Application.DocumentManager, filename, False)
+            AcadDoc = AcadVersionSpecific.openAcadDocument(Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager, filename, False)
             DocLock = AcadDoc.LockDocument()
             TrAct = AcadDoc.TransactionManager.StartTransaction
             '---------------------------------------------------------------------
@@ -880,7 +880,7 @@ Module M_FbxExport
         Dim TrAct As Transaction = Nothing
 
         Try
-            AcadDoc = AcadVersionSpecific.openAcadDocument(Application.DocumentManager, filename, False)
+            AcadDoc = AcadVersionSpecific.openAcadDocument(Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager, filename, False)
             DocLock = AcadDoc.LockDocument()
             TrAct = AcadDoc.TransactionManager.StartTransaction
             '---------------------------------------------------------------------
