@@ -399,15 +399,15 @@ Public Class cLayoutGen
                                 If TypeOf destentity Is AttributeReference Then
                                     Dim attRef As AttributeReference = destentity
 
-                                    If TypeOf textobj Is DBText Then
+                                    If TypeOf textobj Is AttributeDefinition Then
+                                        ' An attribute definition supplies its tag, not its
+                                        ' default value.
+                                        attRef.TextString = DirectCast(textobj, AttributeDefinition).Tag
+                                    ElseIf TypeOf textobj Is DBText Then
                                         attRef.TextString = DirectCast(textobj, DBText).TextString
                                     ElseIf TypeOf textobj Is MText Then
                                         ' Text returns the content without MText formatting codes.
                                         attRef.TextString = DirectCast(textobj, MText).Text
-                                    ElseIf TypeOf textobj Is AttributeDefinition Then
-                                        ' An attribute definition supplies its tag, not its
-                                        ' default value.
-                                        attRef.TextString = DirectCast(textobj, AttributeDefinition).Tag
                                     End If
                                 Else
                                     ' Picking anything other than an attribute ends the command,
