@@ -43,7 +43,7 @@ Public Class MiviTixTests
         Assert.Equal("03.04.2025", tb("DATUMGEZ"))
 
         Dim hb = TestDrawing.Atts(doc.Database, "300")
-        Assert.Equal(10, hb.Keys.Count(Function(k) k.StartsWith("FMS")))
+        Assert.Equal(10, hb.Keys.Where(Function(k) k.StartsWith("FMS")).Count())
         Assert.Equal("P4711", hb("FMSLIEGID"))
         Assert.Equal("P4711_Halle", hb("FMSLIEGNAME"))
         Assert.Equal("035", hb("FMSOBJID"))
@@ -66,7 +66,7 @@ Public Class MiviTixTests
         End Using
         Host.Execute("PLOT")
         Assert.Equal("1:100", TestDrawing.Atts(doc.Database, "100")("MASSTAB"))
-        Assert.Equal(10, TestDrawing.Atts(doc.Database, "300").Keys.Count(Function(k) k.StartsWith("FMS")))
+        Assert.Equal(10, TestDrawing.Atts(doc.Database, "300").Keys.Where(Function(k) k.StartsWith("FMS")).Count())
     End Sub
 
 End Class

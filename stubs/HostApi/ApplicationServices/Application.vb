@@ -51,9 +51,14 @@ Namespace Autodesk.AutoCAD.ApplicationServices.Core
 
         Public Shared Sub SetSystemVariable(name As String, value As Object)
             Dim db = HostApplicationServices.WorkingDatabase
-            If db IsNot Nothing AndAlso SetDrawingVariable(db, name, value) Then Return
+            If db IsNot Nothing AndAlso SetDrawingVariable(db, name, value) Then
+                db.RaiseSystemVariableChanged(name.ToUpperInvariant())
+                RaiseSystemVariableChanged(name.ToUpperInvariant())
+                Return
+            End If
             If Not _variables.ContainsKey(name) Then Throw New ArgumentException("unknown system variable " & name)
             _variables(name) = value
+            RaiseSystemVariableChanged(name.ToUpperInvariant())
         End Sub
 
         ' The drawing's variables are the header properties of its Database (names compared without case);
@@ -84,6 +89,11 @@ Namespace Autodesk.AutoCAD.ApplicationServices.Core
         Public Shared Sub ShowModelessDialog(formToShow As Form)
             HostStandIn.Host.AddModelessWindow(formToShow)
             formToShow.Show()
+        End Sub
+
+        ''' <summary>The host's alert box; the host program has no dialog of its own and prints the text instead.</summary>
+        Public Shared Sub ShowAlertDialog(message As String)
+            HostStandIn.Host.Output.WriteLine("** " & message & " **")
         End Sub
     End Class
 
@@ -232,11 +242,14 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         End Sub
 
         Friend Sub RaiseCommandWillStart(name As String)
+            _editor.CommandStarting()
             RaiseEvent CommandWillStart(Me, New CommandEventArgs(name.ToUpperInvariant()))
         End Sub
 
+        ''' <summary>Ends the command; when no command is left running the editor enters its quiescent state.</summary>
         Friend Sub RaiseCommandEnded(name As String)
             RaiseEvent CommandEnded(Me, New CommandEventArgs(name.ToUpperInvariant()))
+            _editor.CommandFinished()
         End Sub
     End Class
 

@@ -122,6 +122,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
 
         Friend Overrides Sub AddChildOnLoad(child As DBObject, key As String)
+            If TypeOf child Is DrawOrderTable Then
+                AddDrawOrderOnLoad(CType(child, DrawOrderTable))
+                Return
+            End If
             If Not TypeOf child Is Entity Then MyBase.AddChildOnLoad(child, key)
             Entities.Add(child.HandleValue)
         End Sub
@@ -131,7 +135,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
 
         Friend Overrides Function Children() As IEnumerable(Of DBObject)
-            Return Entities.Select(Function(h) Db.Find(h)).Where(Function(o) o IsNot Nothing).ToList()
+            Dim list = Entities.Select(Function(h) Db.Find(h)).Where(Function(o) o IsNot Nothing).ToList()
+            Dim order = DrawOrderChild()
+            If order IsNot Nothing Then list.Add(order)
+            Return list
         End Function
     End Class
 
@@ -230,8 +237,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
-        ''' <summary>Block coordinates to world: move the block's origin to 0, scale, rotate, move to the position.</summary>
-        Public ReadOnly Property BlockTransform As Matrix3d
+        ''' <summary>Block coordinates to world: move the block's origin to 0, scale, rotate, move to the position.
+        ''' Setting it sets position, rotation and scale from the matrix.</summary>
+        Public Property BlockTransform As Matrix3d
+            Set(value As Matrix3d)
+                AssertWrite()
+                SetBlockTransform(value)
+            End Set
             Get
                 Dim d = Definition()
                 Dim origin = If(d Is Nothing, Point3d.Origin, d.Origin)

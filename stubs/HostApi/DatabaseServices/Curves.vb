@@ -195,8 +195,15 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             _endAngle = NormalizeAngle(endAngle)
         End Sub
 
+        ''' <summary>An arc given with normal -Z (clockwise seen from above) is kept as the same arc with normal +Z:
+        ''' its angles are mirrored and its ends swap.</summary>
         Public Sub New(center As Point3d, normal As Vector3d, radius As Double, startAngle As Double, endAngle As Double)
             Me.New(center, radius, startAngle, endAngle)
+            If normal.Z < 0 AndAlso Math.Abs(normal.X) + Math.Abs(normal.Y) <= 0.000000001 Then
+                _startAngle = NormalizeAngle(Math.PI - endAngle)
+                _endAngle = NormalizeAngle(Math.PI - startAngle)
+                normal = normal.Negate()
+            End If
             _normal = normal
         End Sub
 
@@ -321,7 +328,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
-        Public Property Closed As Boolean
+        Public Shadows Property Closed As Boolean
             Get
                 Return _closed
             End Get

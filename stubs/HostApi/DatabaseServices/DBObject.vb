@@ -30,7 +30,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public ReadOnly Property Table As Type
     End Class
 
-    Public MustInherit Class DBObject
+    Partial Public MustInherit Class DBObject
         Implements IDisposable
 
         Friend Db As Database
@@ -117,6 +117,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
+            Disposed = True
         End Sub
 
         ''' <summary>Throws unless the object may change now, and records its state for undo before the first change.</summary>
@@ -238,6 +239,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         ' The database used to look up layer and linetype names: its own, or the working database.
         Private Function NameDb() As Database
             If Db IsNot Nothing Then Return Db
+            If SourceDb IsNot Nothing AndAlso Not SourceDb.IsDisposed Then Return SourceDb
             Dim w = HostApplicationServices.WorkingDatabase
             If w Is Nothing Then Throw New Runtime.Exception(ErrorStatus.NotInDatabase)
             Return w

@@ -153,7 +153,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     ''' <summary>An ordered list of object ids.</summary>
     Public Class ObjectIdCollection
-        Implements IEnumerable
+        Implements ICollection, IDisposable
 
         Private ReadOnly _items As New List(Of ObjectId)
 
@@ -164,11 +164,27 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If ids IsNot Nothing Then _items.AddRange(ids)
         End Sub
 
-        Public ReadOnly Property Count As Integer
+        Public ReadOnly Property Count As Integer Implements ICollection.Count
             Get
                 Return _items.Count
             End Get
         End Property
+
+        Private ReadOnly Property SyncRoot As Object Implements ICollection.SyncRoot
+            Get
+                Return _items
+            End Get
+        End Property
+
+        Private ReadOnly Property IsSynchronized As Boolean Implements ICollection.IsSynchronized
+            Get
+                Return False
+            End Get
+        End Property
+
+        Private Sub CopyTo(array As Array, index As Integer) Implements ICollection.CopyTo
+            CType(_items, ICollection).CopyTo(array, index)
+        End Sub
 
         Default Public Property Item(index As Integer) As ObjectId
             Get
@@ -207,6 +223,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return _items.GetEnumerator()
         End Function
+
+        ''' <summary>The list holds no resources; disposing it changes nothing.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     ''' <summary>An ordered list of objects.</summary>
@@ -234,6 +254,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             _items.Add(obj)
             Return _items.Count - 1
         End Function
+
+        Public Sub Insert(index As Integer, obj As DBObject)
+            _items.Insert(index, obj)
+        End Sub
 
         Public Function Contains(obj As DBObject) As Boolean
             Return _items.Contains(obj)

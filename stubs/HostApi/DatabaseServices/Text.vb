@@ -141,7 +141,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Property TextStyleId As ObjectId
             Get
                 If _style = 0 Then Return ObjectId.Null
-                Return New ObjectId(If(Db, HostApplicationServices.WorkingDatabase), _style)
+                Return New ObjectId(If(Db, If(SourceDb, HostApplicationServices.WorkingDatabase)), _style)
             End Get
             Set(value As ObjectId)
                 AssertWrite()
@@ -151,13 +151,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Property TextStyleName As String
             Get
-                Dim d = If(Db, HostApplicationServices.WorkingDatabase)
+                Dim d = If(Db, If(SourceDb, HostApplicationServices.WorkingDatabase))
                 Dim rec = If(d Is Nothing OrElse _style = 0, Nothing, TryCast(d.Find(_style), SymbolTableRecord))
                 Return If(rec Is Nothing, "", rec.Name)
             End Get
             Set(value As String)
                 AssertWrite()
-                Dim d = If(Db, HostApplicationServices.WorkingDatabase)
+                Dim d = If(Db, If(SourceDb, HostApplicationServices.WorkingDatabase))
                 If d Is Nothing Then Throw New Runtime.Exception(ErrorStatus.NotInDatabase)
                 Dim rec = CType(d.Find(d.TextStyleTableId.HandleValue), SymbolTable).FindRecord(value)
                 If rec Is Nothing Then Throw New Runtime.Exception(ErrorStatus.KeyNotFound, "text style " & value)

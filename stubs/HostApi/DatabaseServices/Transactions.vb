@@ -132,6 +132,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Next
                 parent.Added.AddRange(Added)
                 parent.WriteOpened.UnionWith(WriteOpened)
+            Else
+                ' The outermost commit: each changed object reports its change to its database.
+                For Each o In BeforeOrder
+                    If o.Database IsNot Nothing Then o.Database.RaiseObjectModified(o)
+                Next
             End If
         End Sub
 

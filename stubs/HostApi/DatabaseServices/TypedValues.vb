@@ -57,6 +57,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return _items.ToArray()
         End Function
 
+        ''' <summary>The stand-in's buffers live in managed memory only: the null pointer.</summary>
+        Public ReadOnly Property UnmanagedObject As IntPtr
+            Get
+                Return IntPtr.Zero
+            End Get
+        End Property
+
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return _items.GetEnumerator()
         End Function

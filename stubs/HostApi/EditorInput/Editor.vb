@@ -40,6 +40,7 @@ Namespace Autodesk.AutoCAD.EditorInput
             End Get
             Set(value As Matrix3d)
                 _ucs = value
+                _document.Database.SetUcsXAxis(value.CoordinateSystem3d.Xaxis)
             End Set
         End Property
 
@@ -291,6 +292,7 @@ Namespace Autodesk.AutoCAD.EditorInput
         Public Function SelectAll(filter As SelectionFilter) As PromptSelectionResult
             Dim ids = LayoutEntities(False).Where(Function(e) filter Is Nothing OrElse filter.Matches(e)).Select(Function(e) e.ObjectId).ToList()
             If ids.Count = 0 Then Return New PromptSelectionResult(PromptStatus.Error, Nothing)
+            RaiseSelectionAdded()
             Return New PromptSelectionResult(PromptStatus.OK, New SelectionSet(ids))
         End Function
 
@@ -331,6 +333,7 @@ Namespace Autodesk.AutoCAD.EditorInput
                 If locked > 0 Then Complain(locked & " were on a locked layer.")
                 Dim ids = candidates.Where(Function(e) Not OnLockedLayer(e) AndAlso (filter Is Nothing OrElse filter.Matches(e))).Select(Function(e) e.ObjectId).ToList()
                 If ids.Count = 0 Then Return New PromptSelectionResult(PromptStatus.Error, Nothing)
+                RaiseSelectionAdded()
                 Return New PromptSelectionResult(PromptStatus.OK, New SelectionSet(ids))
             Loop
         End Function

@@ -1,6 +1,6 @@
 ' Part of the host stand-in, written from the project's calls: selection sets and selection filters. A filter
 ' is a list of DXF group codes with values, all of which must match: 0 the object type (e.g. INSERT, LINE),
-' 2 the block name of a reference, 8 the layer, 410 the layout. Values are wildcard patterns as in the host:
+' 2 the block name of a reference, 8 the layer, 410 the layout, 1001 an application the entity has XData of. Values are wildcard patterns as in the host:
 ' * any characters, ? one character, # a digit, @ a letter, . neither digit nor letter, [..] one of the
 ' characters, ~ at the start negates, ` quotes the next character, and a comma separates alternatives.
 ' Names are compared without regard to case.
@@ -72,6 +72,10 @@ Namespace Autodesk.AutoCAD.EditorInput
                         actual = ent.Layer
                     Case DxfCode.LayoutName
                         actual = LayoutNameOf(ent)
+                    Case DxfCode.ExtendedDataRegAppName
+                        ' An entity passes when it has XData of an application matching the pattern.
+                        If Not ent.XDataApplications().Any(Function(app) WildcardMatch(app, pattern)) Then Return False
+                        Continue For
                     Case Else
                         ' Other group codes are not kept by the stand-in's objects: nothing matches them.
                         Return False

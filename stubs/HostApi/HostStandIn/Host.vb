@@ -96,11 +96,11 @@ Namespace HostStandIn
         Private Shared _output As IO.TextWriter
 
         ''' <summary>Makes the host's COM application object (Application.AcadApplication) when it is first asked for.</summary>
-        Public Shared Property ComApplicationFactory As Func(Of Object)
+        Public Shared Property ComApplicationFactory As Func(Of Object) = AddressOf Autodesk.AutoCAD.Interop.AcadApplication.Create
 
         Friend Shared ReadOnly Property ComApplication As Object
             Get
-                If _comApplication Is Nothing AndAlso ComApplicationFactory IsNot Nothing Then _comApplication = ComApplicationFactory()
+                If _comApplication Is Nothing AndAlso ComApplicationFactory IsNot Nothing Then _comApplication = ComApplicationFactory.Invoke()
                 Return _comApplication
             End Get
         End Property

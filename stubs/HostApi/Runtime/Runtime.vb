@@ -53,6 +53,7 @@ Namespace Autodesk.AutoCAD.Runtime
         FileNotFound
         FilerError
         InvalidKey
+        WrongObjectType
     End Enum
 
     ''' <summary>The host's exception; code that imports this namespace catches it as plain Exception.</summary>

@@ -1,0 +1,32 @@
+' Part of the host stand-in, written from the project's calls: a colour as the graphics side takes it,
+' given as one number (alpha, red, green and blue bytes, as System.Drawing.Color.ToArgb gives them).
+
+Namespace Autodesk.AutoCAD.Colors
+
+    Public Structure EntityColor
+        Private ReadOnly _value As Integer
+
+        Public Sub New(value As Integer)
+            _value = value
+        End Sub
+
+        Friend ReadOnly Property Red As Byte
+            Get
+                Return CByte((_value >> 16) And &HFF)
+            End Get
+        End Property
+
+        Friend ReadOnly Property Green As Byte
+            Get
+                Return CByte((_value >> 8) And &HFF)
+            End Get
+        End Property
+
+        Friend ReadOnly Property Blue As Byte
+            Get
+                Return CByte(_value And &HFF)
+            End Get
+        End Property
+    End Structure
+
+End Namespace
