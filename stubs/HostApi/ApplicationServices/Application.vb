@@ -231,6 +231,15 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             End Get
         End Property
 
+        ''' <summary>The document's graphics system (the stand-in's plain renderer, GraphicsSystem.vb).</summary>
+        Public ReadOnly Property GraphicsManager As GraphicsSystem.Manager
+            Get
+                If _graphicsManager Is Nothing Then _graphicsManager = New GraphicsSystem.Manager()
+                Return _graphicsManager
+            End Get
+        End Property
+        Private _graphicsManager As GraphicsSystem.Manager
+
         ''' <summary>Locks the document for changes from outside a command; disposing the lock ends it.</summary>
         Public Function LockDocument() As DocumentLock
             _lockCount += 1

@@ -10,19 +10,23 @@ Namespace Autodesk.AutoCAD.Colors
             _value = value
         End Sub
 
-        Friend ReadOnly Property Red As Byte
+        Public Sub New(red As Byte, green As Byte, blue As Byte)
+            _value = (CInt(red) << 16) Or (CInt(green) << 8) Or blue
+        End Sub
+
+        Public ReadOnly Property Red As Byte
             Get
                 Return CByte((_value >> 16) And &HFF)
             End Get
         End Property
 
-        Friend ReadOnly Property Green As Byte
+        Public ReadOnly Property Green As Byte
             Get
                 Return CByte((_value >> 8) And &HFF)
             End Get
         End Property
 
-        Friend ReadOnly Property Blue As Byte
+        Public ReadOnly Property Blue As Byte
             Get
                 Return CByte(_value And &HFF)
             End Get

@@ -1,7 +1,7 @@
 ' Part of the host stand-in, written from the project's calls: materials, kept in the drawing's material
 ' dictionary (created when the drawing is first asked for it). A material is a plain record of what is set:
-' LIST and the drawing file show its diffuse and specular colours (r,g,b), the gloss and the image files of
-' its maps, and read them back:
+' LIST and the drawing file show its diffuse and specular colours (r,g,b), the gloss, the refraction index,
+' mode, reflectivity, illumination model and the image files of its maps, and read them back:
 '   Material Owner=1F Key=Wood Name=Wood DiffuseColor=200,150,100 SpecularColor=200,150,100 Gloss=0.5 DiffuseMap=wood.jpg
 
 Imports System.Globalization
@@ -65,6 +65,51 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Set(value As AcGi.MaterialMap)
                 AssertWrite()
                 _bump = value
+            End Set
+        End Property
+
+        Private _refraction As AcGi.MaterialRefractionComponent
+        Private _mode As AcGi.Mode = AcGi.Mode.Realistic
+        Private _reflectivity As Double
+        Private _illumination As AcGi.IlluminationModel = AcGi.IlluminationModel.BlinnShader
+
+        Public Property Refraction As AcGi.MaterialRefractionComponent
+            Get
+                Return _refraction
+            End Get
+            Set(value As AcGi.MaterialRefractionComponent)
+                AssertWrite()
+                _refraction = value
+            End Set
+        End Property
+
+        Public Property Mode As AcGi.Mode
+            Get
+                Return _mode
+            End Get
+            Set(value As AcGi.Mode)
+                AssertWrite()
+                _mode = value
+            End Set
+        End Property
+
+        Public Property Reflectivity As Double
+            Get
+                Return _reflectivity
+            End Get
+            Set(value As Double)
+                AssertWrite()
+                _reflectivity = value
+            End Set
+        End Property
+
+        Public Property IlluminationModel As AcGi.IlluminationModel
+            Get
+                Return _illumination
+            End Get
+            Set(value As AcGi.IlluminationModel)
+                AssertWrite()
+                _illumination = value
             End Set
         End Property
 
@@ -139,6 +184,28 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Set(value As String)
                 AssertWrite()
                 _specular = New AcGi.MaterialSpecularComponent(If(_specular Is Nothing, Nothing, _specular.Color), FileMap(value), If(_specular Is Nothing, 0, _specular.Gloss))
+            End Set
+        End Property
+
+        <Saved>
+        Friend Property RefractionIndex As Double
+            Get
+                Return If(_refraction Is Nothing, 0, _refraction.Index)
+            End Get
+            Set(value As Double)
+                AssertWrite()
+                _refraction = New AcGi.MaterialRefractionComponent(value, If(_refraction Is Nothing, Nothing, _refraction.Map))
+            End Set
+        End Property
+
+        <Saved>
+        Friend Property RefractionMap As String
+            Get
+                Return If(_refraction Is Nothing OrElse _refraction.Map Is Nothing, "", _refraction.Map.FileName)
+            End Get
+            Set(value As String)
+                AssertWrite()
+                _refraction = New AcGi.MaterialRefractionComponent(If(_refraction Is Nothing, 0, _refraction.Index), FileMap(value))
             End Set
         End Property
 

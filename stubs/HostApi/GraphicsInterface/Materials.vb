@@ -8,6 +8,7 @@ Imports Autodesk.AutoCAD.Geometry
 Namespace Autodesk.AutoCAD.GraphicsInterface
 
     Public Enum Method
+        Inherit = 0
         Override = 1
     End Enum
 
@@ -24,6 +25,7 @@ Namespace Autodesk.AutoCAD.GraphicsInterface
     End Enum
 
     Public Enum AutoTransform
+        InheritAutoTransform = 0
         None = 1
     End Enum
 
@@ -31,6 +33,11 @@ Namespace Autodesk.AutoCAD.GraphicsInterface
         Friend ReadOnly ColorMethod As Method
         Friend ReadOnly Factor As Double
         Friend ReadOnly Color As EntityColor
+
+        ''' <summary>A colour that inherits the object's own.</summary>
+        Public Sub New()
+            Me.New(Method.Inherit, 1.0, New EntityColor())
+        End Sub
 
         Public Sub New(method As Method, factor As Double, color As EntityColor)
             ColorMethod = method
