@@ -47,7 +47,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend NextHandle As Long = 1
         ' While a drawing is read (or defaults are built) objects change without open checks or undo records.
         Friend Loading As Boolean
-        Friend IsDisposed As Boolean
+        Private _isDisposed As Boolean
 
         Private ReadOnly _transactionManager As TransactionManager
         Private _clayer As Long
@@ -352,8 +352,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             _insbase = Point3d.Origin
         End Sub
 
+        Public ReadOnly Property IsDisposed As Boolean
+            Get
+                Return _isDisposed
+            End Get
+        End Property
+
         Public Sub Dispose() Implements IDisposable.Dispose
-            IsDisposed = True
+            _isDisposed = True
         End Sub
     End Class
 

@@ -242,8 +242,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Set
         End Property
 
-        <Saved>
-        Friend Property Prompt As String
+        Public Property Prompt As String
             Get
                 Return _prompt
             End Get

@@ -67,19 +67,14 @@ Namespace Autodesk.AutoCAD.Interop.Common
             End Set
         End Property
 
-        Private _units As AcInsertUnits
-
-        ''' <summary>
-        ''' The units the block is drawn in. The drawing model keeps no units for a block: the value lives with
-        ''' this COM object as long as the block does, and is not written with the drawing.
-        ''' </summary>
+        ''' <summary>The units the block is drawn in (the block's Units in the drawing model).</summary>
         Public Property Units As AcInsertUnits
             Get
-                Return _units
+                Return CType(CInt(Btr.Units), AcInsertUnits)
             End Get
             Set(value As AcInsertUnits)
                 If value < AcInsertUnits.acInsertUnitsUnitless Then Throw Fail("Unknown insert units " & CInt(value) & ".")
-                _units = value
+                Change(Btr, Sub() Btr.Units = CType(CInt(value), UnitsValue), checkLock:=False)
             End Set
         End Property
 
