@@ -3,8 +3,9 @@
 ' It runs in the culture the project is written for (de-DE), opens the drawing as the active document, loads
 ' the plug-ins (each IExtensionApplication's Initialize is called), then reads lines from standard input:
 ' a command name runs that command, the lines after it answer its prompts; the host's own commands are
-' QSAVE, SAVEAS file, PLOT, OPEN file, LIST and QUIT. While a window shown with ShowModelessDialog is open,
-' WinForms messages keep flowing while the program waits for input.
+' QSAVE, SAVEAS file, PLOT, OPEN file, LIST and QUIT. While a window is open (shown with ShowModelessDialog
+' or with Show()), WinForms messages keep flowing while the program waits for input; on QUIT (or at the end
+' of the input) the open windows are closed.
 
 Imports System.Collections.Concurrent
 Imports System.Globalization
@@ -69,6 +70,8 @@ Public Module Program
             Dim line = ReadLine()
             If line Is Nothing OrElse Not Host.Execute(line) Then Exit Do
         Loop
+        ' As the host does when it quits, open windows are closed (their FormClosing runs).
+        Host.CloseWindows()
         Console.Out.Flush()
         Return 0
     End Function

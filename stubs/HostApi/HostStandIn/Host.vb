@@ -298,20 +298,33 @@ Namespace HostStandIn
             If Not _modeless.Contains(f) Then _modeless.Add(f)
         End Sub
 
-        ''' <summary>True while a window shown with ShowModelessDialog is open (the host program then keeps WinForms messages flowing).</summary>
+        ''' <summary>
+        ''' True while a window is open: one shown with ShowModelessDialog or any other form the plug-ins show
+        ''' with Show() (as in the host, whose message loop serves every window of its UI thread). The host
+        ''' program then keeps WinForms messages flowing.
+        ''' </summary>
         Public Shared ReadOnly Property ModelessWindowOpen As Boolean
             Get
                 _modeless.RemoveAll(Function(x) x.IsDisposed)
-                Return _modeless.Any(Function(x) x.Visible)
+                Return _modeless.Any(Function(x) x.Visible) OrElse OpenForms().Any(Function(x) x.Visible)
             End Get
         End Property
 
-        ''' <summary>Closes all documents and windows and forgets the per-document command objects (between tests).</summary>
-        Public Shared Sub Reset()
-            For Each f In _modeless.ToList()
+        Private Shared Function OpenForms() As List(Of Form)
+            Return System.Windows.Forms.Application.OpenForms.Cast(Of Form)().ToList()
+        End Function
+
+        ''' <summary>Closes every open window (as the host does when it quits: each window's FormClosing runs).</summary>
+        Public Shared Sub CloseWindows()
+            For Each f In _modeless.Concat(OpenForms()).Distinct().ToList()
                 If Not f.IsDisposed Then f.Close()
             Next
             _modeless.Clear()
+        End Sub
+
+        ''' <summary>Closes all documents and windows and forgets the per-document command objects (between tests).</summary>
+        Public Shared Sub Reset()
+            CloseWindows()
             _instances.Clear()
             _input.Clear()
             Core.Application.DocumentManager.CloseAll()
