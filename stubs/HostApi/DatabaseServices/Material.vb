@@ -116,7 +116,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         ' ---- the record in the drawing file ----
 
         Private Shared Function ColorText(c As AcGi.MaterialColor) As String
-            If c Is Nothing Then Return ""
+            If c Is Nothing OrElse c.ColorMethod = AcGi.Method.Inherit Then Return ""
             Return c.Color.Red & "," & c.Color.Green & "," & c.Color.Blue
         End Function
 
