@@ -47,6 +47,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
 
         Public Sub CloseAndDiscard()
             If _closed Then Return
+            RaiseBeginDocumentClose()
             _closed = True
             Core.Application.DocumentManager.Close(Me)
             _database.Dispose()

@@ -42,12 +42,19 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     ''' <summary>The ids a cloning made, source to copy.</summary>
     Public NotInheritable Class IdMapping
-        Implements IDisposable
+        Implements IDisposable, IEnumerable
 
         Friend ReadOnly Pairs As New Dictionary(Of ObjectId, ObjectId)
+        ' The sources whose copy was made by the cloning (not an object of the same name already there).
+        Friend ReadOnly Cloned As New HashSet(Of ObjectId)
 
         Public Sub New()
         End Sub
+
+        ''' <summary>The pairs (IdPair) of source and copy.</summary>
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return Pairs.Select(Function(p) New IdPair(p.Key, p.Value, Cloned.Contains(p.Key))).ToList().GetEnumerator()
+        End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
@@ -226,6 +233,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                     copiers(src) = copier
                 End If
                 Dim o = src.Find(sid.HandleValue)
+                Dim firstNew = target.NextHandle
                 Dim copy As DBObject
                 If TypeOf o Is SymbolTableRecord AndAlso TypeOf owner Is SymbolTable Then
                     copy = copier.MapRecord(CType(o, SymbolTableRecord))
@@ -234,7 +242,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Else
                     Throw New Runtime.Exception(ErrorStatus.NotApplicable, "cannot clone " & If(o Is Nothing, "nothing", o.GetType().Name) & " into " & If(owner Is Nothing, "nothing", owner.GetType().Name))
                 End If
-                If mapping IsNot Nothing Then mapping.Pairs(sid) = copy.ObjectId
+                If mapping IsNot Nothing Then
+                    mapping.Pairs(sid) = copy.ObjectId
+                    If copy.HandleValue >= firstNew Then mapping.Cloned.Add(sid)
+                End If
             Next
         End Sub
     End Class

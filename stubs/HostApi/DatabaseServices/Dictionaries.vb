@@ -122,9 +122,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
     End Class
 
-    ''' <summary>A layout ("Model" or a paper layout): its name, its block and its place among the tabs.</summary>
+    ''' <summary>A layout ("Model" or a paper layout): its name, its block and its place among the tabs (and its plot settings).</summary>
     Public Class Layout
-        Inherits DBObject
+        Inherits PlotSettings
 
         Private _name As String = ""
         Private _block As Long
@@ -177,12 +177,37 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Set
         End Property
 
-        Public ReadOnly Property ModelType As Boolean
+        Public Overrides ReadOnly Property ModelType As Boolean
             Get
                 Dim b = TryCast(If(Db Is Nothing, Nothing, Db.Find(_block)), BlockTableRecord)
                 Return b IsNot Nothing AndAlso String.Equals(b.Name, BlockTableRecord.ModelSpace, StringComparison.OrdinalIgnoreCase)
             End Get
         End Property
+
+        Friend Sub SetNameDirect(value As String)
+            _name = value
+        End Sub
+
+        Friend Sub SetBlockDirect(block As Long, tabOrder As Integer)
+            _block = block
+            _tabOrder = tabOrder
+        End Sub
+
+        ''' <summary>Puts the new layout into the drawing's layout dictionary under its name, with the block as its paper space.</summary>
+        Public Sub AddToLayoutDictionary(database As Database, blockTableRecordId As ObjectId)
+            If database Is Nothing Then Throw New ArgumentNullException(NameOf(database))
+            If Db IsNot Nothing Then Throw New Runtime.Exception(ErrorStatus.AlreadyInDb)
+            If String.IsNullOrEmpty(_name) Then Throw New Runtime.Exception(ErrorStatus.InvalidKey, "the layout has no name")
+            If Not TypeOf database.Find(blockTableRecordId.HandleValue) Is BlockTableRecord OrElse blockTableRecordId.Database IsNot database Then Throw New Runtime.Exception(ErrorStatus.InvalidInput, "not a block of the drawing")
+            Dim dict = CType(database.Find(database.LayoutDictionaryId.HandleValue), DBDictionary)
+            If dict.Contains(_name) Then Throw New Runtime.Exception(ErrorStatus.DuplicateKey, _name)
+            Dim tabs = dict.Cast(Of DBDictionaryEntry)().Select(Function(e) TryCast(database.Find(e.Value.HandleValue), Layout)).Where(Function(l) l IsNot Nothing).Select(Function(l) l._tabOrder)
+            dict.RecordForUndo()
+            MakeResident(database, dict)
+            _block = blockTableRecordId.HandleValue
+            _tabOrder = If(tabs.Any(), tabs.Max() + 1, 0)
+            dict.AddChildOnLoad(Me, _name)
+        End Sub
     End Class
 
 End Namespace

@@ -26,6 +26,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
+        ''' <summary>True for the handle 1.</summary>
+        Public ReadOnly Property IsOne As Boolean
+            Get
+                Return _value = 1
+            End Get
+        End Property
+
         Public Overrides Function ToString() As String
             Return _value.ToString("X", CultureInfo.InvariantCulture)
         End Function
@@ -114,6 +121,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Dim o = If(IsNull, Nothing, Db.Find(HandleValue))
                 If o Is Nothing Then Return Nothing
                 Return New RXClass(o.DxfName)
+            End Get
+        End Property
+
+        ''' <summary>The host's native pointer of the object; here the handle stands for it (views take it back).</summary>
+        Public ReadOnly Property OldIdPtr As IntPtr
+            Get
+                Return New IntPtr(HandleValue)
             End Get
         End Property
 

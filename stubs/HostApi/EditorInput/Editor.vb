@@ -15,7 +15,7 @@ Imports Autodesk.AutoCAD.Geometry
 
 Namespace Autodesk.AutoCAD.EditorInput
 
-    Public NotInheritable Class Editor
+    Partial Public NotInheritable Class Editor
 
         Private ReadOnly _document As Document
         Private _ucs As Matrix3d = Matrix3d.Identity
@@ -226,7 +226,7 @@ Namespace Autodesk.AutoCAD.EditorInput
 
         ' ---- numbers ----
 
-        Private Shared Function AskNumber(options As PromptNumericalOptions, defaultValue As Double, integral As Boolean, ByRef status As PromptStatus) As Double
+        Private Shared Function AskNumber(options As PromptNumericalOptions, defaultValue As Double, integral As Boolean, ByRef status As PromptStatus, Optional basePoint As Point3d? = Nothing) As Double
             Do
                 Dim answer As String = Nothing
                 Select Case Ask(options.Message, answer)
@@ -238,6 +238,9 @@ Namespace Autodesk.AutoCAD.EditorInput
                         Return 0
                 End Select
                 Dim v As Double
+                Dim p As Point3d
+                ' A distance may be given as a second point (its distance from the base point).
+                If basePoint.HasValue AndAlso ParsePoint(answer, p) Then v = basePoint.Value.DistanceTo(p) : answer = v.ToString("R", CultureInfo.InvariantCulture)
                 If Not ParseNumber(answer, v) OrElse (integral AndAlso (v <> Math.Floor(v) OrElse Math.Abs(v) > Integer.MaxValue)) Then
                     Complain(If(integral, "Requires an integer value.", "Requires numeric value."))
                 ElseIf v < 0 AndAlso Not options.AllowNegative Then
@@ -265,7 +268,7 @@ Namespace Autodesk.AutoCAD.EditorInput
 
         Public Function GetDistance(options As PromptDistanceOptions) As PromptDoubleResult
             Dim status As PromptStatus
-            Dim v = AskNumber(options, options.DefaultValue, False, status)
+            Dim v = AskNumber(options, options.DefaultValue, False, status, If(options.UseBasePoint, options.BasePoint, CType(Nothing, Point3d?)))
             Return New PromptDoubleResult(status, v)
         End Function
 
