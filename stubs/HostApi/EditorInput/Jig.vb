@@ -34,11 +34,21 @@ Namespace Autodesk.AutoCAD.EditorInput
             _editor = editor
         End Sub
 
+        ''' <summary>The status of the last answer taken (a drag ends with it when it is not OK).</summary>
+        Friend LastStatus As PromptStatus = PromptStatus.OK
+
         ''' <summary>The next point from the input (Enter gives None where null responses are accepted).</summary>
         Public Function AcquirePoint(options As JigPromptPointOptions) As PromptPointResult
             Dim o As New PromptPointOptions(options.Message)
             o.AllowNone = (options.UserInputControls And UserInputControls.NullResponseAccepted) <> 0
-            Return _editor.GetPoint(o)
+            Dim r = _editor.GetPoint(o)
+            LastStatus = r.Status
+            Return r
+        End Function
+
+        ''' <summary>The next point from the input, without a message.</summary>
+        Public Function AcquirePoint() As PromptPointResult
+            Return AcquirePoint(New JigPromptPointOptions())
         End Function
     End Class
 

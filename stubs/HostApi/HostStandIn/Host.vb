@@ -206,6 +206,11 @@ Namespace HostStandIn
             Return True
         End Function
 
+        ''' <summary>The object of a command class for the document, created as for its commands (once per document).</summary>
+        Public Shared Function CommandObject(doc As Document, t As Type) As Object
+            Return InstanceFor(doc, t)
+        End Function
+
         ' As in the host, a command class is created once per document.
         Private Shared Function InstanceFor(doc As Document, t As Type) As Object
             Dim perDoc As Dictionary(Of Type, Object) = Nothing
