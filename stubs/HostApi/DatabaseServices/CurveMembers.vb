@@ -359,6 +359,25 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return NewPiece(segs, IsClosedCurve())
         End Function
 
+        ' ---- the curve as geometry ----
+
+        ''' <summary>The curve as a geometry curve with the same parameters: a line or arc as itself, other curves
+        ''' as their pieces joined (piece k over the parameters k to k+1).</summary>
+        Public Function GetGeCurve() As Curve3d
+            Dim segs = Pieces()
+            If segs.Count = 0 Then Throw New Runtime.Exception(ErrorStatus.InvalidInput, "curve without pieces")
+            Dim ge = segs.Select(Function(s) GeCurveOf(s)).ToList()
+            If ge.Count = 1 AndAlso (TypeOf Me Is Line OrElse TypeOf Me Is Arc OrElse TypeOf Me Is Circle) Then Return ge(0)
+            Return New CompositeCurve3d(ge)
+        End Function
+
+        Private Shared Function GeCurveOf(s As CurveSeg) As Curve3d
+            If Not s.IsArc Then Return New LineSegment3d(s.P1, s.P2)
+            If s.Sweep > 0 Then Return New CircularArc3d(s.Center, Vector3d.ZAxis, s.Radius, s.StartAngle, s.StartAngle + s.Sweep, Vector3d.XAxis)
+            ' A clockwise piece runs counter-clockwise about -Z (angles measured the other way round).
+            Return New CircularArc3d(s.Center, Vector3d.ZAxis.Negate(), s.Radius, -s.StartAngle, -s.StartAngle - s.Sweep, Vector3d.XAxis)
+        End Function
+
         ' ---- entity behaviour ----
 
         Friend Overrides Function IntersectPieces() As List(Of CurveSeg)

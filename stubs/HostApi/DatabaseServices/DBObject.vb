@@ -159,6 +159,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If Me.Db IsNot Nothing Then Throw New Runtime.Exception(ErrorStatus.AlreadyInDb)
             db.AddObject(Me, 0)
             OwnerHandle = If(owner Is Nothing, 0, owner.HandleValue)
+            If Not db.Loading Then db.RaiseObjectAppended(Me)
         End Sub
 
         ' ---- state copies for undo ----

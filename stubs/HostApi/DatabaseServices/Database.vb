@@ -104,7 +104,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If Not Loading Then
                 Dim tr = _transactionManager.TopTransaction
                 If tr Is Nothing Then o.OpenOutsideTransaction = True Else tr.RecordAdded(o)
-                RaiseObjectAppended(o)
             End If
         End Sub
 

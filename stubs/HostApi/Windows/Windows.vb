@@ -25,9 +25,15 @@ Namespace Autodesk.AutoCAD.Windows
         Friend Sub New()
         End Sub
 
+        ''' <summary>The host's main window: the primary screen (an empty one where there is no display).</summary>
         Friend Shared ReadOnly Property MainWindowOfHost As Window
             Get
-                Dim b = Screen.PrimaryScreen.Bounds
+                Dim b As Drawing.Rectangle
+                Try
+                    b = Screen.PrimaryScreen.Bounds
+                Catch ex As System.Exception
+                    b = Drawing.Rectangle.Empty
+                End Try
                 Return New Window With {._location = New System.Windows.Point(b.X, b.Y), ._size = New System.Windows.Size(b.Width, b.Height)}
             End Get
         End Property
