@@ -1,10 +1,9 @@
-' Part of the host stand-in, written from the project's calls: jigs and the prompts of a jig. Where the
-' host samples the cursor while it moves and ends the drag with a click, the stand-in takes one sample
-' from the host's input like the other prompts (a point, or a number / point where the jig acquires an
-' angle or a distance); that sample is the click. Editor.Drag calls the jig's Sampler once, then (when the
-' sample changed something) Update for an entity jig or WorldDraw for a draw jig, and returns the status
-' of the answer: OK, None (Enter where the jig accepts it), or Cancel (ESC, or the Sampler cancels).
-' Points are typed in the UCS and acquired in world coordinates, as the host gives them to a jig.
+' Part of the host stand-in, written from the project's calls: the prompts of a jig and the jig that
+' changes an entity (EntityJig; Editor.Drag in DrawJig.vb runs it and calls Update after the sample). Where
+' the host samples the cursor while it moves, the stand-in takes each sample from the host's input like the
+' other prompts: a point, or where the jig acquires an angle or a distance a number (degrees for an angle)
+' or a point (its direction or distance from the base point). Points are typed in the UCS and acquired in
+' world coordinates, as the host gives them to a jig.
 
 Imports Autodesk.AutoCAD.Geometry
 
@@ -19,12 +18,6 @@ Namespace Autodesk.AutoCAD.EditorInput
         NoNegativeResponseAccepted = 16
         Accept3dCoordinates = 128
         GovernedByUCSDetect = 4096
-    End Enum
-
-    Public Enum SamplerStatus
-        OK = 0
-        NoChange = 1
-        Cancel = 2
     End Enum
 
     Public MustInherit Class JigPromptOptions
@@ -132,22 +125,6 @@ Namespace Autodesk.AutoCAD.EditorInput
         End Function
     End Class
 
-    ''' <summary>A drag the host runs with Editor.Drag: the jig samples the input, the host shows the result.</summary>
-    Public MustInherit Class Jig
-
-        Protected Sub New()
-        End Sub
-
-        Protected MustOverride Function Sampler(prompts As JigPrompts) As SamplerStatus
-
-        ''' <summary>Shows what the sample changed: Update for an entity jig, WorldDraw for a draw jig.</summary>
-        Friend MustOverride Function Show() As Boolean
-
-        Friend Function Sample(prompts As JigPrompts) As SamplerStatus
-            Return Sampler(prompts)
-        End Function
-    End Class
-
     ''' <summary>A jig that changes one entity (Update) as the samples come.</summary>
     Public MustInherit Class EntityJig
         Inherits Jig
@@ -166,40 +143,9 @@ Namespace Autodesk.AutoCAD.EditorInput
 
         Protected MustOverride Function Update() As Boolean
 
-        Friend Overrides Function Show() As Boolean
-            Return Update()
-        End Function
-    End Class
-
-    ''' <summary>A jig that draws its preview itself (WorldDraw).</summary>
-    Public MustInherit Class DrawJig
-        Inherits Jig
-
-        Protected Sub New()
+        Friend Overrides Sub Show()
+            Update()
         End Sub
-
-        Protected Overridable Function WorldDraw(draw As GraphicsInterface.WorldDraw) As Boolean
-            Return True
-        End Function
-
-        Friend Overrides Function Show() As Boolean
-            Return WorldDraw(New GraphicsInterface.WorldDraw())
-        End Function
-    End Class
-
-    Partial Public NotInheritable Class Editor
-
-        ''' <summary>One sample of the jig from the input (the click that ends the drag).</summary>
-        Public Function Drag(jig As Jig) As PromptResult
-            If jig Is Nothing Then Throw New ArgumentNullException(NameOf(jig))
-            Dim prompts As New JigPrompts(Me)
-            Dim status = jig.Sample(prompts)
-            If status = SamplerStatus.Cancel OrElse prompts.LastStatus = PromptStatus.Cancel OrElse prompts.LastStatus = PromptStatus.Error Then
-                Return New PromptResult(If(prompts.LastStatus = PromptStatus.Error, PromptStatus.Error, PromptStatus.Cancel))
-            End If
-            If status = SamplerStatus.OK Then jig.Show()
-            Return New PromptResult(prompts.LastStatus)
-        End Function
     End Class
 
 End Namespace
