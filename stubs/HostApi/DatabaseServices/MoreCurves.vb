@@ -15,7 +15,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         SimplePoly = 0
     End Enum
 
-    Public Class Polyline2d
+    Partial Public Class Polyline2d
         Inherits Curve
 
         Friend Structure Vertex
@@ -31,9 +31,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return "POLYLINE"
             End Get
         End Property
-
-        Friend Sub New()
-        End Sub
 
         ''' <summary>A 2D polyline through the points (their Z is replaced by the elevation) with one bulge per vertex.
         ''' The widths are not kept by the stand-in.</summary>

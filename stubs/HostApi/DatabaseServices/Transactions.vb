@@ -70,6 +70,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         ' Objects this transaction made resident.
         Friend ReadOnly Added As New List(Of DBObject)
         Friend ReadOnly WriteOpened As New HashSet(Of DBObject)
+        ' Objects opened through this transaction (for read or write).
+        Friend ReadOnly Opened As New HashSet(Of DBObject)
 
         Friend Sub New(manager As TransactionManager, db As Database)
             _manager = manager
@@ -97,6 +99,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Dim o = id.Database.Find(id.HandleValue)
             If o Is Nothing Then Throw New Runtime.Exception(ErrorStatus.WasErased, "no object with handle " & id.Handle.ToString())
             If o.IsErasedOrOwnerErased AndAlso Not openErased Then Throw New Runtime.Exception(ErrorStatus.WasErased)
+            Opened.Add(o)
             If mode = OpenMode.ForWrite AndAlso Not o.IsWriteEnabled Then
                 If Not forceOpenOnLockedLayer Then o.CheckLockedLayer()
                 WriteOpened.Add(o)
@@ -132,6 +135,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Next
                 parent.Added.AddRange(Added)
                 parent.WriteOpened.UnionWith(WriteOpened)
+                parent.Opened.UnionWith(Opened)
             Else
                 ' The outermost commit: each changed object reports its change to its database.
                 For Each o In BeforeOrder

@@ -38,7 +38,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Structure
 
     Public NotInheritable Class ResultBuffer
-        Implements IEnumerable, IDisposable
+        Inherits Runtime.DisposableWrapper
+        Implements IEnumerable
 
         Private ReadOnly _items As New List(Of TypedValue)
 
@@ -67,9 +68,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return _items.GetEnumerator()
         End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-        End Sub
     End Class
 
 End Namespace

@@ -76,6 +76,8 @@ Namespace Autodesk.AutoCAD.EditorInput
         Public Property AllowNegative As Boolean = True
         Public Property AllowZero As Boolean = True
         Public Property UseDefaultValue As Boolean
+        ''' <summary>Whether any text may be typed (the stand-in's number prompts take numbers only).</summary>
+        Public Property AllowArbitraryInput As Boolean
     End Class
 
     Public Class PromptDoubleOptions

@@ -296,6 +296,13 @@ Namespace HostStandIn
             _input.ClearFront()
         End Sub
 
+        ''' <summary>Moves the cursor (the host program has none) to the point (UCS) of the active document: its
+        ''' editor reports what is under the cursor (PointMonitor, Rollover).</summary>
+        Public Shared Sub HoverAt(point As Autodesk.AutoCAD.Geometry.Point3d, Optional aperture As Double = 0)
+            Dim doc = Core.Application.DocumentManager.MdiActiveDocument
+            If doc IsNot Nothing Then doc.Editor.CursorAt(point, aperture)
+        End Sub
+
         ' ---- windows ----
 
         Friend Shared Sub AddModelessWindow(f As Form)

@@ -80,6 +80,8 @@ Namespace Autodesk.AutoCAD.Windows
         Public Property Visible As Boolean
         Public Property AutoRollUp As Boolean
         Public Property RolledUp As Boolean
+        ''' <summary>Whether the palette set keeps the keyboard focus (kept only: the host program shows no palettes).</summary>
+        Public Property KeepFocus As Boolean
 
         ''' <summary>The palette shown in front (set by Activate).</summary>
         Friend ActivePalette As Integer
