@@ -164,7 +164,7 @@ Public Class TORTERIOAcJig
       If PntRes.Status <> PromptStatus.OK Then Exit Sub
 
       Dim Jig As New RectangleJig(acDoc, PntRes.Value, "Punkt 2: ")
-      acDoc.Editor.Drag(Jig)
+      If acDoc.Editor.Drag(Jig).Status <> PromptStatus.OK Then Exit Sub
 
       ' Zeichnen als Polylinie
       Using ACtrans As Autodesk.AutoCAD.DatabaseServices.Transaction = acDoc.Database.TransactionManager.StartTransaction
@@ -328,9 +328,9 @@ Public Class TORTERIOAcJig
 
           If pr.Status = PromptStatus.Keyword Then
 
-          Else
-            ' Each Drag call covers one stage (1 position, 2 angle, 3 scale). Every status other
-            ' than Keyword, Cancel included, moves on to the next stage.
+          ElseIf pr.Status <> PromptStatus.Cancel AndAlso pr.Status <> PromptStatus.Error Then
+            ' Each Drag call covers one stage (1 position, 2 angle, 3 scale). A completed stage
+            ' moves on to the next; Cancel and Error stay at the stage and end the loop.
             pJigType += 1
 
           End If
