@@ -2,8 +2,8 @@
 ' record of its loops: each loop is taken from a closed boundary (a light-weight or 2D polyline, or a circle)
 ' as its lines and arcs. The first loop is the outline, the loops after it its islands.
 ' Area: the outline's signed area (counter-clockwise positive) less the islands' areas, with the outline's
-' sign. IsPointInsideMPolygon gives the indices of the loops the point lies in (ascending; a point within the
-' tolerance of a loop counts as in it). The host fills the polygon with a hatch pattern; EvaluateHatch has
+' sign. IsPointInsideMPolygon gives the indices of the loops the point lies in, innermost (smallest) loop
+' first (a point within the tolerance of a loop counts as in it): a point in an island gives the island first. The host fills the polygon with a hatch pattern; EvaluateHatch has
 ' nothing to draw here.
 ' In the drawing file the loops are one value, loops joined by "|", edges by ";", each "L x1,y1,x2,y2" or
 ' "A cx,cy,r,a1,sweep" (radians, sweep negative for clockwise).
@@ -78,8 +78,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Function IsPointInsideMPolygon(worldPoint As Point3d, tolerance As Double) As IntegerCollection
             Dim result As New IntegerCollection()
-            For i = 0 To _loops.Count - 1
-                If InLoop(_loops(i), worldPoint, tolerance) Then result.Add(i)
+            Dim hits = Enumerable.Range(0, _loops.Count).Where(Function(i) InLoop(_loops(i), worldPoint, tolerance))
+            For Each i In hits.OrderBy(Function(k) Math.Abs(SignedArea(_loops(k)))).ThenBy(Function(k) k)
+                result.Add(i)
             Next
             Return result
         End Function

@@ -99,7 +99,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public ReadOnly Property NumberOfImages As Integer
             Get
                 If Db Is Nothing Then Return 0
-                Return Db.Objects.Values.OfType(Of RasterImage)().Count(Function(r) Not r.IsErasedOrOwnerErased AndAlso r.AssociatedDefHandle = HandleValue)
+                Return Db.Objects.Values.OfType(Of RasterImage)().Count(Function(r) Not r.IsErasedOrOwnerErased AndAlso r.Associated AndAlso r.ImageDefId.HandleValue = HandleValue)
             End Get
         End Property
 
@@ -128,7 +128,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Inherits Entity
 
         Private _def As Long
-        Private _associated As Long
+        Private _associated As Boolean
         Private _origin As Point3d
         Private _u As Vector3d
         Private _v As Vector3d
@@ -244,12 +244,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             _reactors = enable
         End Sub
 
+        ''' <summary>Whether the image is linked to its definition (AssociateRasterDef).</summary>
         <Saved("Associated")>
-        Friend Property AssociatedDefHandle As Long
+        Friend Property Associated As Boolean
             Get
                 Return _associated
             End Get
-            Set(value As Long)
+            Set(value As Boolean)
                 AssertWrite()
                 _associated = value
             End Set
@@ -262,7 +263,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If Not imageDef.IsWriteEnabled Then Throw New Runtime.Exception(ErrorStatus.NotOpenForWrite)
             AssertWrite()
             _def = imageDef.HandleValue
-            _associated = imageDef.HandleValue
+            _associated = True
         End Sub
 
         ' ---- geometry ----
@@ -294,7 +295,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Overrides Sub RemapHandles(map As Func(Of Long, Long))
             MyBase.RemapHandles(map)
             _def = map(_def)
-            _associated = map(_associated)
         End Sub
     End Class
 
