@@ -52,7 +52,7 @@ Public Class TORTERIOAcadTools_DwgToImage
           Dim acBlkTblRec As BlockTableRecord = acTransAct.GetObject(BlTabRecID, OpenMode.ForRead)
 
           ' Every entity is visited once. Attribute definitions are found by DXF name, so other
-          ' entities are not opened for them.
+          ' entities are not opened for them; one just erased is not opened again for its colour.
           For Each objectid As ObjectId In acBlkTblRec
             If objectid.ObjectClass.DxfName = "ATTDEF" Then
               If excludeAttributes Then
@@ -65,7 +65,7 @@ Public Class TORTERIOAcadTools_DwgToImage
                 End If
               End If
             End If
-            If changeColorByBlockToBlack Then
+            If changeColorByBlockToBlack AndAlso Not objectid.IsErased Then
               Dim ent As Entity = acTransAct.GetObject(objectid, OpenMode.ForRead)
               ' Colour index 0 is ByBlock. Only those entities get the fixed dark colour.
               If ent.ColorIndex = 0 Then
