@@ -201,6 +201,17 @@ Public Class LibraryL29to34Tests
         Assert.False(qi.isAlive)
     End Sub
 
+    <Fact>
+    Public Sub QuickInfoFormShowsTheLayerOfAnIdAndKeepsItsTextOnError()
+        Dim doc = TestDrawing.Open("quickform.dwg", "LayerTableRecord Name=KABEL", "Line Handle=F1 Layer=KABEL StartPoint=0,0,0 EndPoint=1,0,0")
+        Using frm As New TORTERIO.F_CycleQuickInfo()
+            frm.displayEntityInfos(IdOf(doc.Database, "F1"))
+            Assert.Equal("Layer: KABEL", frm.Controls("L_InfoText").Text)
+            frm.displayEntityInfos(ObjectId.Null)
+            Assert.Equal("Layer: KABEL", frm.Controls("L_InfoText").Text)
+        End Using
+    End Sub
+
     ' ---- L32 selection by area ----
 
     ' A square outline (A0), an open line (A9); PUMPE blocks inside (A1, A2, A5 on layer ALT, A6 without attributes) and outside (A3); a VENTIL inside (A4).
@@ -259,11 +270,13 @@ Public Class LibraryL29to34Tests
     End Sub
 
     <Fact>
-    Public Sub AnOpenOutlineOrNoMatchGivesNothing()
+    Public Sub AnOpenOutlineOrNoMatchGivesNothingAndAFilterWithoutValueThrows()
         Dim doc = OpenArea()
         Assert.Null(ByArea(doc, "A9", "PUMPE", "", {"NR;*"}))
         Assert.Null(ByArea(doc, "A0", "PUMPE", "", {"NR;P-99"}))
         Assert.Null(ByArea(doc, "A0", "SCHIEBER", "", {"NR;*"}))
+        ' A filter without ";" fails as soon as its tag matches.
+        Assert.Throws(Of IndexOutOfRangeException)(Sub() ByArea(doc, "A0", "PUMPE", "", {"NR"}))
     End Sub
 
     <Fact>
