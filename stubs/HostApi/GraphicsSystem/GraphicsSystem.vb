@@ -1,11 +1,9 @@
-' Part of the host stand-in, written from the project's calls: the host's graphics system (graphics
-' kernels, off-screen devices, views and models) as the code uses it to take pictures of a block.
-' Rendering is the host's own machinery; the stand-in does the plainest thing that lets the code go on:
-' a view draws the blocks added to it from above onto the device's background, each entity in its colour
-' (ByLayer through its layer, ByBlock through the block reference; colour 7 in black on a light
-' background): curves along their pieces, hatches filled, regions and solids by their outlines, block
-' references with their block; texts are not drawn (the stand-in has no font). Entities on layers that
-' are off or frozen are left out. ZoomExtents fits the given box into the device, centred.
+' Part of the host stand-in, written from the project's calls: the host's graphics system (offscreen
+' devices, views and models) and its interned strings. The host's renderer is not rebuilt: the stand-in's
+' view draws the lines and arcs of the entities it was given (text as its box, blocks with their contents,
+' entities on frozen, switched-off or view-frozen layers left out) into a bitmap, with the zoom window
+' fitted to the picture (aspect ratio kept, centred, Y up), each in its colour (ByLayer through its layer;
+' ByBlock and white as black, so that they show on a light background).
 
 Imports System.Drawing
 Imports Autodesk.AutoCAD.DatabaseServices
@@ -13,21 +11,22 @@ Imports Autodesk.AutoCAD.Geometry
 
 Namespace Autodesk.AutoCAD
 
-    ''' <summary>A string kept once (the host compares such strings by reference).</summary>
+    ''' <summary>A string the host keeps once (a name of a graphics kernel requirement).</summary>
     Public NotInheritable Class UniqueString
-        Private Shared ReadOnly Pool As New Dictionary(Of String, UniqueString)(StringComparer.Ordinal)
+
+        Private Shared ReadOnly _all As New Dictionary(Of String, UniqueString)(StringComparer.Ordinal)
         Private ReadOnly _text As String
 
         Private Sub New(text As String)
             _text = text
         End Sub
 
-        Public Shared Function Intern(text As String) As UniqueString
-            SyncLock Pool
+        Public Shared Function Intern(value As String) As UniqueString
+            SyncLock _all
                 Dim u As UniqueString = Nothing
-                If Not Pool.TryGetValue(text, u) Then
-                    u = New UniqueString(text)
-                    Pool(text) = u
+                If Not _all.TryGetValue(value, u) Then
+                    u = New UniqueString(value)
+                    _all(value) = u
                 End If
                 Return u
             End SyncLock
@@ -44,36 +43,37 @@ Namespace Autodesk.AutoCAD.GraphicsSystem
 
     Public Enum RendererType
         [Default] = 0
+        Optimized2D = 1
+        FullRender = 3
     End Enum
 
-    ''' <summary>What a graphics kernel must offer (kept as given).</summary>
-    Public NotInheritable Class KernelDescriptor
+    Public Class KernelDescriptor
         Friend ReadOnly Requirements As New List(Of UniqueString)
 
-        Public Sub New()
-        End Sub
-
-        Public Sub addRequirement(capability As UniqueString)
-            Requirements.Add(capability)
+        Public Sub addRequirement(requirement As UniqueString)
+            If Not Requirements.Contains(requirement) Then Requirements.Add(requirement)
         End Sub
     End Class
 
-    ''' <summary>The stand-in's one graphics kernel: the plain renderer of this file.</summary>
-    Public NotInheritable Class GraphicsKernel
-        Friend Sub New()
+    Public Class GraphicsKernel
+        Friend Sub New(descriptor As KernelDescriptor)
+            Me.Descriptor = descriptor
         End Sub
+
+        Friend ReadOnly Descriptor As KernelDescriptor
     End Class
 
-    ''' <summary>The graphics system of a document.</summary>
-    Public NotInheritable Class Manager
-        Private Shared ReadOnly Kernel As New GraphicsKernel()
+    ''' <summary>A document's graphics manager: it makes devices, models and views.</summary>
+    Public Class Manager
 
-        Friend Sub New()
+        Private ReadOnly _document As ApplicationServices.Document
+
+        Friend Sub New(document As ApplicationServices.Document)
+            _document = document
         End Sub
 
         Public Shared Function AcquireGraphicsKernel(descriptor As KernelDescriptor) As GraphicsKernel
-            If descriptor Is Nothing Then Throw New ArgumentNullException(NameOf(descriptor))
-            Return Kernel
+            Return New GraphicsKernel(descriptor)
         End Function
 
         Public Function CreateAutoCADOffScreenDevice(kernel As GraphicsKernel) As Device
@@ -83,37 +83,44 @@ Namespace Autodesk.AutoCAD.GraphicsSystem
         Public Function CreateAutoCADModel(kernel As GraphicsKernel) As Model
             Return New Model()
         End Function
+
+        ''' <summary>The view of the drawing window with the viewport number: its model space, zoomed to its extents.</summary>
+        Public Function GetCurrentAcGsView(vportNum As Integer) As View
+            Dim v As New View()
+            Dim db = _document.Database
+            Dim ms = db.Block(BlockTableRecord.ModelSpace)
+            If ms IsNot Nothing Then
+                v.Add(ms, New Model())
+                v.ZoomExtents(db.Extmin, db.Extmax)
+            End If
+            Return v
+        End Function
     End Class
 
-    ''' <summary>The drawables of a view (the stand-in keeps them in the view itself).</summary>
-    Public NotInheritable Class Model
+    ''' <summary>What a view's contents are kept in for drawing.</summary>
+    Public Class Model
         Implements IDisposable
-
-        Friend Sub New()
-        End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
-    ''' <summary>An off-screen device: a picture size, a background and its views.</summary>
-    Public NotInheritable Class Device
+    ''' <summary>A drawing surface of a size in pixels, with a background colour, that shows views.</summary>
+    Public Class Device
         Implements IDisposable
 
-        Friend Size As New Size(1, 1)
+        Friend Size As Size = New Size(1, 1)
         Friend ReadOnly Views As New List(Of View)
 
         Friend Sub New()
         End Sub
 
+        Public Property DeviceRenderType As RendererType
+        Public Property BackgroundColor As Color = Color.White
+
         Public Sub OnSize(size As Size)
-            If size.Width <= 0 OrElse size.Height <= 0 Then Throw New ArgumentException("device size")
             Me.Size = size
         End Sub
-
-        Public Property DeviceRenderType As RendererType
-
-        Public Property BackgroundColor As Color = Color.Black
 
         Public Function Add(view As View) As Boolean
             If view Is Nothing Then Throw New ArgumentNullException(NameOf(view))
@@ -122,9 +129,13 @@ Namespace Autodesk.AutoCAD.GraphicsSystem
             Return True
         End Function
 
-        ''' <summary>Brings the views up to date: the stand-in draws when a snapshot is taken.</summary>
-        Public Sub Update()
-        End Sub
+        Public Function [Erase](view As View) As Boolean
+            If view IsNot Nothing AndAlso Views.Remove(view) Then
+                view.Device = Nothing
+                Return True
+            End If
+            Return False
+        End Function
 
         Public Sub EraseAll()
             For Each v In Views
@@ -133,174 +144,157 @@ Namespace Autodesk.AutoCAD.GraphicsSystem
             Views.Clear()
         End Sub
 
+        ''' <summary>Brings the device up to date: the stand-in draws only when a snapshot is taken.</summary>
+        Public Sub Update()
+        End Sub
+
         Public Sub Dispose() Implements IDisposable.Dispose
             EraseAll()
         End Sub
     End Class
 
-    ''' <summary>A view: the blocks it shows and the part of the world it looks at.</summary>
-    Public NotInheritable Class View
+    ''' <summary>A view of drawables (blocks or entities), zoomed to a window, drawn into a bitmap by GetSnapshot.</summary>
+    Public Class View
         Implements IDisposable
 
-        Friend Device As Device
-        Private ReadOnly _blocks As New List(Of BlockTableRecord)
+        Private ReadOnly _drawables As New List(Of DBObject)
+        Private ReadOnly _frozen As New HashSet(Of Long)
         Private _min As Point3d
-        Private _max As New Point3d(1, 1, 0)
-
-        Public Sub New()
-        End Sub
+        Private _max As Point3d
+        Private _zoomed As Boolean
+        Friend Device As Device
 
         Public Property VisualStyle As GraphicsInterface.VisualStyle
 
-        Public Function Add(drawable As BlockTableRecord, model As Model) As Boolean
+        Public Function Add(drawable As DBObject, model As Model) As Boolean
             If drawable Is Nothing Then Throw New ArgumentNullException(NameOf(drawable))
-            _blocks.Add(drawable)
+            If Not _drawables.Contains(drawable) Then _drawables.Add(drawable)
             Return True
         End Function
 
-        ''' <summary>Looks at the box from min to max (seen from above).</summary>
-        Public Sub ZoomExtents(minPoint As Point3d, maxPoint As Point3d)
-            _min = New Point3d(Math.Min(minPoint.X, maxPoint.X), Math.Min(minPoint.Y, maxPoint.Y), 0)
-            _max = New Point3d(Math.Max(minPoint.X, maxPoint.X), Math.Max(minPoint.Y, maxPoint.Y), 0)
-        End Sub
-
         Public Sub EraseAll()
-            _blocks.Clear()
+            _drawables.Clear()
         End Sub
 
-        ''' <summary>The picture of the rectangle of the device (the view must be on a device).</summary>
+        Public Sub ZoomExtents(minPoint As Point3d, maxPoint As Point3d)
+            _min = New Point3d(Math.Min(minPoint.X, maxPoint.X), Math.Min(minPoint.Y, maxPoint.Y), Math.Min(minPoint.Z, maxPoint.Z))
+            _max = New Point3d(Math.Max(minPoint.X, maxPoint.X), Math.Max(minPoint.Y, maxPoint.Y), Math.Max(minPoint.Z, maxPoint.Z))
+            _zoomed = True
+        End Sub
+
+        ''' <summary>Leaves the layer (ObjectId.OldIdPtr of its record) out of this view only.</summary>
+        Public Sub FreezeLayer(layerId As IntPtr)
+            _frozen.Add(layerId.ToInt64())
+        End Sub
+
+        Public Sub ThawLayer(layerId As IntPtr)
+            _frozen.Remove(layerId.ToInt64())
+        End Sub
+
+        ''' <summary>The picture of the rectangle of the device (its right and bottom edges included).</summary>
         Public Function GetSnapshot(region As Rectangle) As Bitmap
-            If Device Is Nothing Then Throw New InvalidOperationException("the view is on no device")
-            Dim full As New Bitmap(Device.Size.Width, Device.Size.Height)
-            Using g = Graphics.FromImage(full)
-                g.Clear(Device.BackgroundColor)
+            Dim w = Math.Max(1, region.Width + 1), h = Math.Max(1, region.Height + 1)
+            Dim bmp As New Bitmap(w, h)
+            Dim back = If(Device Is Nothing, Color.White, Device.BackgroundColor)
+            Using g = Graphics.FromImage(bmp)
+                g.Clear(back)
                 g.SmoothingMode = Drawing2D.SmoothingMode.None
-                ' World to pixel: the box fits the device, centred; Y runs up in the world and down in the picture.
-                Dim w = Math.Max(_max.X - _min.X, 0.000000001), h = Math.Max(_max.Y - _min.Y, 0.000000001)
-                Dim scale = Math.Min((Device.Size.Width - 1) / w, (Device.Size.Height - 1) / h)
-                Dim ox = (Device.Size.Width - 1 - w * scale) / 2, oy = (Device.Size.Height - 1 - h * scale) / 2
-                Dim toPixel = Function(p As Point3d) New PointF(CSng(ox + (p.X - _min.X) * scale), CSng(Device.Size.Height - 1 - (oy + (p.Y - _min.Y) * scale)))
-                Dim painter As New Painter(g, toPixel, Device.BackgroundColor)
-                For Each b In _blocks
-                    painter.DrawBlock(b, Matrix3d.Identity, Nothing, 0)
+                Dim pieces As New List(Of KeyValuePair(Of CurveSeg, Color))
+                For Each d In _drawables
+                    Collect(d, pieces)
+                Next
+                If pieces.Count = 0 Then Return bmp
+                Dim min = _min, max = _max
+                If Not _zoomed Then
+                    min = New Point3d(pieces.Min(Function(p) Math.Min(p.Key.P1.X, p.Key.P2.X)), pieces.Min(Function(p) Math.Min(p.Key.P1.Y, p.Key.P2.Y)), 0)
+                    max = New Point3d(pieces.Max(Function(p) Math.Max(p.Key.P1.X, p.Key.P2.X)), pieces.Max(Function(p) Math.Max(p.Key.P1.Y, p.Key.P2.Y)), 0)
+                End If
+                Dim ww = Math.Max(max.X - min.X, 0.000000001), wh = Math.Max(max.Y - min.Y, 0.000000001)
+                Dim scale = Math.Min((w - 1) / ww, (h - 1) / wh)
+                Dim cx = (min.X + max.X) / 2, cy = (min.Y + max.Y) / 2
+                Dim toPixel = Function(p As Point3d) New PointF(CSng((w - 1) / 2 + (p.X - cx) * scale), CSng((h - 1) / 2 - (p.Y - cy) * scale))
+                For Each pc In pieces
+                    Using pen As New Pen(pc.Value, 1)
+                        Dim s = pc.Key
+                        If s.IsArc Then
+                            ' An arc as a chain of short chords.
+                            Dim n = Math.Max(4, CInt(Math.Ceiling(Math.Abs(s.Sweep) * Math.Max(s.Radius * scale, 1) / 2)))
+                            n = Math.Min(n, 2000)
+                            Dim pts(n) As PointF
+                            For i = 0 To n
+                                pts(i) = toPixel(s.PointAt(i / n))
+                            Next
+                            g.DrawLines(pen, pts)
+                        Else
+                            Dim a = toPixel(s.P1), b = toPixel(s.P2)
+                            If a = b Then
+                                g.FillRectangle(New SolidBrush(pc.Value), a.X, a.Y, 1, 1)
+                            Else
+                                g.DrawLine(pen, a, b)
+                            End If
+                        End If
+                    End Using
                 Next
             End Using
-            Dim r = Rectangle.Intersect(region, New Rectangle(0, 0, full.Width, full.Height))
-            If r.Width <= 0 OrElse r.Height <= 0 Then Return Nothing
-            If r.Size = full.Size Then Return full
-            Dim part = full.Clone(r, full.PixelFormat)
-            full.Dispose()
-            Return part
+            Return bmp
+        End Function
+
+        ' The pieces of a drawable with their colours (a block: its live entities).
+        Private Sub Collect(d As DBObject, result As List(Of KeyValuePair(Of CurveSeg, Color)))
+            Dim block = TryCast(d, BlockTableRecord)
+            If block IsNot Nothing Then
+                For Each e In block.LiveEntities()
+                    Collect(e, result)
+                Next
+                Return
+            End If
+            Dim ent = TryCast(d, Entity)
+            If ent Is Nothing OrElse ent.IsErased OrElse Not ent.Visible OrElse Hidden(ent) Then Return
+            Dim c = ColorOf(ent)
+            For Each s In ent.IntersectPieces()
+                result.Add(New KeyValuePair(Of CurveSeg, Color)(s, c))
+            Next
+        End Sub
+
+        Private Function Hidden(ent As Entity) As Boolean
+            If ent.Database Is Nothing Then Return False
+            Dim layer = TryCast(ent.Database.Find(ent.LayerId.HandleValue), LayerTableRecord)
+            If layer Is Nothing Then Return False
+            Return layer.IsFrozen OrElse layer.IsOff OrElse _frozen.Contains(layer.HandleValue)
+        End Function
+
+        Private Shared Function ColorOf(ent As Entity) As Color
+            Dim c = ent.Color
+            If c.ColorMethod = Colors.ColorMethod.ByLayer AndAlso ent.Database IsNot Nothing Then
+                Dim layer = TryCast(ent.Database.Find(ent.LayerId.HandleValue), LayerTableRecord)
+                If layer IsNot Nothing Then c = layer.Color
+            End If
+            If c.ColorMethod = Colors.ColorMethod.ByLayer OrElse c.ColorMethod = Colors.ColorMethod.ByBlock Then Return Color.Black
+            Dim v = c.ColorValue
+            If v.R = 255 AndAlso v.G = 255 AndAlso v.B = 255 Then Return Color.Black
+            Return Color.FromArgb(255, v.R, v.G, v.B)
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            EraseAll()
+            If Device IsNot Nothing Then Device.Erase(Me)
+            _drawables.Clear()
         End Sub
     End Class
 
-    ''' <summary>The plain renderer behind View.GetSnapshot.</summary>
-    Friend NotInheritable Class Painter
-        Private ReadOnly _g As Graphics
-        Private ReadOnly _toPixel As Func(Of Point3d, PointF)
-        Private ReadOnly _background As Color
+End Namespace
 
-        Friend Sub New(g As Graphics, toPixel As Func(Of Point3d, PointF), background As Color)
-            _g = g
-            _toPixel = toPixel
-            _background = background
-        End Sub
+Namespace Autodesk.AutoCAD.ApplicationServices
 
-        Friend Sub DrawBlock(block As BlockTableRecord, m As Matrix3d, blockColor As Colors.Color, depth As Integer)
-            If depth > 32 Then Return
-            For Each e In block.LiveEntities()
-                If Not e.Visible OrElse LayerHidden(e) Then Continue For
-                Dim col = ColorOf(e, blockColor)
-                Select Case True
-                    Case TypeOf e Is BlockReference
-                        Dim br = CType(e, BlockReference)
-                        Dim def = TryCast(br.Database.Find(br.BlockTableRecord.HandleValue), BlockTableRecord)
-                        If def IsNot Nothing Then DrawBlock(def, m * br.BlockTransform, If(e.Color.ColorMethod = Colors.ColorMethod.ByBlock, blockColor, EffectiveColor(e, blockColor)), depth + 1)
-                    Case TypeOf e Is Hatch
-                        Dim h = CType(e, Hatch)
-                        Using path As New Drawing2D.GraphicsPath(Drawing2D.FillMode.Alternate)
-                            For i = 0 To h.NumberOfLoops - 1
-                                Dim pts = Outline(h.GetLoopAt(i).Pieces, m)
-                                If pts.Count > 2 Then path.AddPolygon(pts.ToArray())
-                            Next
-                            Using br As New SolidBrush(col)
-                                _g.FillPath(br, path)
-                            End Using
-                        End Using
-                    Case TypeOf e Is Curve
-                        DrawOutline(CType(e, Curve).Pieces(), m, col)
-                    Case TypeOf e Is DatabaseServices.Region
-                        Dim r = CType(e, DatabaseServices.Region)
-                        For Each l In r.Outer.Concat(r.Holes)
-                            DrawOutline(l.ToList(), m * r.Transform, col)
-                        Next
-                    Case TypeOf e Is Solid3d
-                        Dim ext As Extents3d
-                        If e.TryGetExtents(ext) Then
-                            Dim a = ext.MinPoint, b = ext.MaxPoint
-                            DrawOutline(New List(Of CurveSeg) From {
-                                CurveSeg.Line(New Point3d(a.X, a.Y, 0), New Point3d(b.X, a.Y, 0)), CurveSeg.Line(New Point3d(b.X, a.Y, 0), New Point3d(b.X, b.Y, 0)),
-                                CurveSeg.Line(New Point3d(b.X, b.Y, 0), New Point3d(a.X, b.Y, 0)), CurveSeg.Line(New Point3d(a.X, b.Y, 0), New Point3d(a.X, a.Y, 0))}, m, col)
-                        End If
-                End Select
-            Next
-        End Sub
+    Partial Public NotInheritable Class Document
 
-        Private Shared Function LayerHidden(e As Entity) As Boolean
-            Dim layer = TryCast(If(e.Database Is Nothing, Nothing, e.Database.Find(e.LayerId.HandleValue)), LayerTableRecord)
-            Return layer IsNot Nothing AndAlso (layer.IsOff OrElse layer.IsFrozen)
-        End Function
+        Private _graphicsManager As GraphicsSystem.Manager
 
-        ''' <summary>The entity's own colour: its layer's for ByLayer, the block's for ByBlock.</summary>
-        Private Shared Function EffectiveColor(e As Entity, blockColor As Colors.Color) As Colors.Color
-            Select Case e.Color.ColorMethod
-                Case Colors.ColorMethod.ByLayer
-                    Dim layer = TryCast(If(e.Database Is Nothing, Nothing, e.Database.Find(e.LayerId.HandleValue)), LayerTableRecord)
-                    Return If(layer Is Nothing, Colors.Color.FromColorIndex(Colors.ColorMethod.ByAci, 7), layer.Color)
-                Case Colors.ColorMethod.ByBlock
-                    Return If(blockColor, Colors.Color.FromColorIndex(Colors.ColorMethod.ByAci, 7))
-                Case Else
-                    Return e.Color
-            End Select
-        End Function
-
-        Private Function ColorOf(e As Entity, blockColor As Colors.Color) As Color
-            Dim c = EffectiveColor(e, blockColor)
-            ' Colour 7 is white on a dark background and black on a light one.
-            If c.ColorMethod = Colors.ColorMethod.ByAci AndAlso c.ColorIndex = 7 Then
-                Return If(_background.GetBrightness() > 0.5, Color.Black, Color.White)
-            End If
-            Return Color.FromArgb(255, c.ColorValue)
-        End Function
-
-        ''' <summary>The pixels along the pieces (arcs followed in steps of at most 5 degrees).</summary>
-        Private Function Outline(segs As List(Of CurveSeg), m As Matrix3d) As List(Of PointF)
-            Dim pts As New List(Of PointF)
-            For Each s In segs
-                If pts.Count = 0 Then pts.Add(_toPixel(m.Apply(s.P1)))
-                If s.IsArc Then
-                    Dim n = Math.Max(2, CInt(Math.Ceiling(Math.Abs(s.Sweep) / (Math.PI / 36))))
-                    For k = 1 To n
-                        pts.Add(_toPixel(m.Apply(s.PointAt(k / n))))
-                    Next
-                Else
-                    pts.Add(_toPixel(m.Apply(s.P2)))
-                End If
-            Next
-            Return pts
-        End Function
-
-        Private Sub DrawOutline(segs As List(Of CurveSeg), m As Matrix3d, col As Color)
-            Dim pts = Outline(segs, m)
-            If pts.Count < 2 Then Return
-            Using pen As New Pen(col, 1)
-                _g.DrawLines(pen, pts.ToArray())
-            End Using
-        End Sub
+        Public ReadOnly Property GraphicsManager As GraphicsSystem.Manager
+            Get
+                If _graphicsManager Is Nothing Then _graphicsManager = New GraphicsSystem.Manager(Me)
+                Return _graphicsManager
+            End Get
+        End Property
     End Class
 
 End Namespace
