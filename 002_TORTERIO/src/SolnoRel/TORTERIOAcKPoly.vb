@@ -312,9 +312,9 @@ Public Class TORTERIOAcKPoly
                         ' 12 entered gives 1.2, so a 20 base next offers 24.
                         pLastLengthFactor = (pdblres.Value / pLenBase)
                         Dim pLastPnt As New Point2d
-                        ' The step along X is target length / pSegCount. The horizontal span is
-                        ' shorter than the target, so fewer than pSegCount + 1 points result.
-                        Dim pColl As Point2dCollection = MathChain.getChain(New Point2d(Pnt1.X, Pnt1.Y), New Point2d(pPnt2.X, pPnt2.Y), pdblres.Value / pSegCount, pdblres.Value, 0)
+                        ' Segments of about target length / pSegCount; getKettenLinie divides the
+                        ' horizontal span into whole steps, so the chain ends at point 2.
+                        Dim pColl As Point2dCollection = getKettenLinie(New Point2d(Pnt1.X, Pnt1.Y), New Point2d(pPnt2.X, pPnt2.Y), pdblres.Value, pdblres.Value / pSegCount)
                         If Not pColl Is Nothing AndAlso pColl.Count > 2 Then
                             Dim pAngMin As Double = 0
                             Dim pAngMax As Double = 0

@@ -301,8 +301,8 @@ Public Class MPolygon_TORTERIO
     End Function
 
     ''' <summary>
-    ''' Shoelace sum without halving, so the result is twice the signed area. The counterclockwise
-    ''' unit square (0,0),(1,0),(1,1),(0,1) gives 2; clockwise gives -2. Needs at least one point.
+    ''' Shoelace sum, halved: the signed area. The counterclockwise unit square (0,0),(1,0),(1,1),(0,1)
+    ''' gives 1; clockwise gives -1. Needs at least one point.
     ''' </summary>
     Public Shared Function getArea(ByRef Pnts As Point3dCollection) As Double
         getArea = 0
@@ -316,6 +316,7 @@ Public Class MPolygon_TORTERIO
         P1 = New Point2d(Pnts(Pnts.Count - 1).X, Pnts(Pnts.Count - 1).Y)
         P2 = New Point2d(Pnts(0).X, Pnts(0).Y)
         getArea += P1.X * P2.Y - P1.Y * P2.X
+        getArea /= 2
     End Function
 
 End Class

@@ -97,11 +97,11 @@ Public Class TORTERIOAcPLine
         Try
             Dim newPoly As New Polyline
 
-            Dim cadPoly As Autodesk.AutoCAD.Interop.Common.AcadPolyline = PLine2D
+            Dim cadPoly As Autodesk.AutoCAD.Interop.Common.AcadPolyline = PLine2D.AcadObject
             Dim coord() As Double = cadPoly.Coordinates
             ' Coordinates holds X, Y and Z per vertex, hence the step of 3; Z is dropped.
             For i As Integer = 0 To coord.GetUpperBound(0) Step 3
-                newPoly.addVertexAt(i, New Point2d(coord(i), coord(i + 1)), cadPoly.GetBulge(i / 3), 0, 0)
+                newPoly.addVertexAt(i \ 3, New Point2d(coord(i), coord(i + 1)), cadPoly.GetBulge(i / 3), 0, 0)
             Next
             newPoly.Closed = PLine2D.Closed
 
@@ -508,9 +508,6 @@ Public Class TORTERIOAcPLine
             Dim TestOffset As Double = TestOffsetDist / 10 'TestOffsetDist ist immer positiv
             Dim NegativOffsetFirst As Boolean = False
             For i As Integer = 0 To 5
-
-                'Testoffset keep sign (immer positiv)
-                TestOffset = TestOffsetDist / 10
 
                 ' SendErrMsg is False, so the narrow-area message of offsetCurve is suppressed
                 ' during the tests.

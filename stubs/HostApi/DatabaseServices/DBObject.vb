@@ -289,9 +289,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Set
         End Property
 
+        ' A new entity outside any database has no linetype yet: its name reads "" (as its layer's does).
+        <NotSaved>
         Public Property Linetype As String
             Get
-                If _linetype = 0 Then Return "ByLayer"
+                If _linetype = 0 Then Return ""
                 Dim rec = TryCast(NameDb().Find(_linetype), SymbolTableRecord)
                 Return If(rec Is Nothing, "ByLayer", rec.Name)
             End Get
@@ -302,6 +304,17 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Dim rec = table.FindRecord(value)
                 If rec Is Nothing Then Throw New Runtime.Exception(ErrorStatus.KeyNotFound, "linetype " & value)
                 _linetype = rec.HandleValue
+            End Set
+        End Property
+
+        ' In the drawing file an entity without a linetype is written as the default ByLayer, which it gets in a database.
+        <Saved("Linetype")>
+        Friend Property LinetypeText As String
+            Get
+                Return If(_linetype = 0, "ByLayer", Linetype)
+            End Get
+            Set(value As String)
+                Linetype = value
             End Set
         End Property
 

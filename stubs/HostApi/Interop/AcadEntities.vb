@@ -534,11 +534,6 @@ Namespace Autodesk.AutoCAD.Interop.Common
             End Get
         End Property
 
-        ''' <summary>The polyline's COM object, for code that assigns the polyline to an AcadPolyline.</summary>
-        Public Shared Narrowing Operator CType(polyline As Polyline2d) As AcadPolyline
-            Return CType(Wrap(polyline), AcadPolyline)
-        End Operator
-
         ''' <summary>X, Y and Z (the elevation) of each vertex, one after the other.</summary>
         Public ReadOnly Property Coordinates As Double()
             Get

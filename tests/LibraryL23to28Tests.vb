@@ -1,0 +1,307 @@
+Imports Autodesk.AutoCAD.ApplicationServices
+Imports Autodesk.AutoCAD.DatabaseServices
+Imports Autodesk.AutoCAD.EditorInput
+Imports Autodesk.AutoCAD.Geometry
+Imports HostStandIn
+Imports TORTERIO.SolnoRel
+Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
+
+''' <summary>L23–L28 of the library: BPoly, KPoly, MPolygon, polylines and offsets, layouts, jigs.</summary>
+Public Class LibraryL23to28Tests
+
+    Private Shared ReadOnly Tol As New Tolerance(0.000001, 0.000001)
+
+    Private Shared Function Sq(x0 As Double, y0 As Double, x1 As Double, y1 As Double) As Polyline
+        Dim pl As New Polyline()
+        pl.AddVertexAt(0, New Point2d(x0, y0), 0, 0, 0)
+        pl.AddVertexAt(1, New Point2d(x1, y0), 0, 0, 0)
+        pl.AddVertexAt(2, New Point2d(x1, y1), 0, 0, 0)
+        pl.AddVertexAt(3, New Point2d(x0, y1), 0, 0, 0)
+        pl.Closed = True
+        Return pl
+    End Function
+
+    Private Shared Function Pts(pl As Polyline) As Point2d()
+        Return Enumerable.Range(0, pl.NumberOfVertices).Select(Function(i) pl.GetPoint2dAt(i)).ToArray()
+    End Function
+
+    Private Shared Sub AssertPts(expected As Point2d(), actual As Point2d())
+        Assert.True(expected.Length = actual.Length AndAlso expected.Zip(actual, Function(a, b) a.IsEqualTo(b, Tol)).All(Function(x) x),
+                    "expected " & String.Join(" ", expected) & ", got " & String.Join(" ", actual))
+    End Sub
+
+    Private Shared Function MessagesSince(id As Long) As List(Of String)
+        Return getMessages(MsgTypes.unknown, id).Select(Function(m) m.Message).ToList()
+    End Function
+
+    Private Shared Function InSpace(Of T As Entity)(db As Database, Optional spaceId As ObjectId = Nothing) As List(Of T)
+        Using ta = db.TransactionManager.StartTransaction()
+            Dim sp = CType(ta.GetObject(If(spaceId.IsNull, db.CurrentSpaceId, spaceId), OpenMode.ForRead), BlockTableRecord)
+            Return sp.Cast(Of ObjectId)().Select(Function(id) TryCast(ta.GetObject(id, OpenMode.ForRead), T)).Where(Function(e) e IsNot Nothing).ToList()
+        End Using
+    End Function
+
+    ' ---------------- L23 BPoly ----------------
+
+    Private Shared ReadOnly Crossing As String() = {
+        "Line Handle=A1 StartPoint=0,-5,0 EndPoint=0,15,0",
+        "Line Handle=A2 StartPoint=10,-5,0 EndPoint=10,15,0",
+        "Line Handle=A3 StartPoint=-5,0,0 EndPoint=15,0,0",
+        "Line Handle=A4 StartPoint=-5,10,0 EndPoint=15,10,0"}
+
+    Private Shared Function View(x0 As Double, y0 As Double, x1 As Double, y1 As Double) As Point3dCollection
+        Return New Point3dCollection({New Point3d(x0, y0, 0), New Point3d(x1, y0, 0), New Point3d(x1, y1, 0), New Point3d(x0, y1, 0)})
+    End Function
+
+    <Fact>
+    Public Sub L23_OutlineAroundAPointInsideFourCrossingLines()
+        Dim doc = TestDrawing.Open("bpoly.dwg", Crossing)
+        Using ta = doc.TransactionManager.StartTransaction()
+            Dim sel = TORTERIOAcBPoly.getBaseSelection(doc, ta, View(-20, -20, 30, 30), "*", "*")
+            Dim data = TORTERIOAcBPoly.prepareBaseSelection(doc, ta, sel)
+            Dim outline = CType(TORTERIOAcBPoly.findOutline(doc, ta, New Point3d(3, 4, 0), data), Polyline)
+            data.myFinalize()
+            Assert.True(outline.Closed)
+            Assert.Equal(4, outline.NumberOfVertices)
+            Assert.Equal(100, outline.Area, 9)
+            Assert.Equal({New Point2d(0, 0), New Point2d(0, 10), New Point2d(10, 0), New Point2d(10, 10)},
+                         Pts(outline).OrderBy(Function(p) p.X).ThenBy(Function(p) p.Y).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub L23_PolylineIsExplodedAndCircleSplitIntoArcs_PointOutsideEveryLoopGivesNothing()
+        Dim doc = TestDrawing.Open("bpoly2.dwg",
+            "Polyline Handle=B1 Closed=True Vertices=0,0;10,0;10,10;0,10",
+            "Circle Handle=B2 Center=10,5,0 Radius=3",
+            "Line Handle=B3 StartPoint=40,40,0 EndPoint=50,40,0")
+        Using ta = doc.TransactionManager.StartTransaction()
+            Dim sel = TORTERIOAcBPoly.getBaseSelection(doc, ta, View(-20, -20, 60, 60), "*", "*")
+            Assert.Equal(3, sel.Count)
+            Dim data = TORTERIOAcBPoly.prepareBaseSelection(doc, ta, sel)
+            ' The lens inside the square and the circle: the square's side from (10,2) to (10,8) and the circle's arc through (7,5).
+            Dim lens = CType(TORTERIOAcBPoly.findOutline(doc, ta, New Point3d(9, 5, 0), data), Polyline)
+            Assert.Equal(Math.PI * 9 / 2, lens.Area, 6)
+            Assert.Null(TORTERIOAcBPoly.findOutline(doc, ta, New Point3d(30, 30, 0), data))
+            data.myFinalize()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub L23_CreateBPolyCancelledAtThePickWritesNothing()
+        Dim doc = TestDrawing.Open("bpoly3.dwg", Crossing)
+        Dim before = Host.ListDrawing(doc.Database)
+        Dim id = MessagesLastID()
+        Host.Input.Enqueue("ESC")
+        TORTERIOAcBPoly.createBPoly(doc)
+        Assert.Equal(before, Host.ListDrawing(doc.Database))
+        Assert.Equal({"Unbekannter Fehler aufgetreten"}, MessagesSince(id))
+    End Sub
+
+    ' ---------------- L24 KPoly ----------------
+
+    Private Shared Function PathLength(pts As IEnumerable(Of Point2d)) As Double
+        Dim a = pts.ToArray()
+        Return Enumerable.Range(1, a.Length - 1).Sum(Function(i) a(i - 1).GetDistanceTo(a(i)))
+    End Function
+
+    <Fact>
+    Public Sub L24_CreateKPolyHangsChainsOfTheGivenLengthsFromPointToPoint()
+        Dim doc = TestDrawing.Open("kpoly.dwg")
+        ' Points per span, first point, then per span its end point and target length; Enter ends the input.
+        Host.Input.Enqueue("100", "0,0", "10,0", "12", "20,0", "11", "")
+        TORTERIOAcKPoly.createKPoly(doc)
+        Dim p = Pts(Assert.Single(InSpace(Of Polyline)(doc.Database)))
+        Dim firstEnd = Array.FindIndex(p, Function(v) v.IsEqualTo(New Point2d(10, 0), Tol))
+        Assert.True(firstEnd > 0, "the first span ends at its point")
+        Assert.Equal(New Point2d(0, 0), p(0))
+        Assert.True(p(p.Length - 1).IsEqualTo(New Point2d(20, 0), Tol))
+        ' The vertices kept of each span follow its catenary, so the spans are a little shorter than their targets.
+        Assert.InRange(PathLength(p.Take(firstEnd + 1)), 11.9, 12)
+        Assert.InRange(PathLength(p.Skip(firstEnd)), 10.9, 11)
+        Assert.True(p.All(Function(v) v.Y <= 0.000001))
+    End Sub
+
+    <Fact>
+    Public Sub L24_KettenLinieHasTheLengthOrSagAskedFor_InThePlaneOfBothPoints()
+        Dim chain = TORTERIOAcKPoly.getKettenLinie(New Point2d(0, 0), New Point2d(10, 2), 13, 0.01).Cast(Of Point2d)().ToArray()
+        Assert.Equal(13, PathLength(chain), 4)
+        Assert.True(chain.Last().IsEqualTo(New Point2d(10, 2), Tol))
+
+        ' By sag: the lowest point lies the given depth below the chord (within the search's 0.01).
+        Dim sag = TORTERIOAcKPoly.getKettenLinie2(New Point2d(0, 0), New Point2d(10, 0), 2, 0.01).Cast(Of Point2d)()
+        Assert.Equal(-2, sag.Min(Function(v) v.Y), 1)
+
+        ' In 3D the chain hangs in Z in the vertical plane through both points.
+        Dim chain3d = TORTERIOAcKPoly.getKettenLinie(New Point3d(1, 1, 5), New Point3d(1, 11, 5), 12, 0.01).Cast(Of Point3d)().ToArray()
+        Assert.True(chain3d.All(Function(v) Math.Abs(v.X - 1) < 0.000001))
+        Assert.True(chain3d.Last().IsEqualTo(New Point3d(1, 11, 5), Tol))
+        Assert.Equal(5 - 2.92, chain3d.Min(Function(v) v.Z), 1)
+    End Sub
+
+    <Fact>
+    Public Sub L24_KettenLinieRefusesShortLengthsAndVerticalSpans_TheCommandTooAndDrawsNothing()
+        Dim id = MessagesLastID()
+        Assert.Empty(TORTERIOAcKPoly.getKettenLinie(New Point2d(0, 0), New Point2d(10, 0), 9, 0.1))
+        Assert.Equal(2, TORTERIOAcKPoly.getKettenLinie(New Point2d(0, 0), New Point2d(10, 0), 10, 0.1).Count)
+        Assert.Empty(TORTERIOAcKPoly.getKettenLinie(New Point2d(0, 0), New Point2d(0, 10), 12, 0.1))
+        Assert.Equal(2, TORTERIOAcKPoly.getKettenLinie2(New Point2d(0, 0), New Point2d(10, 0), 0, 0.1).Count)
+        Assert.Equal({"Durchhang für Ziellänge < gestreckte Länge nicht berechenbar (3)", "Durchhang für Segmentierungsabstand <= 0 nicht berechenbar (1)"}, MessagesSince(id))
+
+        Dim doc = TestDrawing.Open("kpoly2.dwg")
+        id = MessagesLastID()
+        Host.Input.Enqueue("20", "0,0", "10,0", "10")
+        TORTERIOAcKPoly.createKPoly(doc)
+        Assert.Empty(InSpace(Of Polyline)(doc.Database))
+        Assert.Equal({"Fehler: gestreckte Länge > Ziellänge, Abbruch"}, MessagesSince(id))
+    End Sub
+
+    ' ---------------- L25 MPolygon ----------------
+
+    <Fact>
+    Public Sub L25_PointInAnIslandOfTheOutlineIsOutside()
+        Dim outline = Sq(0, 0, 10, 10)
+        Dim islands As New DBObjectCollection From {New Circle(New Point3d(5, 5, 0), Vector3d.ZAxis, 2), Sq(7, 7, 9, 9)}
+        Dim mp = TORTERIOAcMPolygon.getMPolyFromEnts(outline, islands, 0.0001)
+        Assert.Equal(100 - Math.PI * 4 - 4, mp.Area, 9)
+        Assert.True(TORTERIOAcMPolygon.isPointInside(mp, New Point3d(1, 1, 0), 0.0001))
+        Assert.False(TORTERIOAcMPolygon.isPointInside(mp, New Point3d(5, 5, 0), 0.0001))
+        Assert.False(TORTERIOAcMPolygon.isPointInside(mp, New Point3d(8, 8, 0), 0.0001))
+        Assert.False(TORTERIOAcMPolygon.isPointInside(mp, New Point3d(20, 5, 0), 0.0001))
+
+        Dim own As New MPolygon_TORTERIO(outline, islands)
+        Assert.True(own.isInside2D(New Point3d(1, 1, 0)))
+        Assert.False(own.isInside2D(New Point3d(5, 5, 0)))
+        Assert.False(own.isInside2D(New Point3d(8, 8, 0)))
+        Assert.False(own.isInside2D(New Point3d(20, 5, 0)))
+    End Sub
+
+    <Fact>
+    Public Sub L25_MPolygonOfAClockwiseOutlineIsTurnedToPositiveArea_OpenOrOtherCurvesGiveNothing()
+        Dim cw = TORTERIOAcPLine.revertLwPoly(Sq(0, 0, 4, 2))
+        Assert.Equal(8, TORTERIOAcMPolygon.getMPolyFromEnt(cw).Area, 9)
+        Dim pl2d As New Polyline2d(Poly2dType.SimplePoly, New Point3dCollection({New Point3d(0, 0, 0), New Point3d(4, 0, 0), New Point3d(4, 2, 0)}), 0, True, 0, 0, Nothing)
+        Assert.Equal(4, TORTERIOAcMPolygon.getMPolyFromEnt(pl2d).Area, 9)
+
+        Dim id = MessagesLastID()
+        Dim open = Sq(0, 0, 4, 2)
+        open.Closed = False
+        Assert.Null(TORTERIOAcMPolygon.getMPolyFromEnt(open))
+        Assert.Null(TORTERIOAcMPolygon.getMPolyFromEnts(New Line(New Point3d(0, 0, 0), New Point3d(1, 1, 0)), Nothing, 0.0001))
+        Assert.Equal({"Fehler bei Erstellung eines MPolygons"}, MessagesSince(id))
+    End Sub
+
+    <Fact>
+    Public Sub L25_OwnMPolygonFollowsArcs_AddedIslands_AndGivesTheArea()
+        Dim circle As New Circle(New Point3d(0, 0, 0), Vector3d.ZAxis, 10)
+        Dim own As New MPolygon_TORTERIO(circle)
+        ' Inside the arc, outside the square of its quadrant points.
+        Assert.True(own.isInside2D(New Point3d(9.85, 1, 0)))
+        own.addIsland(Sq(-1, -1, 1, 1))
+        Assert.False(own.isInside2D(New Point3d(0, 0, 0)))
+        Assert.Equal(30, own.getOutlinePnts(0).Count)
+        Assert.Equal(8, MPolygon_TORTERIO.getArea(Sq(0, 0, 4, 2)), 9)
+        Assert.Equal(-8, MPolygon_TORTERIO.getArea(TORTERIOAcPLine.revertLwPoly(Sq(0, 0, 4, 2))), 9)
+    End Sub
+
+    ' ---------------- L26 polylines and offsets ----------------
+
+    <Fact>
+    Public Sub L26_PolyOffsetPutsAClosedPolylineOutwardsByOne()
+        Dim doc = TestDrawing.Open("offset.dwg")
+        For Each poly In {Sq(0, 0, 10, 10), TORTERIOAcPLine.revertLwPoly(Sq(0, 0, 10, 10))}
+            Dim res = TORTERIOAcPLine.PolyOffset(doc, poly, 1, True)
+            Dim pl = CType(Assert.Single(res.Cast(Of DBObject)()), Polyline)
+            Assert.True(pl.Closed)
+            Assert.Equal(144, pl.Area, 9)
+            Assert.Equal({New Point2d(-1, -1), New Point2d(-1, 11), New Point2d(11, -1), New Point2d(11, 11)},
+                         Pts(pl).OrderBy(Function(p) p.X).ThenBy(Function(p) p.Y).ToArray())
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub L26_ArcCircleLineAnd2dPolylineBecomeLightWeightPolylines()
+        Dim doc = TestDrawing.Open("lw.dwg", "Polyline2d Handle=D1 Closed=True Vertices=0,0;4,0,1;4,2")
+        Dim quarter = TORTERIOAcPLine.createLwPolyWCS(New Arc(New Point3d(1, 1, 0), 2, 0, Math.PI / 2))
+        AssertPts({New Point2d(3, 1), New Point2d(1, 3)}, Pts(quarter))
+        Assert.Equal(Math.Tan(Math.PI / 8), quarter.GetBulgeAt(0), 12)
+        ' An arc through 0°: start 350°, end 10°.
+        Dim wrapped = TORTERIOAcPLine.createLwPolyWCS(New Arc(New Point3d(0, 0, 0), 1, 35 * Math.PI / 18, Math.PI / 18))
+        Assert.Equal(Math.Tan(Math.PI / 36), wrapped.GetBulgeAt(0), 12)
+        Dim circle = TORTERIOAcPLine.createLwPolyWCS(New Circle(New Point3d(0, 0, 0), Vector3d.ZAxis, 2))
+        Assert.True(circle.Closed)
+        Assert.Equal(4 * Math.PI, circle.Area, 9)
+        Assert.Equal({New Point2d(1, 2), New Point2d(3, 4)}, Pts(TORTERIOAcPLine.createLwPolyWCS(New Line(New Point3d(1, 2, 5), New Point3d(3, 4, 5)))))
+
+        Dim lw = TORTERIOAcPLine.createLwPolyWCS(TestDrawing.Obj(Of Polyline2d)(doc.Database, "D1"))
+        Assert.True(lw.Closed)
+        Assert.Equal({New Point2d(0, 0), New Point2d(4, 0), New Point2d(4, 2)}, Pts(lw))
+        Assert.Equal({0.0, 1.0, 0.0}, Enumerable.Range(0, 3).Select(Function(i) lw.GetBulgeAt(i)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub L26_RevertedPolylineRunsBackWithItsBulgesTurned()
+        Dim pl As New Polyline()
+        pl.AddVertexAt(0, New Point2d(0, 0), 0.5, 0, 0)
+        pl.AddVertexAt(1, New Point2d(4, 0), 0, 0, 0)
+        pl.AddVertexAt(2, New Point2d(4, 3), -0.25, 0, 0)
+        pl.Closed = True
+        Dim rev = TORTERIOAcPLine.revertLwPoly(pl)
+        Assert.True(rev.Closed)
+        Assert.Equal({New Point2d(4, 3), New Point2d(4, 0), New Point2d(0, 0)}, Pts(rev))
+        Assert.Equal({-0.0, -0.5, 0.25}, Enumerable.Range(0, 3).Select(Function(i) rev.GetBulgeAt(i)).ToArray())
+        Assert.Equal(pl.Area, rev.Area, 9)
+        Assert.Null(TORTERIOAcPLine.revertLwPoly(Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub L26_PolyOffsetInwardsOpenCurvesAsTheyComeAndZeroAsACopy()
+        Dim doc = TestDrawing.Open("offset2.dwg")
+        Dim inner = CType(TORTERIOAcPLine.PolyOffset(doc, Sq(0, 0, 10, 10), -1, True)(0), Polyline)
+        Assert.Equal(64, inner.Area, 9)
+        ' An open curve takes the side of the distance as it is: a positive distance to the right of its direction.
+        Dim side = CType(TORTERIOAcPLine.PolyOffset(doc, New Line(New Point3d(0, 0, 0), New Point3d(10, 0, 0)), 1, False)(0), Line)
+        Assert.Equal(New Point3d(0, -1, 0), side.StartPoint)
+        Dim copy = TORTERIOAcPLine.PolyOffset(doc, Sq(0, 0, 10, 10), 0, True)
+        Assert.Equal(100, CType(Assert.Single(copy.Cast(Of DBObject)()), Polyline).Area, 9)
+    End Sub
+
+    <Fact>
+    Public Sub L26_OuterSignFollowsTheTurnOfTheOutline()
+        Dim doc = TestDrawing.Open("offset3.dwg")
+        Dim ccw = Sq(0, 0, 10, 10)
+        Dim cw = TORTERIOAcPLine.revertLwPoly(Sq(0, 0, 10, 10))
+        Assert.Equal(1.0, TORTERIOAcPLine.PolyOffset_getOffSetToOuterSign(doc, ccw, 1))
+        Assert.Equal(-1.0, TORTERIOAcPLine.PolyOffset_getOffSetToOuterSign(doc, cw, 1))
+        Assert.Equal(144, CType(TORTERIOAcPLine.offsetCurve(doc, cw, -1, True)(0), Curve).Area, 9)
+    End Sub
+
+    <Fact>
+    Public Sub L26_WidthCorrectionCutsSharpSpikesOfContinuousOrNewPolylines()
+        Dim doc = TestDrawing.Open("width.dwg",
+            "Polyline Handle=E1 Vertices=0,0;10,0;0,1",
+            "Polyline Handle=E2 Linetype=Continuous Vertices=0,0;10,0;0,1")
+        Dim spike = Function(pl As Polyline, maxPeak As Double) As Integer
+                        pl.ConstantWidth = 0.2
+                        TORTERIOAcPLine.PLineWidthCorr(pl, maxPeak)
+                        Return pl.NumberOfVertices
+                    End Function
+        Dim fresh As New Polyline()
+        For Each p In {New Point2d(0, 0), New Point2d(10, 0), New Point2d(0, 1)}
+            fresh.AddVertexAt(fresh.NumberOfVertices, p, 0, 0, 0)
+        Next
+        ' The tip (10,0) is replaced by tip, point where the band's edges meet, tip.
+        Assert.Equal(5, spike(fresh, 5))
+        Assert.Equal(New Point2d(10, 0), fresh.GetPoint2dAt(1))
+        Assert.Equal(New Point2d(10, 0), fresh.GetPoint2dAt(3))
+        Assert.Equal(0.1 / Math.Sin(Math.Atan2(1, 10) / 2), fresh.GetPoint2dAt(2).GetDistanceTo(New Point2d(10, 0)), 9)
+        Using ta = doc.TransactionManager.StartTransaction()
+            Assert.Equal(3, spike(CType(ta.GetObject(TestDrawing.Obj(Of Polyline)(doc.Database, "E1").ObjectId, OpenMode.ForWrite), Polyline), 5))
+            Dim cont = CType(ta.GetObject(TestDrawing.Obj(Of Polyline)(doc.Database, "E2").ObjectId, OpenMode.ForWrite), Polyline)
+            ' A spike longer than the limit stays.
+            Assert.Equal(3, spike(cont, 2))
+            Assert.Equal(5, spike(cont, 5))
+        End Using
+    End Sub
+
+End Class
