@@ -304,4 +304,232 @@ Public Class LibraryL23to28Tests
         End Using
     End Sub
 
+    ' ---------------- L27 layouts ----------------
+
+    Private Shared Function WriteTemplate() As String
+        Dim file = IO.Path.Combine(TestDrawing.NewFolder(), "vorlage.dwg")
+        IO.File.WriteAllLines(file, {
+            "LayerTableRecord Handle=11 Name=HIDE",
+            "LayerTableRecord Handle=12 Name=ONLYTEMPLATE",
+            "BlockTableRecord Handle=20 Name=*Paper_Space1",
+            "Layout Handle=21 LayoutName=Plan Block=*Paper_Space1 TabOrder=2 Device=Plotter.pc3 Media=ISO_A3",
+            "Viewport Handle=22 Owner=*Paper_Space1 CenterPoint=100,100,0 Width=150 Height=100 FrozenLayers=11,12 XData=""1001=ACAD|1000=MVIEW""",
+            "Line Handle=23 Owner=*Paper_Space1 StartPoint=0,0,0 EndPoint=420,0,0"})
+        Return file
+    End Function
+
+    <Fact>
+    Public Sub L27_LayoutFromATemplateDrawingWithItsViewportAndFrozenLayers()
+        Dim doc = TestDrawing.Open("layout.dwg", "LayerTableRecord Handle=2A Name=HIDE Color=1")
+        Dim regen As Boolean
+        Assert.True(TORTERIOAcLayout.createLayoutFromTemplate(doc, WriteTemplate(), "Plan", "Neu", False, False, regen, False))
+        Assert.True(regen)
+        Dim db = doc.Database
+        Using ta = db.TransactionManager.StartTransaction()
+            Dim lay = TORTERIOAcLayout.getLayout(ta, db, "Neu", OpenMode.ForRead)
+            Assert.Equal("Plotter.pc3", lay.PlotConfigurationName)
+            Assert.Equal("ISO_A3", lay.CanonicalMediaName)
+            Dim ps = CType(ta.GetObject(lay.BlockTableRecordId, OpenMode.ForRead), BlockTableRecord)
+            Dim ents = ps.Cast(Of ObjectId)().Select(Function(id) ta.GetObject(id, OpenMode.ForRead)).ToList()
+            Assert.Equal(New Point3d(420, 0, 0), Assert.Single(ents.OfType(Of Line)()).EndPoint)
+            Dim vp = Assert.Single(ents.OfType(Of Viewport)())
+            ' The drawing's own layer HIDE is frozen; the template's other frozen layer comes along.
+            Dim frozen = vp.GetFrozenLayers().Cast(Of ObjectId)().Select(Function(id) CType(ta.GetObject(id, OpenMode.ForRead), LayerTableRecord)).OrderBy(Function(l) l.Name).ToArray()
+            Assert.Equal({"HIDE", "ONLYTEMPLATE"}, frozen.Select(Function(l) l.Name).ToArray())
+            Assert.Equal("2A", frozen(0).Handle.ToString())
+        End Using
+    End Sub
+
+    Private Shared Function LayoutNames(db As Database) As String()
+        Using ta = db.TransactionManager.StartTransaction()
+            Dim dict = CType(ta.GetObject(db.LayoutDictionaryId, OpenMode.ForRead), DBDictionary)
+            Return dict.Cast(Of DBDictionaryEntry)().Select(Function(e) e.Key).OrderBy(Function(n) n).ToArray()
+        End Using
+    End Function
+
+    Private Shared Function LinesOfLayout(db As Database, name As String) As Double()
+        Using ta = db.TransactionManager.StartTransaction()
+            Dim lay = TORTERIOAcLayout.getLayout(ta, db, name, OpenMode.ForRead)
+            Dim ps = CType(ta.GetObject(lay.BlockTableRecordId, OpenMode.ForRead), BlockTableRecord)
+            Return ps.Cast(Of ObjectId)().Select(Function(id) TryCast(ta.GetObject(id, OpenMode.ForRead), Line)).Where(Function(l) l IsNot Nothing).Select(Function(l) l.EndPoint.X).ToArray()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub L27_LocalCopyOrTemplateImport_ExistingNamesKeptOrMovedAside()
+        Dim doc = TestDrawing.Open("layout2.dwg",
+            "BlockTableRecord Name=*Paper_Space1",
+            "Layout LayoutName=Plan Block=*Paper_Space1 TabOrder=2",
+            "Line Owner=*Paper_Space1 EndPoint=5,0,0")
+        Dim db = doc.Database
+        Dim template = WriteTemplate()
+        Dim regen As Boolean
+        ' A local layout of the name is copied when asked for; an existing destination stays unless overwritten.
+        Assert.True(TORTERIOAcLayout.createLayoutFromTemplate(doc, template, "Plan", "Kopie", False, True, regen, False))
+        Assert.Equal({5.0}, LinesOfLayout(db, "Kopie"))
+        Assert.True(TORTERIOAcLayout.createLayoutFromTemplate(doc, template, "Plan", "Kopie", False, False, regen, False))
+        Assert.Equal({5.0}, LinesOfLayout(db, "Kopie"))
+        ' From the template: the local "Plan" is moved aside while the template's is read, then named back.
+        Assert.True(TORTERIOAcLayout.createLayoutFromTemplate(doc, template, "Plan", "Kopie", True, False, regen, False))
+        Assert.Equal({420.0}, LinesOfLayout(db, "Kopie"))
+        Assert.Equal({5.0}, LinesOfLayout(db, "Plan"))
+        Assert.Equal({"Kopie", "Layout1", "Model", "Plan"}, LayoutNames(db))
+        ' A layout the template does not have: nothing is made.
+        Assert.False(TORTERIOAcLayout.createLayoutFromTemplate(doc, template, "Fehlt", "Neu", False, False, regen, False))
+        Assert.Equal({"Kopie", "Layout1", "Model", "Plan"}, LayoutNames(db))
+    End Sub
+
+    <Fact>
+    Public Sub L27_NewLayoutGetsRasterPlotSettings_GetAndDeleteByName()
+        Dim doc = TestDrawing.Open("layout3.dwg")
+        Dim db = doc.Database
+        Dim id = TORTERIOAcLayout.createLayout(doc, "Raster", "Plotter.pc3", "A3 quer", False, True)
+        Assert.Equal("Raster", LayoutManager.Current.CurrentLayout)
+        Using ta = db.TransactionManager.StartTransaction()
+            Dim lay = CType(ta.GetObject(id, OpenMode.ForRead), Layout)
+            Assert.Equal("OoC_RasterPlot", lay.PlotSettingsName)
+            Assert.Equal("Plotter.pc3", lay.PlotConfigurationName)
+            Assert.Equal("A3_quer", lay.CanonicalMediaName)
+            Assert.Equal(PlotRotation.Degrees090, lay.PlotRotation)
+            Assert.Equal(StdScaleType.StdScale1To1, lay.StdScaleType)
+            Assert.Null(TORTERIOAcLayout.getLayout(ta, db, "Fehlt", OpenMode.ForRead))
+        End Using
+        ' An existing layout is returned as it is, or made anew when overwritten.
+        Assert.Equal(id, TORTERIOAcLayout.createLayout(doc, "Raster", "Anderer.pc3", "A4", False, False))
+        Dim id2 = TORTERIOAcLayout.createLayout(doc, "Raster", "Anderer.pc3", "A4", True, False)
+        Assert.NotEqual(id, id2)
+        Assert.Equal(PlotRotation.Degrees000, TestDrawing.Obj(Of Layout)(db, id2.Handle.ToString()).PlotRotation)
+
+        Assert.True(TORTERIOAcLayout.deleteLayout("Raster"))
+        Assert.True(TORTERIOAcLayout.deleteLayout("Raster"))
+        Assert.Equal({"Layout1", "Model"}, LayoutNames(db))
+    End Sub
+
+    <Fact>
+    Public Sub L27_ViewportFreezesTheNamedLayersThatExist_NotWithoutViewportData()
+        Dim doc = TestDrawing.Open("layout4.dwg",
+            "LayerTableRecord Handle=30 Name=A",
+            "Viewport Handle=31 Owner=*Paper_Space XData=""1001=ACAD|1000=MVIEW""",
+            "Viewport Handle=32 Owner=*Paper_Space")
+        Dim db = doc.Database
+        Dim id = MessagesLastID()
+        Using ta = db.TransactionManager.StartTransaction()
+            Dim vp = TestDrawing.Obj(Of Viewport)(db, "31").ObjectId
+            Assert.True(TORTERIOAcLayout.ViewportFreezeLayer(ta, vp, "A;;NEU"))
+            Assert.False(TORTERIOAcLayout.ViewportFreezeLayer(ta, TestDrawing.Obj(Of Viewport)(db, "32").ObjectId, "A"))
+            ta.Commit()
+        End Using
+        Dim vp1 = TestDrawing.Obj(Of Viewport)(db, "31")
+        Using ta = db.TransactionManager.StartTransaction()
+            Assert.Equal({"A"}, vp1.GetFrozenLayers().Cast(Of ObjectId)().Select(Function(l) CType(ta.GetObject(l, OpenMode.ForRead), LayerTableRecord).Name).ToArray())
+        End Using
+        Assert.Empty(TestDrawing.Obj(Of Viewport)(db, "32").GetFrozenLayers())
+        Assert.Equal({"übergebene ViewPort-ObjectID nicht gültig"}, MessagesSince(id))
+    End Sub
+
+    ' ---------------- L28 jigs ----------------
+
+    Private Shared ReadOnly Blocks As String() = {
+        "LayerTableRecord Name=AUS IsOff=True",
+        "BlockTableRecord Handle=40 Name=SCHILD",
+        "Line Owner=SCHILD StartPoint=0,0,0 EndPoint=10,0,0",
+        "AttributeDefinition Owner=SCHILD Tag=NR TextString=0 Position=1,1,0 Height=1",
+        "AttributeDefinition Owner=SCHILD Tag=TYP TextString=X Position=1,3,0 Height=1",
+        "BlockTableRecord Handle=50 Name=TUER DynamicProperties=""Breite=900""",
+        "Line Owner=TUER StartPoint=0,0,0 EndPoint=9,0,0",
+        "AttributeDefinition Owner=TUER Tag=NR TextString=0 Position=0,2,0 Height=1"}
+
+    Private Shared Function InsertByJig(doc As Document, block As String, askForRot As Boolean, Optional layer As String = Nothing, Optional atts As String = "", Optional dyn As String = "") As ObjectId
+        Dim db = doc.Database
+        Using ta = db.TransactionManager.StartTransaction()
+            Dim bt = CType(ta.GetObject(db.BlockTableId, OpenMode.ForRead), BlockTable)
+            Dim lt = CType(ta.GetObject(db.LayerTableId, OpenMode.ForRead), LayerTable)
+            Dim layerId = If(layer Is Nothing, ObjectId.Null, lt(layer))
+            Dim id = TORTERIOAcadTools_BlockTools.insertBlockJig(doc.Editor, ta, bt(block), 0, askForRot, New Scale3d(1, 1, 1), False, layerId, AttValuesStr:=atts, DynBlockValuesStr:=dyn)
+            ta.Commit()
+            Return id
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub L28_BlockInsertedByTheJigWithItsAttributeValues()
+        Dim doc = TestDrawing.Open("jig.dwg", Blocks)
+        ' Insertion point, then rotation in degrees.
+        Host.Input.Enqueue("20,10", "90")
+        Dim id = InsertByJig(doc, "SCHILD", True, atts:="nr=12|||Typ= A ")
+        Assert.Equal(0, Host.Input.Count)
+        Dim br = TestDrawing.Obj(Of BlockReference)(doc.Database, id.Handle.ToString())
+        Assert.Equal(New Point3d(20, 10, 0), br.Position)
+        Assert.Equal(Math.PI / 2, br.Rotation, 12)
+        Dim atts = TestDrawing.Atts(doc.Database, id.Handle.ToString())
+        Assert.Equal("12", atts("NR"))
+        Assert.Equal("A", atts("TYP"))
+        ' The attributes are placed with the reference: (1,3) turned by 90° about the insertion point.
+        Using ta = doc.TransactionManager.StartTransaction()
+            Dim typ = br.AttributeCollection.Cast(Of ObjectId)().Select(Function(a) CType(ta.GetObject(a, OpenMode.ForRead), AttributeReference)).Single(Function(a) a.Tag = "TYP")
+            Assert.True(typ.Position.IsEqualTo(New Point3d(17, 11, 0), Tol), typ.Position.ToString())
+        End Using
+        Assert.Single(InSpace(Of BlockReference)(doc.Database))
+    End Sub
+
+    <Fact>
+    Public Sub L28_DynamicBlockWithAttributeValuesIsInsertedOnce()
+        Dim doc = TestDrawing.Open("jig2.dwg", Blocks)
+        Host.Input.Enqueue("5,5")
+        Dim id = InsertByJig(doc, "TUER", False, atts:="NR=7", dyn:="Breite=1000")
+        Dim br = Assert.Single(InSpace(Of BlockReference)(doc.Database))
+        Assert.Equal(id, br.ObjectId)
+        Assert.Equal(New Point3d(5, 5, 0), br.Position)
+        Assert.Equal("7", TestDrawing.Atts(doc.Database, id.Handle.ToString())("NR"))
+        Assert.Equal(1000.0, br.DynamicBlockReferencePropertyCollection.Cast(Of DynamicBlockReferenceProperty)().Single().Value)
+    End Sub
+
+    <Fact>
+    Public Sub L28_JigCancelledOrOnAnOffLayerInsertsNothing()
+        Dim doc = TestDrawing.Open("jig3.dwg", Blocks)
+        Dim before = Host.ListDrawing(doc.Database)
+        Dim id = MessagesLastID()
+        Assert.True(InsertByJig(doc, "SCHILD", False, layer:="AUS", atts:="NR=1").IsNull)
+        Assert.Equal({"Block-Insert/-Drag only works when layer for insertion is ON and THAWED"}, MessagesSince(id))
+        Host.Input.Enqueue("ESC")
+        Assert.True(InsertByJig(doc, "SCHILD", True, atts:="NR=1").IsNull)
+        Host.Input.Enqueue("ESC")
+        Assert.True(InsertByJig(doc, "TUER", False, dyn:="Breite=1000").IsNull)
+        Assert.Empty(InSpace(Of BlockReference)(doc.Database))
+    End Sub
+
+    <Fact>
+    Public Sub L28_MoveEntDragsTheEntityFromTheBasePoint_EscKeepsThePoint()
+        Dim doc = TestDrawing.Open("move.dwg", "Circle Handle=F1 Center=1,1,0 Radius=1")
+        Using ta = doc.TransactionManager.StartTransaction()
+            Dim c = CType(ta.GetObject(TestDrawing.Obj(Of Circle)(doc.Database, "F1").ObjectId, OpenMode.ForRead), Circle)
+            Dim ret As New Point3d(-1, -1, 0)
+            Host.Input.Enqueue("10,5")
+            Assert.True(TORTERIOAcJig.moveEnt(ta, doc.Editor, c, "Wohin: ", New Point3d(0, 0, 0), ret))
+            Assert.Equal(New Point3d(10, 5, 0), ret)
+            Host.Input.Enqueue("ESC")
+            Assert.False(TORTERIOAcJig.moveEnt(ta, doc.Editor, c, "", New Point3d(10, 5, 0), ret))
+            Assert.Equal(New Point3d(10, 5, 0), ret)
+            ta.Commit()
+        End Using
+        Assert.Equal(New Point3d(11, 6, 0), TestDrawing.Obj(Of Circle)(doc.Database, "F1").Center)
+    End Sub
+
+    <Fact>
+    Public Sub L28_MovRotScaleJigAsksOnlyForThePositionWhenTold()
+        Dim doc = TestDrawing.Open("move2.dwg", "Line Handle=F2 StartPoint=1,0,0 EndPoint=2,0,0")
+        Using ta = doc.TransactionManager.StartTransaction()
+            Dim jig As New TORTERIOAcJig.MovRotScaleJig(New Point3d(0, 0, 0), False, False)
+            jig.addEntity(CType(ta.GetObject(TestDrawing.Obj(Of Line)(doc.Database, "F2").ObjectId, OpenMode.ForWrite), Line))
+            Host.Input.Enqueue("3,4")
+            Assert.True(jig.Jig())
+            Assert.Equal(0, Host.Input.Count)
+            jig.transformEntities()
+            ta.Commit()
+        End Using
+        Dim ln = TestDrawing.Obj(Of Line)(doc.Database, "F2")
+        Assert.Equal(New Point3d(4, 4, 0), ln.StartPoint)
+        Assert.Equal(New Point3d(5, 4, 0), ln.EndPoint)
+    End Sub
+
 End Class

@@ -554,9 +554,11 @@ Public Class TORTERIOAcadTools_BlockTools
                     If Not String.IsNullOrEmpty(AttValuesStr) Then
                         'Append Shogula
 
-                        Dim Btr As Autodesk.AutoCAD.DatabaseServices.BlockTableRecord = TORTERIOAcTools.getModelSpace(TrActEmbedded, BlkMasterId.Database, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite)
-                        Btr.AppendEntity(BlRef)
-                        TrActEmbedded.AddNewlyCreatedDBObject(BlRef, True)
+                        If Not BlRef.ObjectId.IsValid Then
+                            Dim Btr As Autodesk.AutoCAD.DatabaseServices.BlockTableRecord = TORTERIOAcTools.getModelSpace(TrActEmbedded, BlkMasterId.Database, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite)
+                            Btr.AppendEntity(BlRef)
+                            TrActEmbedded.AddNewlyCreatedDBObject(BlRef, True)
+                        End If
 
                         Dim BlDef As Autodesk.AutoCAD.DatabaseServices.BlockTableRecord = TrActEmbedded.GetObject(BlkMasterId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
                         For Each ObjId In BlDef
