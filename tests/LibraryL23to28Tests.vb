@@ -34,9 +34,9 @@ Public Class LibraryL23to28Tests
         Return getMessages(MsgTypes.unknown, id).Select(Function(m) m.Message).ToList()
     End Function
 
-    Private Shared Function InSpace(Of T As Entity)(db As Database, Optional spaceId As ObjectId = Nothing) As List(Of T)
+    Private Shared Function InSpace(Of T As Entity)(db As Database) As List(Of T)
         Using ta = db.TransactionManager.StartTransaction()
-            Dim sp = CType(ta.GetObject(If(spaceId.IsNull, db.CurrentSpaceId, spaceId), OpenMode.ForRead), BlockTableRecord)
+            Dim sp = CType(ta.GetObject(db.CurrentSpaceId, OpenMode.ForRead), BlockTableRecord)
             Return sp.Cast(Of ObjectId)().Select(Function(id) TryCast(ta.GetObject(id, OpenMode.ForRead), T)).Where(Function(e) e IsNot Nothing).ToList()
         End Using
     End Function
@@ -124,6 +124,7 @@ Public Class LibraryL23to28Tests
 
     <Fact>
     Public Sub L24_KettenLinieHasTheLengthOrSagAskedFor_InThePlaneOfBothPoints()
+        TestDrawing.Open("kette.dwg")
         Dim chain = TORTERIOAcKPoly.getKettenLinie(New Point2d(0, 0), New Point2d(10, 2), 13, 0.01).Cast(Of Point2d)().ToArray()
         Assert.Equal(13, PathLength(chain), 4)
         Assert.True(chain.Last().IsEqualTo(New Point2d(10, 2), Tol))
@@ -132,15 +133,17 @@ Public Class LibraryL23to28Tests
         Dim sag = TORTERIOAcKPoly.getKettenLinie2(New Point2d(0, 0), New Point2d(10, 0), 2, 0.01).Cast(Of Point2d)()
         Assert.Equal(-2, sag.Min(Function(v) v.Y), 1)
 
-        ' In 3D the chain hangs in Z in the vertical plane through both points.
+        ' In 3D the chain hangs in Z in the vertical plane through both points, as the flat one does in Y.
+        Dim flat = TORTERIOAcKPoly.getKettenLinie(New Point2d(0, 0), New Point2d(10, 0), 12, 0.01).Cast(Of Point2d)()
         Dim chain3d = TORTERIOAcKPoly.getKettenLinie(New Point3d(1, 1, 5), New Point3d(1, 11, 5), 12, 0.01).Cast(Of Point3d)().ToArray()
         Assert.True(chain3d.All(Function(v) Math.Abs(v.X - 1) < 0.000001))
         Assert.True(chain3d.Last().IsEqualTo(New Point3d(1, 11, 5), Tol))
-        Assert.Equal(5 - 2.92, chain3d.Min(Function(v) v.Z), 1)
+        Assert.Equal(5 + flat.Min(Function(v) v.Y), chain3d.Min(Function(v) v.Z), 9)
     End Sub
 
     <Fact>
     Public Sub L24_KettenLinieRefusesShortLengthsAndVerticalSpans_TheCommandTooAndDrawsNothing()
+        Dim doc = TestDrawing.Open("kpoly2.dwg")
         Dim id = MessagesLastID()
         Assert.Empty(TORTERIOAcKPoly.getKettenLinie(New Point2d(0, 0), New Point2d(10, 0), 9, 0.1))
         Assert.Equal(2, TORTERIOAcKPoly.getKettenLinie(New Point2d(0, 0), New Point2d(10, 0), 10, 0.1).Count)
@@ -148,7 +151,6 @@ Public Class LibraryL23to28Tests
         Assert.Equal(2, TORTERIOAcKPoly.getKettenLinie2(New Point2d(0, 0), New Point2d(10, 0), 0, 0.1).Count)
         Assert.Equal({"Durchhang für Ziellänge < gestreckte Länge nicht berechenbar (3)", "Durchhang für Segmentierungsabstand <= 0 nicht berechenbar (1)"}, MessagesSince(id))
 
-        Dim doc = TestDrawing.Open("kpoly2.dwg")
         id = MessagesLastID()
         Host.Input.Enqueue("20", "0,0", "10,0", "10")
         TORTERIOAcKPoly.createKPoly(doc)
@@ -160,6 +162,7 @@ Public Class LibraryL23to28Tests
 
     <Fact>
     Public Sub L25_PointInAnIslandOfTheOutlineIsOutside()
+        TestDrawing.Open("mpoly.dwg")
         Dim outline = Sq(0, 0, 10, 10)
         Dim islands As New DBObjectCollection From {New Circle(New Point3d(5, 5, 0), Vector3d.ZAxis, 2), Sq(7, 7, 9, 9)}
         Dim mp = TORTERIOAcMPolygon.getMPolyFromEnts(outline, islands, 0.0001)
@@ -178,6 +181,7 @@ Public Class LibraryL23to28Tests
 
     <Fact>
     Public Sub L25_MPolygonOfAClockwiseOutlineIsTurnedToPositiveArea_OpenOrOtherCurvesGiveNothing()
+        TestDrawing.Open("mpoly2.dwg")
         Dim cw = TORTERIOAcPLine.revertLwPoly(Sq(0, 0, 4, 2))
         Assert.Equal(8, TORTERIOAcMPolygon.getMPolyFromEnt(cw).Area, 9)
         Dim pl2d As New Polyline2d(Poly2dType.SimplePoly, New Point3dCollection({New Point3d(0, 0, 0), New Point3d(4, 0, 0), New Point3d(4, 2, 0)}), 0, True, 0, 0, Nothing)
@@ -193,6 +197,7 @@ Public Class LibraryL23to28Tests
 
     <Fact>
     Public Sub L25_OwnMPolygonFollowsArcs_AddedIslands_AndGivesTheArea()
+        TestDrawing.Open("mpoly3.dwg")
         Dim circle As New Circle(New Point3d(0, 0, 0), Vector3d.ZAxis, 10)
         Dim own As New MPolygon_TORTERIO(circle)
         ' Inside the arc, outside the square of its quadrant points.
@@ -241,6 +246,7 @@ Public Class LibraryL23to28Tests
 
     <Fact>
     Public Sub L26_RevertedPolylineRunsBackWithItsBulgesTurned()
+        TestDrawing.Open("revert.dwg")
         Dim pl As New Polyline()
         pl.AddVertexAt(0, New Point2d(0, 0), 0.5, 0, 0)
         pl.AddVertexAt(1, New Point2d(4, 0), 0, 0, 0)
@@ -255,7 +261,7 @@ Public Class LibraryL23to28Tests
     End Sub
 
     <Fact>
-    Public Sub L26_PolyOffsetInwardsOpenCurvesAsTheyComeAndZeroAsACopy()
+    Public Sub L26_PolyOffsetInwards_NotBeyondTheMiddle_OpenCurvesAsTheyCome_ZeroAsACopy()
         Dim doc = TestDrawing.Open("offset2.dwg")
         Dim inner = CType(TORTERIOAcPLine.PolyOffset(doc, Sq(0, 0, 10, 10), -1, True)(0), Polyline)
         Assert.Equal(64, inner.Area, 9)
@@ -264,6 +270,10 @@ Public Class LibraryL23to28Tests
         Assert.Equal(New Point3d(0, -1, 0), side.StartPoint)
         Dim copy = TORTERIOAcPLine.PolyOffset(doc, Sq(0, 0, 10, 10), 0, True)
         Assert.Equal(100, CType(Assert.Single(copy.Cast(Of DBObject)()), Polyline).Area, 9)
+        ' Inwards by more than half its width there is no offset; the outward side does not count.
+        Dim id = MessagesLastID()
+        Assert.Null(TORTERIOAcPLine.PolyOffset(doc, Sq(0, 0, 10, 10), -6, True))
+        Assert.Equal({"Fehler bei AutoCAD-Offset-Rechnung (voraussichtlich Flächenpolygon zu eng für Offset)"}, MessagesSince(id))
     End Sub
 
     <Fact>
@@ -273,6 +283,8 @@ Public Class LibraryL23to28Tests
         Dim cw = TORTERIOAcPLine.revertLwPoly(Sq(0, 0, 10, 10))
         Assert.Equal(1.0, TORTERIOAcPLine.PolyOffset_getOffSetToOuterSign(doc, ccw, 1))
         Assert.Equal(-1.0, TORTERIOAcPLine.PolyOffset_getOffSetToOuterSign(doc, cw, 1))
+        ' Inwards each test distance (0.2, 2, 20 …) shrinks the outline below 95 % or turns it over: the outward side decides.
+        Assert.Equal(-1.0, TORTERIOAcPLine.PolyOffset_getOffSetToOuterSign(doc, cw, 2))
         Assert.Equal(144, CType(TORTERIOAcPLine.offsetCurve(doc, cw, -1, True)(0), Curve).Area, 9)
     End Sub
 

@@ -6,7 +6,9 @@
 ' (within a millionth of a unit, or a billionth of the coordinates' size); others are refused as the host
 ' refuses them. Split points are taken at the curve's point nearest to them.
 ' Offsets join the moved segments of a polyline where they meet (or by a straight piece where they do
-' not); loops that such an offset makes are not cut away.
+' not); loops that such an offset makes are not cut away. A closed curve offset so far inwards that it
+' turns over (no piece of the result stays the offset distance away from the curve) gives no curve, as the
+' host gives none. The gap type (OFFSETGAPTYPE) is not followed: gaps are always closed by extending.
 
 Imports Autodesk.AutoCAD.Geometry
 Imports Autodesk.AutoCAD.Runtime
@@ -308,8 +310,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             ElseIf closed AndAlso joined.Count = 1 AndAlso joined(0).IsArc Then
                 ' A circle stays a circle.
             End If
+            If closed AndAlso joined.All(Function(j) DistanceFrom(segs, j.PointAt(0.5)) < Math.Abs(offsetDist) - tol) Then Return result
             result.Add(NewPiece(joined, closed))
             Return result
+        End Function
+
+        Private Shared Function DistanceFrom(segs As List(Of CurveSeg), p As Point3d) As Double
+            Return segs.Min(Function(s) CurveSeg.Dist2d(s.PointAt(s.ClosestFraction(p)), p))
         End Function
 
         ''' <summary>Appends b to the chain, trimming or extending the chain's last piece and b to where they meet.</summary>
