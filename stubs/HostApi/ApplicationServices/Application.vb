@@ -20,7 +20,8 @@ Namespace Autodesk.AutoCAD.ApplicationServices.Core
             {"OSMODE", CShort(0)},
             {"CVPORT", CShort(2)},
             {"FILEDIA", CShort(1)},
-            {"EXPERT", CShort(0)}}
+            {"EXPERT", CShort(0)},
+            {"OFFSETGAPTYPE", CShort(0)}}
 
         Public Shared ReadOnly Property DocumentManager As DocumentCollection
             Get
