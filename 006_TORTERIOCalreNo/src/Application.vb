@@ -481,7 +481,7 @@ ExitExportAll:
             Dim RahmenInsPnt As Object
             RahmenInsPnt = Main_GetRahmenInsertionPoint(EntsSSet, ConfigLayerInsPoint)
 
-            If Not (VarType(RahmenInsPnt) And VariantType.Array) = VariantType.Array Then
+            If Not (VarType(RahmenInsPnt) And VariantType.Array) = VariantType.Array OrElse UBound(RahmenInsPnt) < 2 Then
                 'kein verwertbarer Einfügepunkt
                 GoTo ExitExportSingle
             End If
@@ -512,7 +512,7 @@ ExitExportAll:
             ' A subdirectory is used only when requested and the group is not blank. The cfg file
             ' is written before the drawing.
             If ExportToSubDir = 1 And Len(Trim(RahmenAtts.BlGroup)) > 0 Then
-                strDir = ExportDirName & "\" & Trim(RahmenAtts.BlGroup)
+                strDir = ExportDirName & IO.Path.DirectorySeparatorChar & Trim(RahmenAtts.BlGroup)
                 If Not TORTERIO_CREATEDIR(strDir, boolValue) Then
                     MsgBox("Main_ExportSingle(0): Fehler beim Anlagen des Verzeichnisses: " & strDir)
                 Else
@@ -551,7 +551,7 @@ ExitExportSingle:
         intFileNum = FreeFile()
         ' Output mode replaces an existing file of the same name. The cfg file is named after
         ' BLNAME, like the drawing.
-        FileOpen(intFileNum, ExportDirName & "\" & tRahmenAtts.BlName & ".cfg", OpenMode.Output)
+        FileOpen(intFileNum, ExportDirName & IO.Path.DirectorySeparatorChar & tRahmenAtts.BlName & ".cfg", OpenMode.Output)
         PrintLine(intFileNum, "GROUP:" & tRahmenAtts.BlGroup)
         PrintLine(intFileNum, "SCALETOPLANSCALE:" & CStr(tRahmenAtts.BlScaleToPlanscale))
         PrintLine(intFileNum, "OUTPUTTOASCII:" & CStr(tRahmenAtts.BlOutputToAscii))
@@ -649,7 +649,7 @@ ExitExportSingle:
             GoTo ExitWriteBlock
         End If
 
-        strFilename = strFilename & "\" & BLAtts.BlName
+        strFilename = strFilename & IO.Path.DirectorySeparatorChar & BLAtts.BlName
 
         If UCase(Right(strFilename, 4)) <> ".DWG" Then
             strFilename = strFilename & ".dwg"

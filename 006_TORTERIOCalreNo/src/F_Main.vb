@@ -463,7 +463,7 @@ Partial Friend Class F_Main
                 ' and file "C:\Sym\A\x.dwg" give "\A\x.dwg", and the loop strips this to
                 ' "A\x.dwg".
                 textRes = Mid(FullFileName, Me.TXT_Insert_ImportDir.Text.Trim.Length + 1)
-                While textRes.StartsWith("\")
+                While textRes.StartsWith(IO.Path.DirectorySeparatorChar)
                     textRes = Mid(textRes, 2)
                 End While
 
@@ -569,7 +569,7 @@ Partial Friend Class F_Main
                             '--------------------------------------------------------------------
                             '--- now save to file with wblock
                             Using db As Database = New Database(True, False)
-                                db.Unitmode = blkRec.Units
+                                db.Insunits = blkRec.Units
 
                                 'idc is actually a collection of entity ids
                                 doc.Database.Wblock(db, idc, blkRec.Origin, DuplicateRecordCloning.Ignore)

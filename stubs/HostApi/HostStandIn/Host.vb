@@ -16,6 +16,9 @@ Namespace HostStandIn
         Private ReadOnly _queue As New Queue(Of String)
         ' Words of text sent to the command line; they come before all other answers.
         Private ReadOnly _front As New Queue(Of String)
+        ' Whether a line break of the sent text (not a space) follows each front word, in the same order.
+        Private ReadOnly _frontLineEnds As New Queue(Of Boolean)
+        Private _lastEndedLine As Boolean = True
 
         Friend Sub New()
         End Sub
@@ -37,26 +40,52 @@ Namespace HostStandIn
 
         Public Sub Clear()
             _queue.Clear()
-            _front.Clear()
+            ClearFront()
         End Sub
 
-        Friend Sub PushFront(words As IEnumerable(Of String))
+        Friend Sub PushFront(words As IEnumerable(Of String), Optional lineEnds As IEnumerable(Of Boolean) = Nothing)
+            Dim ends = If(lineEnds, words.Select(Function(w) False)).ToList()
+            Dim i = 0
             For Each w In words
                 _front.Enqueue(w)
+                _frontLineEnds.Enqueue(i < ends.Count AndAlso ends(i))
+                i += 1
             Next
         End Sub
 
         Friend Function TakeFront() As String
-            Return If(_front.Count > 0, _front.Dequeue(), Nothing)
+            If _front.Count = 0 Then Return Nothing
+            _frontLineEnds.Dequeue()
+            Return _front.Dequeue()
         End Function
 
         Friend Sub ClearFront()
             _front.Clear()
+            _frontLineEnds.Clear()
         End Sub
+
+        ''' <summary>
+        ''' The answer of a prompt that takes spaces (a file name): the sent words up to the end of their line,
+        ''' joined by spaces, else the next answer line. With onSameLine only the rest of a line already begun ("" if none).
+        ''' </summary>
+        Friend Function NextRestOfLine(Optional onSameLine As Boolean = False) As String
+            If _front.Count = 0 OrElse (onSameLine AndAlso _lastEndedLine) Then Return If(onSameLine, "", NextLine())
+            Dim words As New List(Of String)
+            Do While _front.Count > 0
+                Dim ends = _frontLineEnds.Dequeue()
+                words.Add(_front.Dequeue())
+                If ends Then Exit Do
+            Loop
+            _lastEndedLine = True
+            Return String.Join(" ", words)
+        End Function
 
         ''' <summary>The next answer line, or Nothing when there is none.</summary>
         Public Function NextLine() As String
-            If _front.Count > 0 Then Return _front.Dequeue()
+            If _front.Count > 0 Then
+                _lastEndedLine = _frontLineEnds.Dequeue()
+                Return _front.Dequeue()
+            End If
             If _queue.Count > 0 Then Return _queue.Dequeue()
             If Reader IsNot Nothing Then Return Reader.Invoke()
             Return Nothing
@@ -270,6 +299,12 @@ Namespace HostStandIn
                         Finally
                             doc.RaiseCommandEnded(name)
                         End Try
+                    Case "EXPORT", "-FBXEXPORT"
+                        If doc Is Nothing Then
+                            Output.WriteLine("No drawing is open.")
+                            Return True
+                        End If
+                        If name.ToUpperInvariant() = "EXPORT" Then HostCommands.Export(doc) Else HostCommands.FbxExport(doc)
                     Case Else
                         If Not RunCommand(name) Then Output.WriteLine("Unknown command """ & name & """.")
                 End Select
@@ -285,9 +320,17 @@ Namespace HostStandIn
         ''' its prompts, and words its prompts leave over are run as the next commands.
         ''' </summary>
         Public Shared Sub SendString(text As String)
-            Dim words = If(text, "").Split({" "c, vbTab(0), vbCr(0), vbLf(0)}, StringSplitOptions.RemoveEmptyEntries)
-            If words.Length = 0 Then Return
-            _input.PushFront(words.Skip(1))
+            ' Each word, and whether a line break (not a space) follows it: a file name prompt takes its whole line.
+            Dim words As New List(Of String), lineEnds As New List(Of Boolean)
+            For Each l In If(text, "").Split({vbCr(0), vbLf(0)}, StringSplitOptions.RemoveEmptyEntries)
+                Dim ws = l.Split({" "c, vbTab(0)}, StringSplitOptions.RemoveEmptyEntries)
+                For i = 0 To ws.Length - 1
+                    words.Add(ws(i))
+                    lineEnds.Add(i = ws.Length - 1)
+                Next
+            Next
+            If words.Count = 0 Then Return
+            _input.PushFront(words.Skip(1), lineEnds.Skip(1))
             Dim command = words(0)
             Do
                 If Not Execute(command) Then Exit Do
