@@ -1,7 +1,7 @@
 ' Part of the host stand-in, written from the project's calls: the plain form of the host commands the
 ' code sends to the command line (through SendCommand, SendString).
-' - EXPORT (as the code sends it, with FILEDIA 0): a file name (the rest of its line, so it may hold
-'   spaces), then the name of a block definition: writes that block as a drawing in the stand-in's
+' - EXPORT (as the code sends it, with FILEDIA 0): a file name, then the name of a block definition (each
+'   the rest of its line, so either may hold spaces): writes that block as a drawing in the stand-in's
 '   format (its entities in model space, its origin as INSBASE, its units as INSUNITS).
 ' - -FBXEXPORT: the host's FBX writer is not rebuilt. Its plain stand-in reads the options the code gives
 '   (_SELECT with a selection, then option words, the file name last on its line) and writes a text file
@@ -30,7 +30,7 @@ Namespace HostStandIn
             If String.IsNullOrWhiteSpace(file) Then Throw New ArgumentException("No file name.")
             file = file.Trim().Trim(""""c)
             If Not file.EndsWith(".dwg", StringComparison.OrdinalIgnoreCase) Then Throw New ArgumentException("Only drawings (.dwg) are exported here: " & file)
-            Dim blockName = Host.Input.NextLine()
+            Dim blockName = Host.Input.NextRestOfLine()
             Dim db = doc.Database
             Dim btr = If(String.IsNullOrEmpty(blockName), Nothing, db.Block(blockName))
             If btr Is Nothing OrElse btr.IsLayout Then Throw New ArgumentException("No block named """ & blockName & """.")
