@@ -148,7 +148,7 @@ Public Class BlockPrototypingTests
                     f.TXT_ExportWipeoutLayerName.Text = "WIPEOUT"
                     f.CHK_BlScaleMode.Checked = False
                     f.CHK_FbxExport.Checked = True
-                    f.CHK_ELVONIAProperties.Checked = False
+                    f.CHK_ELVONIAProperties.Checked = True
                     f.CHK_ExportMarkedBlocksOnly.Checked = False
                     f.COMB_FileUnits.SelectedIndex = 2
                     f.CMD_Export.PerformClick()
@@ -175,6 +175,9 @@ Public Class BlockPrototypingTests
             Assert.Equal("WIPEOUT", hatch.Layer)
             Assert.Equal({"NR", "TYP"}, ents.OfType(Of AttributeDefinition)().Select(Function(a) a.Tag).OrderBy(Function(t) t))
         End Using
+        ' Properties: title and comments (the group) in the drawing's summary information.
+        Assert.Contains(IO.File.ReadAllLines(IO.Path.Combine(sub1, "VZ 100.dwg")),
+                        Function(l) l.StartsWith("DrawingProperties") AndAlso l.Contains("Title=""VZ 100.dwg""") AndAlso l.Contains("Comments=SCHILD"))
         ' The temporary block is gone; the hatch stays in the prototype drawing.
         Assert.Empty(ModelEntities(doc.Database).OfType(Of BlockReference)().Where(Function(r) r.Name <> "TORTERIO_BLDEFRahmen"))
 
