@@ -215,7 +215,7 @@ Partial Friend Class F_Main
             If OK = True Then
 
                 ' Searches the whole tree below the source folder.
-                files = My.Computer.FileSystem.GetFiles(Me.TXT_RunThroughFiles_SourceDir.Text.Trim, FileIO.SearchOption.SearchAllSubDirectories, "*.DWG")
+                files = My.Computer.FileSystem.GetFiles(Me.TXT_RunThroughFiles_SourceDir.Text.Trim, FileIO.SearchOption.SearchAllSubDirectories, "*.DWG", "*.dwg")
                 OK = Not files Is Nothing AndAlso files.Count > 0
 
                 If OK = False Then sendMsg("No DWG-Files found in Source Folder, function cancelled!", True)
@@ -341,7 +341,7 @@ Partial Friend Class F_Main
 
         If My.Computer.FileSystem.DirectoryExists(FolderName) Then
 
-            Dim dwgFiles As ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(FolderName, IIf(Me.CHK_Insert_IncludeSubDirs.Checked, FileIO.SearchOption.SearchAllSubDirectories, FileIO.SearchOption.SearchTopLevelOnly), "*.dwg")
+            Dim dwgFiles As ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(FolderName, IIf(Me.CHK_Insert_IncludeSubDirs.Checked, FileIO.SearchOption.SearchAllSubDirectories, FileIO.SearchOption.SearchTopLevelOnly), "*.dwg", "*.DWG")
 
             If dwgFiles IsNot Nothing AndAlso dwgFiles.Count > 0 Then
 

@@ -96,6 +96,7 @@ Module M_RunThroughFiles
 
         Dim kk As New F_ShowList
         showBlockAttDefsErr01(kk)
+        Autodesk.AutoCAD.ApplicationServices.Application.ShowModelessDialog(kk)
         Dim ll As New F_ShowList
         showBlockAttDefsErr02(ll)
         Autodesk.AutoCAD.ApplicationServices.Application.ShowModelessDialog(ll)
@@ -198,7 +199,7 @@ Module M_RunThroughFiles
         Dim lDirectoryName As String = My.Computer.FileSystem.GetFileInfo(SourceFileName).DirectoryName
 
         Dim lDifference As String = Mid(lDirectoryName, AppFormObj.TXT_RunThroughFiles_SourceDir.Text.Trim.Length + 1)
-        Do While lDifference.StartsWith("\")
+        Do While lDifference.StartsWith(IO.Path.DirectorySeparatorChar)
             lDifference = Mid(lDifference, 2)
         Loop
         Dim lDestinationDirectory As String = My.Computer.FileSystem.CombinePath(AppFormObj.TXT_RunThroughFiles_DestDir.Text.Trim, lDifference)
