@@ -178,4 +178,37 @@ Public Class ConvertTests
             End Sub)
     End Sub
 
+    <Fact>
+    Public Sub ConvertWritesTheChosenVersionAndOverwritesOnlyWhenAsked()
+        WithWindow(New Dictionary(Of String, String()) From {{"GRP/ventil.dwg", Ventil}},
+            Sub(f, src, dest, out)
+                Dim target = IO.Path.Combine(dest, "GRP", "ventil.dwg")
+                f.COMB_RunThroughFiles_DwgFormat.Text = "DWG 2010"
+                f.CMD_RunThroughFiles_START.PerformClick()
+                Assert.StartsWith("Database Version=AC1024", IO.File.ReadLines(target).First())
+
+                ' With "overwrite" the file is written again, in the version now chosen.
+                f.CHK_RunThroughFiles_Overwrite.Checked = True
+                f.COMB_RunThroughFiles_DwgFormat.Text = "DWG 2007"
+                f.CMD_RunThroughFiles_START.PerformClick()
+                Assert.StartsWith("Database Version=AC1021", IO.File.ReadLines(target).First())
+                Assert.Contains("Files converted: 1" & vbNewLine & "Files failed: 0", out.ToString())
+                Assert.DoesNotContain("Overwrite not defined", out.ToString())
+                Assert.Equal("ELVONIA_HIDDEN04", ModelSpace(ReadDrawing(target)).OfType(Of Line)().Single().Linetype)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ConvertReportsAFileThatCannotBeReadAndGoesOn()
+        WithWindow(New Dictionary(Of String, String()) From {{"kaputt.dwg", {"kein Zeichnungsformat"}}, {"schild.dwg", Schild}},
+            Sub(f, src, dest, out)
+                f.CMD_RunThroughFiles_START.PerformClick()
+                Assert.Contains("Error with file '" & IO.Path.Combine(src, "kaputt.dwg") & "'!", out.ToString())
+                Assert.Contains("Files converted: 1" & vbNewLine & "Files failed: 1", out.ToString())
+                ' A file right in the source folder goes right into the destination folder.
+                Assert.Equal({IO.Path.Combine(dest, "schild.dwg")}, IO.Directory.GetFiles(dest, "*", IO.SearchOption.AllDirectories))
+                Assert.Equal(IO.Path.Combine(src, "schild.dwg") & ";NOTE" & vbNewLine, ListText("Show Blocks & Attributes where Attributes are visible"))
+            End Sub)
+    End Sub
+
 End Class

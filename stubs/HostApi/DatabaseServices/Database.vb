@@ -12,7 +12,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         OpenTryForReadShare = 4
     End Enum
 
-    ''' <summary>The version a drawing is saved in; the stand-in writes one format for all.</summary>
+    ''' <summary>The version a drawing is saved in; the stand-in writes one format for all and names the version in its first line.</summary>
     Public Enum DwgVersion
         AC1021 = 27
         AC1024 = 29
@@ -335,7 +335,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         ''' <summary>Raises BeginSave, then writes the drawing to the file.</summary>
         Public Sub SaveAs(fileName As String, version As DwgVersion)
             RaiseEvent BeginSave(Me, New DatabaseIOEventArgs(fileName))
-            DrawingFile.Write(Me, fileName)
+            DrawingFile.Write(Me, fileName, version)
             _filename = IO.Path.GetFullPath(fileName)
         End Sub
 

@@ -14,7 +14,8 @@
 ' is the object's usual owner: the table for a table record, the layout dictionary for a layout, model
 ' space for an entity, the nearest BlockReference above for an AttributeReference. Key is the entry name
 ' of an object in a dictionary. References to table records are written by name (Layer=WALL, Block=TITLE).
-' Lines starting with # are comments. The first line "Database …" holds the drawing's own variables.
+' Lines starting with # are comments. The first line "Database …" holds the drawing's own variables and,
+' as SaveAs writes it, the version it was saved in (Version=AC1024; reading passes over it).
 ' Whatever the file leaves out is created with its defaults: layer 0, text style Standard, linetypes
 ' ByBlock, ByLayer and Continuous, *Model_Space and *Paper_Space with the layouts "Model" and "Layout1".
 ' The properties written are each object's public read/write properties of simple types (found by
@@ -327,10 +328,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return result
         End Function
 
-        Friend Shared Sub Write(db As Database, fileName As String)
+        ''' <summary>Writes the drawing; the header names the version it is saved in (Version=AC1027), which reading passes over.</summary>
+        Friend Shared Sub Write(db As Database, fileName As String, version As DwgVersion)
             Dim dir = IO.Path.GetDirectoryName(IO.Path.GetFullPath(fileName))
             If Not IO.Directory.Exists(dir) Then Throw New Runtime.Exception(ErrorStatus.FileNotFound, dir)
-            IO.File.WriteAllLines(fileName, Lines(db), New UTF8Encoding(False))
+            Dim result = Lines(db)
+            result(0) = "Database Version=" & If(version = DwgVersion.Current, "AC1027", version.ToString()) & result(0).Substring("Database".Length)
+            IO.File.WriteAllLines(fileName, result, New UTF8Encoding(False))
         End Sub
 
         ' ================= reading =================
@@ -522,6 +526,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                     End If
                 Next
                 For Each e In header
+                    e.Take("Version")
                     For Each p In e.Props
                         SetProperty(db, e, p.Key, p.Value)
                     Next
