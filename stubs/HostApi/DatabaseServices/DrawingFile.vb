@@ -474,7 +474,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                         If owners(e) IsNot Nothing Then
                             owner = ResolveOwner(db, e, owners(e))
                         Else
-                            owner = db.Objects.Values.OfType(Of SymbolTable)().Where(Function(tb) tb.RecordType.IsInstanceOfType(e.Obj)).OrderBy(Function(tb) tb.HandleValue).First()
+                            owner = db.Objects.Values.OfType(Of SymbolTable)().Where(Function(tb) tb.RecordType.IsInstanceOfType(e.Obj)).OrderBy(Function(tb) tb.HandleValue).FirstOrDefault()
+                            ' The dimension style table is made when first asked for.
+                            If owner Is Nothing AndAlso TypeOf e.Obj Is DimStyleTableRecord Then owner = db.Find(db.DimStyleTableId.HandleValue)
                         End If
                         Attach(e, owner, Nothing)
                     ElseIf TypeOf e.Obj Is DBDictionary AndAlso e IsNot nodEntry Then

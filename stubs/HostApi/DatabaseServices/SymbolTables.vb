@@ -37,9 +37,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return Not id.IsNull AndAlso id.Database Is Db AndAlso Records.Contains(id.HandleValue) AndAlso Not id.IsErased
         End Function
 
+        ''' <summary>The first record of that name in the table, an erased one too (as the host's lookup does:
+        ''' a record erased and added again under the name is found erased first).</summary>
         Default Public ReadOnly Property Item(name As String) As ObjectId
             Get
-                Dim r = FindRecord(name)
+                Dim r = Records.Select(Function(h) TryCast(Db.Find(h), SymbolTableRecord)).FirstOrDefault(
+                    Function(x) x IsNot Nothing AndAlso String.Equals(x.Name, name, StringComparison.OrdinalIgnoreCase))
                 If r Is Nothing Then Throw New Runtime.Exception(ErrorStatus.KeyNotFound, name)
                 Return r.ObjectId
             End Get
