@@ -206,6 +206,11 @@ Namespace HostStandIn
             Return True
         End Function
 
+        ''' <summary>The object of a command class for the document, created as for its commands (once per document).</summary>
+        Public Shared Function CommandObject(doc As Document, t As Type) As Object
+            Return InstanceFor(doc, t)
+        End Function
+
         ' As in the host, a command class is created once per document.
         Private Shared Function InstanceFor(doc As Document, t As Type) As Object
             Dim perDoc As Dictionary(Of Type, Object) = Nothing
@@ -289,6 +294,13 @@ Namespace HostStandIn
                 command = _input.TakeFront()
             Loop While command IsNot Nothing
             _input.ClearFront()
+        End Sub
+
+        ''' <summary>Moves the cursor (the host program has none) to the point (UCS) of the active document: its
+        ''' editor reports what is under the cursor (PointMonitor, Rollover).</summary>
+        Public Shared Sub HoverAt(point As Autodesk.AutoCAD.Geometry.Point3d, Optional aperture As Double = 0)
+            Dim doc = Core.Application.DocumentManager.MdiActiveDocument
+            If doc IsNot Nothing Then doc.Editor.CursorAt(point, aperture)
         End Sub
 
         ' ---- windows ----
