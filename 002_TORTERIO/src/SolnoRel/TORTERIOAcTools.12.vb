@@ -402,6 +402,7 @@ Namespace SolnoRel
                 trAct.Commit()
 
             Catch ex As Exception
+                outbool = False
                 Call TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Konvertierung dynamischem Block zu statischem Block ('" & _
                                                            NewBlockName & "')", ex, MsgTypes.gst_MsgTypes2_Error_Strg, False, Nothing)
             Finally
@@ -453,6 +454,7 @@ Namespace SolnoRel
                 trAct.Commit()
 
             Catch ex As Exception
+                outbool = False
                 Call TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Konvertierung dynamischem Block zu statischem Block ('" & _
                                                            NewBlockName & "')", ex, MsgTypes.gst_MsgTypes2_Error_Strg, False, Nothing)
             Finally

@@ -38,7 +38,7 @@ Namespace SolnoRel
 
             'real insert of a blockfile into a blocktableRecord
 
-            Dim BlockName As String = FullFileName.Substring(FullFileName.LastIndexOf("\"c) + 1)
+            Dim BlockName As String = FullFileName.Substring(FullFileName.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
             ' Strips the extension without regard to case, e.g. "C:\lib\Door.dwg" gives the block
             ' name "Door".
             If BlockName.ToUpper.EndsWith(".DWG") Then
