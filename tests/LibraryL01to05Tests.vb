@@ -275,6 +275,14 @@ Public Class LibraryL01to05Tests
             ' The object name pattern of the string overload: ACDB*POLYLINE.
             Host.Input.Enqueue("20", "21")
             Assert.Equal(Id(db, "21"), TORTERIOAcTools.selectSingle_byGeomName_asID(ta, doc, "Polylinie", "ACDB*POLYLINE"))
+            ' The forms that return the object: by name, by names (a wrong one ends it), with the picked point.
+            Host.Input.Enqueue("20", "22", "30", "22", "22 3,0")
+            Assert.Equal(Id(db, "22"), TORTERIOAcTools.selectSingle_byGeomName(ta, doc, "Polylinie", "Polyline", OpenMode.ForRead).ObjectId)
+            Assert.Null(TORTERIOAcTools.selectSingle_byGeomName(ta, doc, "Polylinie", {"AcDbPolyline"}, OpenMode.ForRead))
+            Assert.Equal(Id(db, "22"), TORTERIOAcTools.selectSingle_byGeomName(ta, doc, "Polylinie", {"AcDbPolyline"}, OpenMode.ForRead).ObjectId)
+            Dim picked As Point3d
+            Assert.Equal(Id(db, "22"), TORTERIOAcTools.selectSingle_byGeomName(ta, doc, "Polylinie", "Autodesk.AutoCAD.DatabaseServices.Polyline", OpenMode.ForRead, -1, picked).ObjectId)
+            Assert.Equal(New Point3d(3, 0, 0), picked)
         End Using
         Assert.Equal(0, Host.Input.Count)
     End Sub

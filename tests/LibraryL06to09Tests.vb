@@ -209,6 +209,11 @@ Public Class LibraryL06to09Tests
             Assert.False(TORTERIOAcTools.BlockRefSetAttValue(ta, coll, "FEHLT", "x"))
             ' The same value again counts as set.
             Assert.True(TORTERIOAcTools.BlockRefSetAttValue(ta, coll, "PROJEKT", "P1"))
+            ' Recalculated for middle-centre: the text box centred on the alignment point (4 wide, 1 high).
+            Dim index = TORTERIOAcTools.BlockRefGetAttRef(ta, refId, "INDEX", OpenMode.ForWrite)
+            index.VerticalMode = TextVerticalMode.TextVerticalMid
+            Assert.True(TORTERIOAcTools.BlockRefSetAttValue(ta, coll, "INDEX", "abcd", True))
+            Assert.Equal({"abcd", "(113,0.5,0)"}, {index.TextString, index.Position.ToString()})
             Assert.Equal(0, CType(ta.GetObject(Id(db, "31"), OpenMode.ForRead), BlockReference).AttributeCollection.Count)
         End Using
     End Sub

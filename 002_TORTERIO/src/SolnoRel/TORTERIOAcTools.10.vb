@@ -258,6 +258,7 @@ Namespace SolnoRel
                         Next
                     End If
                 End If
+                bRetVal = True
             End If
             Return bRetVal
         End Function
@@ -300,6 +301,7 @@ Namespace SolnoRel
                         attRef.TransformBy(MoveMatrix)
                     Next
                 End If
+                bRetVal = True
             End If
             Return bRetVal
         End Function
@@ -322,6 +324,7 @@ Namespace SolnoRel
                         attRef.TransformBy(MoveMatrix)
                     Next
                 End If
+                bRetVal = True
             End If
             Return bRetVal
         End Function
@@ -342,6 +345,7 @@ Namespace SolnoRel
                         attRef.TransformBy(rotMatrix)
                     Next
                 End If
+                bRetVal = True
             End If
             Return bRetVal
         End Function

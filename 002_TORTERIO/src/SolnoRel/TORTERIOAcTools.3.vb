@@ -244,6 +244,7 @@ Namespace SolnoRel
 							objExt.TransformBy(oldtransform)
 							RetPntMin = objExt.MinPoint
 							RetPntMax = objExt.MaxPoint
+							getBlockRefExtents = True
 						Catch ex As Exception
 							TORTERIOMessaging.MessageAdd2("Error getting GeomExtents", ex, MsgTypes.Err, False, Nothing)
 						End Try
