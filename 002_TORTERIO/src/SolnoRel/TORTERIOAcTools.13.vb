@@ -351,12 +351,12 @@ Partial Public Class TORTERIOAcTools
             ' returned. Example: P1 (0,0,0), P2 (1,0,1), P3 (0,1,2) and G (0.5,0.5) give u = 0.5,
             ' v = 0.5 and Z = 1.5.
             u = ((xG - X1) * (Y2 - Y1) - (yG - Y1) * (X2 - X1)) / ((x3 - X1) * (Y2 - Y1) - (y3 - Y1) * (X2 - X1))
-            ' The X branch is taken only when X2 exceeds X1, and the Y branch only when Y2 exceeds
+            ' The X branch is taken when X2 differs from X1, else the Y branch when Y2 differs from
             ' Y1. Otherwise the message is logged and v stays 0.
-            If X2 - X1 > 0 Then
+            If X2 - X1 <> 0 Then
                 v = (xG - X1 - (x3 - X1) * u) / (X2 - X1)
             Else
-                If Y2 - Y1 > 0 Then
+                If Y2 - Y1 <> 0 Then
                     v = (yG - Y1 - (y3 - Y1) * u) / (Y2 - Y1)
                 Else
                     TORTERIOTools.TORTERIOMessaging.MessageAdd2("Ebenenberechnung nicht möglich, Punkte liegen auf einer Linie oder sind ident", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.Standard, False, Nothing)

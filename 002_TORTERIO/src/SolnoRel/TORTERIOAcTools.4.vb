@@ -489,6 +489,7 @@ Partial Public Class TORTERIOAcTools
                     Dim _NextPoint As Point3d = Curve.GetPointAtDist(_NextPointDst)
                     CurveToPoints3.Add(_NextPoint)
                 End If
+                bLong = Not bLong
 
             Loop
 

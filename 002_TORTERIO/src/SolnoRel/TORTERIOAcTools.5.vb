@@ -188,7 +188,7 @@ Partial Public Class TORTERIOAcTools
                 Dim pntColl As New Point3dCollection
                 If SegPnts(0) <> Spline.StartPoint Then pntColl.Add(Spline.StartPoint)
                 For Each pnt As Point3d In SegPnts : pntColl.Add(pnt) : Next
-                pntColl.RemoveAt(pntColl.Count)
+                pntColl.RemoveAt(pntColl.Count - 1)
                 If SegPnts(SegPnts.Count - 1) <> Spline.EndPoint Then pntColl.Add(Spline.EndPoint)
                 Dim PlineApiSeg As New Polyline(pntColl.Count - 1)
                 For Each pnt As Point3d In pntColl
