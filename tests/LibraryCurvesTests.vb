@@ -49,12 +49,29 @@ Public Class LibraryCurvesTests
             AssertPoint(6 - 2 * Math.Cos(0.5), -2 * Math.Sin(0.5), seg(3))
             AssertPoint(8, 0, seg(9))
             AssertPoint(12, 0, seg(10))
+
+            ' By chord height 0.1: the half circle of radius 2 in five equal steps, straight segments by their ends.
+            Dim chord = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(pl, 0.1, 0.0001)
+            Assert.Equal(8, chord.Count)
+            AssertPoint(4, 0, chord(1))
+            AssertPoint(6 + 2 * Math.Cos(6 * Math.PI / 5), 2 * Math.Sin(6 * Math.PI / 5), chord(2))
+            AssertPoint(8, 0, chord(6))
+            AssertPoint(12, 0, chord(7))
         End Using
     End Sub
 
     <Fact>
     Public Sub L14_SamplingByCountAndInPairsFollowsItsSpacingRules()
-        TestDrawing.Open("pairs.dwg")
+        Dim doc = TestDrawing.Open("pairs.dwg", ArcPolyline)
+        Using ta = doc.Database.TransactionManager.StartTransaction()
+            ' The segmented variant counts by parameter: the polyline's vertices, or the middles of its segments.
+            Dim id = doc.Database.GetObjectId(False, New Handle(&H2A), 0)
+            Dim ends = TORTERIOCurveSegmented.CurveToPoints(ta, id, 3, True)
+            Assert.Equal({0.0, 4, 8, 12}, ends.Cast(Of Point3d).Select(Function(p) Math.Round(p.X, 9)))
+            Dim middles = TORTERIOCurveSegmented.CurveToPoints(ta, id, 2, False)
+            Assert.Equal(3, middles.Count)
+            AssertPoint(6, -2, middles(1))
+        End Using
         Dim line As Curve = New Line(Point3d.Origin, New Point3d(10, 0, 0))
         ' By count: half a step at the ends, or from end to end with StartAt0.
         Assert.Equal({1.0, 3, 5, 7, 9}, TORTERIOAcTools.CurveToPoints(line, 4).Cast(Of Point3d).Select(Function(p) Math.Round(p.X, 6)))
@@ -93,7 +110,9 @@ Public Class LibraryCurvesTests
 
     <Fact>
     Public Sub L14_SplineBecomesAPolylineThroughPointsEverySegmentDistance()
-        Dim doc = TestDrawing.Open("spline.dwg", "Spline Handle=2A ControlPoints=0,0,0;10,0,0;10,10,0")
+        Dim doc = TestDrawing.Open("spline.dwg",
+            "Spline Handle=2A ControlPoints=0,0,0;10,0,0;10,10,0",
+            "Polyline3d Handle=2B Vertices=0,0,0;1,0,0;1,1,0;1,1,1")
         Dim spl = TestDrawing.Obj(Of Spline)(doc.Database, "2A")
         ' Points at 0, 3 .. 15 along the (plain) spline; the last sample before the end gives way to the end point.
         Dim pl = TORTERIOAcTools.getLwPLineFromSpline(spl, 3)
@@ -106,9 +125,19 @@ Public Class LibraryCurvesTests
         Dim fromId = TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.unknown)
         Assert.Null(TORTERIOAcTools.getLwPLineFromSpline(Nothing, 3))
         Assert.Null(TORTERIOAcTools.getLwPLineFromSpline(spl, 0))
+        ' By chord height: the plain spline's straight pieces keep only their ends.
+        Dim byChord = TORTERIOCurveSegmented.getLwPLineFromSpline(spl, 0.1, 0.0001)
+        Assert.Equal(3, byChord.NumberOfVertices)
+        AssertPoint(10, 0, byChord.GetPoint3dAt(1))
+        Assert.Null(TORTERIOCurveSegmented.getLwPLineFromSpline(Nothing, 0.1, 0))
+        Assert.Null(TORTERIOCurveSegmented.getLwPLineFromSpline(spl, 0, 0))
+        Assert.Null(TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(TestDrawing.Obj(Of Curve)(doc.Database, "2B"), 0.1, 0))
         Dim msgs = Messages(fromId)
         Assert.Contains("Spline kann nicht segmentiert werden, kein Spline übergeben", msgs)
         Assert.Contains(msgs, Function(m) m.Contains("Segmentierungsdistanz 0 ungültig"))
+        Assert.Contains("No valid object(spline) defined", msgs)
+        Assert.Contains("Error: chord-height has to be > 0.0", msgs)
+        Assert.Contains("Error: no valid Curve-object, curve is not 2D", msgs)
     End Sub
 
     <Fact>
