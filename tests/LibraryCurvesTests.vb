@@ -109,6 +109,19 @@ Public Class LibraryCurvesTests
     End Sub
 
     <Fact>
+    Public Sub L14_SegmentingWithoutExplodingReadsTheBulgesOfBothPolylineKinds()
+        Dim doc = TestDrawing.Open("noexplode.dwg", ArcPolyline, "Polyline2d Handle=2B Vertices=0,0;4,0,1;8,0;12,0")
+        ' The arc from its start every 1.0 (4 .. 10 along the polyline), the straight vertices as they are.
+        For Each h In {"2A", "2B"}
+            Dim seg = TORTERIOAcTools.CurveToPoints_SegArcsOnly_noExplode(TestDrawing.Obj(Of Curve)(doc.Database, h), 1.0)
+            Assert.Equal(10, seg.Count)
+            AssertPoint(4, 0, seg(1))
+            AssertPoint(6 - 2 * Math.Cos(0.5), -2 * Math.Sin(0.5), seg(2))
+            AssertPoint(12, 0, seg(9))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub L14_SplineBecomesAPolylineThroughPointsEverySegmentDistance()
         Dim doc = TestDrawing.Open("spline.dwg",
             "Spline Handle=2A ControlPoints=0,0,0;10,0,0;10,10,0",

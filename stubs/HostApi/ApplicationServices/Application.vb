@@ -18,7 +18,8 @@ Namespace Autodesk.AutoCAD.ApplicationServices.Core
         Private Shared ReadOnly _variables As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase) From {
             {"CMDDIA", CShort(1)},
             {"OSMODE", CShort(0)},
-            {"CVPORT", CShort(2)}}
+            {"CVPORT", CShort(2)},
+            {"EXPERT", CShort(0)}}
 
         Public Shared ReadOnly Property DocumentManager As DocumentCollection
             Get
