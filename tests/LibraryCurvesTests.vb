@@ -57,6 +57,12 @@ Public Class LibraryCurvesTests
             AssertPoint(6 + 2 * Math.Cos(6 * Math.PI / 5), 2 * Math.Sin(6 * Math.PI / 5), chord(2))
             AssertPoint(8, 0, chord(6))
             AssertPoint(12, 0, chord(7))
+            ' The arc segment alone, as a 2D geometry curve: the same six points, at Z 0.
+            Dim arc2d = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(CType(pl, Polyline).GetArcSegment2dAt(1), 0.1, 0.0001)
+            Assert.Equal(6, arc2d.Count)
+            AssertPoint(4, 0, arc2d(0))
+            AssertPoint(6 + 2 * Math.Cos(6 * Math.PI / 5), 2 * Math.Sin(6 * Math.PI / 5), arc2d(1))
+            AssertPoint(8, 0, arc2d(5))
         End Using
     End Sub
 
@@ -71,6 +77,8 @@ Public Class LibraryCurvesTests
             Dim middles = TORTERIOCurveSegmented.CurveToPoints(ta, id, 2, False)
             Assert.Equal(3, middles.Count)
             AssertPoint(6, -2, middles(1))
+            ' The library's own count overload counts by length: Count 4 gives the middles of 5 equal parts.
+            Assert.Equal(5, TORTERIOAcTools.CurveToPoints(ta, id, 4).Count)
         End Using
         Dim line As Curve = New Line(Point3d.Origin, New Point3d(10, 0, 0))
         ' By count: half a step at the ends, or from end to end with StartAt0.
