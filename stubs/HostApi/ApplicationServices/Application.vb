@@ -19,7 +19,9 @@ Namespace Autodesk.AutoCAD.ApplicationServices.Core
             {"CMDDIA", CShort(1)},
             {"OSMODE", CShort(0)},
             {"CVPORT", CShort(2)},
-            {"EXPERT", CShort(0)}}
+            {"FILEDIA", CShort(1)},
+            {"EXPERT", CShort(0)},
+            {"OFFSETGAPTYPE", CShort(0)}}
 
         Public Shared ReadOnly Property DocumentManager As DocumentCollection
             Get
