@@ -27,22 +27,28 @@ Public Class BlockPrototypingTests
         End Sub
     End Class
 
-    ''' <summary>Opens the window with TORTERIO_BPSTART and runs the test on it; the user's settings are put back after.</summary>
-    Private Shared Sub WithWindow(test As Action(Of F_Main))
+    ''' <summary>
+    ''' Opens the window with TORTERIO_BPSTART and runs the test on it; returns the texts of the message boxes it
+    ''' showed (answered with OK). The user's settings are put back after.
+    ''' </summary>
+    Private Shared Function WithWindow(test As Action(Of F_Main)) As List(Of String)
         Host.LoadPlugin(GetType(ABPLoad).Assembly)
         Dim settings = Global.TORTERIO.CalreNo.My.MySettings.Default
         Dim before = settings.Properties.Cast(Of SettingsProperty)().ToDictionary(Function(p) p.Name, Function(p) settings(p.Name))
-        Try
-            Host.Execute("TORTERIO_BPSTART")
-            test(System.Windows.Forms.Application.OpenForms.OfType(Of F_Main)().Single())
-        Finally
-            Host.CloseWindows()
-            For Each kv In before
-                settings(kv.Key) = kv.Value
-            Next
-            settings.Save()
-        End Try
-    End Sub
+        Using boxes As New MessageBoxes()
+            Try
+                Host.Execute("TORTERIO_BPSTART")
+                test(System.Windows.Forms.Application.OpenForms.OfType(Of F_Main)().Single())
+            Finally
+                Host.CloseWindows()
+                For Each kv In before
+                    settings(kv.Key) = kv.Value
+                Next
+                settings.Save()
+            End Try
+            Return boxes.Texts
+        End Using
+    End Function
 
     Private Shared Function ModelEntities(db As Database) As List(Of Entity)
         Using ta = db.TransactionManager.StartTransaction()
@@ -89,7 +95,7 @@ Public Class BlockPrototypingTests
             "AttributeDefinition Owner=VZ123 Tag=TYP Invisible=True TextString=x Height=1 Position=0,2,0",
             "AttributeDefinition Owner=VZ123 Tag=NR TextString=1 Height=1 Position=0,5,0",
             "BlockReference Handle=A1 Block=VZ123 Position=200,100,0 ScaleFactors=2,2,1"))
-        WithWindow(
+        Assert.Empty(WithWindow(
             Sub(f)
                 f.TXT_CreateDef_BlGroup.Text = "SCHILD"
                 f.CHK_CreateDef_ScaleToPlanScale.Checked = True
@@ -97,7 +103,7 @@ Public Class BlockPrototypingTests
                 Host.Input.Enqueue("A1", "50,50", "")
                 f.CMD_CreateDefFromBlock.PerformClick()
                 Assert.True(f.Visible)
-            End Sub)
+            End Sub))
 
         Dim ents = ModelEntities(doc.Database)
         Dim frame = ents.OfType(Of BlockReference)().Single()
@@ -137,25 +143,22 @@ Public Class BlockPrototypingTests
     Public Sub ExportWritesCfgDrawingAndFbxOfEachFrameWithABasePoint()
         Dim doc = TestDrawing.Open("proto.dwg", ExportDrawing())
         Dim dir = IO.Path.Combine(TestDrawing.NewFolder(), "export dir")
-        Dim boxes As New MessageBoxes()
-        Using boxes
-            WithWindow(
-                Sub(f)
-                    f.TXT_ExportSymbolDirName.Text = dir
-                    f.CHK_Export_BlGroupToSubdir.Checked = True
-                    f.TXT_ExportBlockGroupFilter.Text = "*"
-                    f.OPT_ExportWipeOut_1.Checked = True
-                    f.TXT_ExportWipeoutLayerName.Text = "WIPEOUT"
-                    f.CHK_BlScaleMode.Checked = False
-                    f.CHK_FbxExport.Checked = True
-                    f.CHK_ELVONIAProperties.Checked = True
-                    f.CHK_ExportMarkedBlocksOnly.Checked = False
-                    f.COMB_FileUnits.SelectedIndex = 2
-                    f.CMD_Export.PerformClick()
-                End Sub)
-        End Using
+        Dim messages = WithWindow(
+            Sub(f)
+                f.TXT_ExportSymbolDirName.Text = dir
+                f.CHK_Export_BlGroupToSubdir.Checked = True
+                f.TXT_ExportBlockGroupFilter.Text = "*"
+                f.OPT_ExportWipeOut_1.Checked = True
+                f.TXT_ExportWipeoutLayerName.Text = "WIPEOUT"
+                f.CHK_BlScaleMode.Checked = False
+                f.CHK_FbxExport.Checked = True
+                f.CHK_ELVONIAProperties.Checked = True
+                f.CHK_ExportMarkedBlocksOnly.Checked = False
+                f.COMB_FileUnits.SelectedIndex = 2
+                f.CMD_Export.PerformClick()
+            End Sub)
         ' The frame without a base point is not exported and not counted.
-        Assert.Equal({"1 Bloecke erzeugt"}, boxes.Texts)
+        Assert.Equal({"1 Bloecke erzeugt"}, messages)
         Assert.Equal({"SCHILD"}, IO.Directory.GetDirectories(dir).Select(Function(d) IO.Path.GetFileName(d)))
         Dim sub1 = IO.Path.Combine(dir, "SCHILD")
         Assert.Equal({"GROUP:SCHILD", "SCALETOPLANSCALE:1", "OUTPUTTOASCII:0", "AUTOROTATE:1", "AUTOROTATEANGLE:90", "ISLABEL:0",
@@ -200,13 +203,13 @@ Public Class BlockPrototypingTests
         IO.File.WriteAllLines(IO.Path.Combine(dir, "A.dwg"), {"Line StartPoint=0,0,0 EndPoint=5,2,0"})
         IO.File.WriteAllLines(IO.Path.Combine(dir, "B.dwg"), {"Line StartPoint=0,0,0 EndPoint=5,3,0"})
         IO.File.WriteAllLines(IO.Path.Combine(dir, "sub", "C.dwg"), {"Circle Center=0,1,0 Radius=1"})
-        WithWindow(
+        Assert.Empty(WithWindow(
             Sub(f)
                 f.TXT_Insert_ImportDir.Text = dir
                 f.CHK_Insert_IncludeSubDirs.Checked = True
                 f.CHK_Insert_InsertInModelspace.Checked = True
                 f.CMD_Insert_Start.PerformClick()
-            End Sub)
+            End Sub))
 
         Dim ents = ModelEntities(doc.Database)
         Dim refs = ents.OfType(Of BlockReference)().ToList()
@@ -237,11 +240,11 @@ Public Class BlockPrototypingTests
             "Line Owner=*U1 StartPoint=0,0,0 EndPoint=1,0,0",
             "Line StartPoint=0,0,0 EndPoint=9,0,0")
         Dim dir = TestDrawing.NewFolder()
-        WithWindow(
+        Assert.Empty(WithWindow(
             Sub(f)
                 f.TXT_Insert_ImportDir.Text = dir
                 f.CMD_Export_Start.PerformClick()
-            End Sub)
+            End Sub))
 
         Assert.Equal({"SCHILD.dwg", "TUER.dwg"}, IO.Directory.GetFiles(dir).Select(Function(p) IO.Path.GetFileName(p)).OrderBy(Function(n) n))
         Using db = ReadDrawing(IO.Path.Combine(dir, "SCHILD.dwg"))
@@ -258,23 +261,20 @@ Public Class BlockPrototypingTests
     Public Sub MissingFoldersStopEachButtonWithAMessage()
         Dim doc = TestDrawing.Open("proto.dwg", ExportDrawing())
         Dim missing = IO.Path.Combine(TestDrawing.NewFolder(), "fehlt")
-        Dim boxes As New MessageBoxes()
-        Using boxes
-            WithWindow(
-                Sub(f)
-                    f.TXT_ExportSymbolDirName.Text = "  "
-                    f.CMD_Export.PerformClick()
-                    f.TXT_Insert_ImportDir.Text = ""
-                    f.CMD_Export_Start.PerformClick()
-                    f.TXT_Insert_ImportDir.Text = missing
-                    f.CMD_Export_Start.PerformClick()
-                    f.CMD_Insert_Start.PerformClick()
-                End Sub)
-        End Using
+        Dim messages = WithWindow(
+            Sub(f)
+                f.TXT_ExportSymbolDirName.Text = "  "
+                f.CMD_Export.PerformClick()
+                f.TXT_Insert_ImportDir.Text = ""
+                f.CMD_Export_Start.PerformClick()
+                f.TXT_Insert_ImportDir.Text = missing
+                f.CMD_Export_Start.PerformClick()
+                f.CMD_Insert_Start.PerformClick()
+            End Sub)
         Assert.Equal({"Exportverzeichnis nicht angegeben",
                       "Directory to export to is not set. Function cancelled.",
                       "Directory '" & missing & "' does not exist. Function cancelled.",
-                      "Directory for inserting blocks does not exist: '" & missing & "'."}, boxes.Texts)
+                      "Directory for inserting blocks does not exist: '" & missing & "'."}, messages)
         Assert.False(IO.Directory.Exists(missing))
         Assert.Equal(2, ModelEntities(doc.Database).OfType(Of BlockReference)().Count())
     End Sub
