@@ -65,6 +65,27 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return New Arc(s.Center, s.Radius, s.StartAngle + s.Sweep, s.StartAngle)
         End Function
 
+        ''' <summary>The pieces through count points in order (closed: back to the first), straight or with the bulge
+        ''' of the piece's first point.</summary>
+        Friend Shared Function RunPieces(count As Integer, closed As Boolean, pointAt As Func(Of Integer, Point3d),
+                                         Optional bulgeAt As Func(Of Integer, Double) = Nothing) As List(Of CurveSeg)
+            Dim segs As New List(Of CurveSeg)
+            For i = 0 To If(closed, count, count - 1) - 1
+                segs.Add(CurveSeg.FromBulge(pointAt(i), pointAt((i + 1) Mod count), If(bulgeAt Is Nothing, 0, bulgeAt(i))))
+            Next
+            Return segs
+        End Function
+
+        ''' <summary>A line or arc entity (with this curve's properties) for each piece that has a length.</summary>
+        Friend Sub ExplodePiecesInto(result As List(Of Entity))
+            For Each s In Pieces()
+                If s.Length <= 0.000000000001 Then Continue For
+                Dim c = SimpleCurve(s)
+                c.CopyEntityPropsFrom(Me)
+                result.Add(c)
+            Next
+        End Sub
+
         ' ---- tolerances and positions ----
 
         Private Function SizeTolerance(pieces As List(Of CurveSeg)) As Double
@@ -485,14 +506,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Partial Public Class Polyline
         Friend Overrides Function Pieces() As List(Of CurveSeg)
-            Dim segs As New List(Of CurveSeg)
-            Dim n = Vertices.Count
-            Dim count = If(_closed, n, n - 1)
-            For i = 0 To count - 1
-                Dim a = Vertices(i), b = Vertices((i + 1) Mod n)
-                segs.Add(CurveSeg.FromBulge(New Point3d(a.X, a.Y, _elevation), New Point3d(b.X, b.Y, _elevation), a.Bulge))
-            Next
-            Return segs
+            Return RunPieces(Vertices.Count, _closed, AddressOf GetPoint3dAt, AddressOf GetBulgeAt)
         End Function
 
         Friend Overrides Function IsClosedCurve() As Boolean
@@ -515,12 +529,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
 
         Friend Overrides Sub ExplodeInto(result As List(Of Entity))
-            For Each s In Pieces()
-                If s.Length <= 0.000000000001 Then Continue For
-                Dim c = SimpleCurve(s)
-                c.CopyEntityPropsFrom(Me)
-                result.Add(c)
-            Next
+            ExplodePiecesInto(result)
         End Sub
 
         Friend Overrides Function StretchPoints() As List(Of Point3d)

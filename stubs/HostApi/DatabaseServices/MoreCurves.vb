@@ -112,13 +112,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
 
         Friend Overrides Function Pieces() As List(Of CurveSeg)
-            Dim segs As New List(Of CurveSeg)
-            Dim n = Vertices.Count
-            Dim count = If(_closed, n, n - 1)
-            For i = 0 To count - 1
-                segs.Add(CurveSeg.FromBulge(VertexPoint(i), VertexPoint((i + 1) Mod n), Vertices(i).Bulge))
-            Next
-            Return segs
+            Return RunPieces(Vertices.Count, _closed, AddressOf VertexPoint, Function(i) Vertices(i).Bulge)
         End Function
 
         Friend Overrides Function IsClosedCurve() As Boolean
@@ -140,12 +134,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
 
         Friend Overrides Sub ExplodeInto(result As List(Of Entity))
-            For Each s In Pieces()
-                If s.Length <= 0.000000000001 Then Continue For
-                Dim c = SimpleCurve(s)
-                c.CopyEntityPropsFrom(Me)
-                result.Add(c)
-            Next
+            ExplodePiecesInto(result)
         End Sub
 
         Friend Overrides Function StretchPoints() As List(Of Point3d)
@@ -241,12 +230,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
 
         Friend Overrides Function Pieces() As List(Of CurveSeg)
-            Dim segs As New List(Of CurveSeg)
-            Dim n = Points.Count
-            For i = 0 To If(_closed, n, n - 1) - 1
-                segs.Add(CurveSeg.Line(Points(i), Points((i + 1) Mod n)))
-            Next
-            Return segs
+            Return RunPieces(Points.Count, _closed, Function(i) Points(i))
         End Function
 
         Friend Overrides Function IsClosedCurve() As Boolean
@@ -264,12 +248,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
 
         Friend Overrides Sub ExplodeInto(result As List(Of Entity))
-            For Each s In Pieces()
-                If s.Length <= 0.000000000001 Then Continue For
-                Dim c As New Line(s.P1, s.P2)
-                c.CopyEntityPropsFrom(Me)
-                result.Add(c)
-            Next
+            ExplodePiecesInto(result)
         End Sub
 
         Friend Overrides Function StretchPoints() As List(Of Point3d)
@@ -381,12 +360,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
 
         Friend Overrides Function Pieces() As List(Of CurveSeg)
-            Dim segs As New List(Of CurveSeg)
-            Dim n = ControlPoints.Count
-            For i = 0 To If(_closed, n, n - 1) - 1
-                segs.Add(CurveSeg.Line(ControlPoints(i), ControlPoints((i + 1) Mod n)))
-            Next
-            Return segs
+            Return RunPieces(ControlPoints.Count, _closed, Function(i) ControlPoints(i))
         End Function
 
         Friend Overrides Function IsClosedCurve() As Boolean
