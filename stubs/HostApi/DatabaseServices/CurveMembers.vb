@@ -76,6 +76,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return segs
         End Function
 
+        ''' <summary>The extents of the points (none without points).</summary>
+        Friend Shared Function PointExtents(points As List(Of Point3d), ByRef ext As Extents3d) As Boolean
+            If points.Count = 0 Then Return False
+            ext = ExtentsOf(points)
+            Return True
+        End Function
+
         ''' <summary>A line or arc entity (with this curve's properties) for each piece that has a length.</summary>
         Friend Sub ExplodePiecesInto(result As List(Of Entity))
             For Each s In Pieces()

@@ -203,7 +203,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
             Set(value As String)
                 AssertWrite()
-                Points = PointList.Parse(value).Select(Function(n) New Point3d(n(0), n(1), If(n.Length > 2, n(2), 0))).ToList()
+                Points = PointList.ParsePoints(value)
             End Set
         End Property
 
@@ -256,9 +256,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
 
         Friend Overrides Function TryGetExtents(ByRef ext As Extents3d) As Boolean
-            If Points.Count = 0 Then Return False
-            ext = ExtentsOf(Points)
-            Return True
+            Return PointExtents(Points, ext)
         End Function
 
         Friend Overrides Sub TransformGeometry(m As Matrix3d)
@@ -311,7 +309,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
             Set(value As String)
                 AssertWrite()
-                ControlPoints = PointList.Parse(value).Select(Function(n) New Point3d(n(0), n(1), If(n.Length > 2, n(2), 0))).ToList()
+                ControlPoints = PointList.ParsePoints(value)
             End Set
         End Property
 
@@ -372,9 +370,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
 
         Friend Overrides Function TryGetExtents(ByRef ext As Extents3d) As Boolean
-            If ControlPoints.Count = 0 Then Return False
-            ext = ExtentsOf(ControlPoints)
-            Return True
+            Return PointExtents(ControlPoints, ext)
         End Function
 
         Friend Overrides Sub TransformGeometry(m As Matrix3d)
@@ -390,6 +386,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Shared Function Parse(text As String) As List(Of Double())
             Return If(text, "").Split({";"c}, StringSplitOptions.RemoveEmptyEntries).
                 Select(Function(p) p.Split(","c).Select(Function(x) Double.Parse(x.Trim(), NumberStyles.Float, CultureInfo.InvariantCulture)).ToArray()).ToList()
+        End Function
+
+        ''' <summary>The points of the text (Z 0 where a point has two numbers only).</summary>
+        Friend Shared Function ParsePoints(text As String) As List(Of Point3d)
+            Return Parse(text).Select(Function(n) New Point3d(n(0), n(1), If(n.Length > 2, n(2), 0))).ToList()
         End Function
 
         Friend Shared Function Format(points As IEnumerable(Of Point3d)) As String
