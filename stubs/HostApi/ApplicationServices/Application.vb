@@ -29,7 +29,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices.Core
             End Get
         End Property
 
-        ''' <summary>The host's COM application object (supplied by HostStandIn.Host.ComApplicationFactory).</summary>
+        ''' <summary>The host's COM application object (made by HostStandIn.Host.ComApplication).</summary>
         Public Shared ReadOnly Property AcadApplication As Object
             Get
                 Return HostStandIn.Host.ComApplication

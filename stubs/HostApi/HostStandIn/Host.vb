@@ -124,12 +124,10 @@ Namespace HostStandIn
         End Property
         Private Shared _output As IO.TextWriter
 
-        ''' <summary>Makes the host's COM application object (Application.AcadApplication) when it is first asked for.</summary>
-        Public Shared Property ComApplicationFactory As Func(Of Object) = AddressOf Autodesk.AutoCAD.Interop.AcadApplication.Create
-
+        ''' <summary>The host's COM application object (Application.AcadApplication), made when it is first asked for.</summary>
         Friend Shared ReadOnly Property ComApplication As Object
             Get
-                If _comApplication Is Nothing AndAlso ComApplicationFactory IsNot Nothing Then _comApplication = ComApplicationFactory.Invoke()
+                If _comApplication Is Nothing Then _comApplication = New Autodesk.AutoCAD.Interop.AcadApplication()
                 Return _comApplication
             End Get
         End Property

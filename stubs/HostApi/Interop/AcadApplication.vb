@@ -1,5 +1,5 @@
 ' Part of the host stand-in (the host's COM API), written from the project's calls: the application as a
-' COM object (AcadApplication, from Application.AcadApplication; HostStandIn.Host.ComApplicationFactory
+' COM object (AcadApplication, from Application.AcadApplication; HostStandIn.Host.ComApplication
 ' makes it), its documents and its preferences. There is one for the host; it keeps one AcadDocument for
 ' each document it has seen. The host program shows no window and no view: HWND is 0, and zooming has
 ' nothing to draw. No other COM servers or native applications are registered with it.
@@ -35,18 +35,12 @@ Namespace Autodesk.AutoCAD.Interop
             If manager.MdiActiveDocument IsNot Nothing Then Seen(manager.MdiActiveDocument)
         End Sub
 
-        ''' <summary>The host's COM application (made through HostStandIn.Host.ComApplicationFactory, which is set to Create if empty).</summary>
+        ''' <summary>The host's COM application (the one HostStandIn.Host makes).</summary>
         Friend Shared ReadOnly Property Current As AcadApplication
             Get
-                If HostStandIn.Host.ComApplicationFactory Is Nothing Then HostStandIn.Host.ComApplicationFactory = AddressOf Create
                 Return CType(HostStandIn.Host.ComApplication, AcadApplication)
             End Get
         End Property
-
-        ''' <summary>Makes the COM application (for HostStandIn.Host.ComApplicationFactory).</summary>
-        Public Shared Function Create() As Object
-            Return New AcadApplication()
-        End Function
 
         Private Sub Seen(doc As Document)
             SyncLock _seen
