@@ -249,11 +249,16 @@ Public Class LibraryHostTests
             Host.Execute("TT_CHANGE")
             Assert.Single(batches)
             Assert.Single(appended)
+            watcher.EnableEvents = True
         Finally
             TORTERIOAcDocDB.SharedExit()
         End Try
         Assert.Null(TORTERIOAcDocDB.RunningInstance)
+        ' After the exit no event of the drawing or the application reaches the listener.
+        Host.Execute("TT_CHANGE")
+        CoreApp.SetSystemVariable("INSBASE", New Point3d(1, 0, 0))
         CoreApp.SetSystemVariable("OSMODE", 0)
+        Assert.Single(appended)
         Assert.Equal(2, variables.Count)
     End Sub
 

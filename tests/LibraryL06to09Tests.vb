@@ -33,6 +33,7 @@ Public Class LibraryL06to09Tests
             "BlockTableRecord Name=FENSTER",
             "BlockTableRecord Name=PLAN IsFromExternalReference=True PathName=/plaene/plan.dwg",
             "BlockTableRecord Name=PLAN|DOOR",
+            "BlockTableRecord Name=NEBEN IsFromExternalReference=True PathName=sub/xref2.dwg",
             "BlockTableRecord Name=*Paper_Space",
             "BlockReference Handle=30 Block=TUER Position=0,0,0",
             "BlockReference Handle=31 Block=*U1 Position=10,0,0",
@@ -41,6 +42,7 @@ Public Class LibraryL06to09Tests
         Dim db = doc.Database
         Dim lib1 = TestDrawing.NewFolder()
         Dim ventil = WriteDwg(lib1, IO.Path.Combine("SUB", "Ventil.dwg"), "Circle Radius=1")
+        Dim valve = WriteDwg(lib1, IO.Path.Combine("Sub2", "valve.dwg"), "Circle Radius=1")
         Using ta = db.TransactionManager.StartTransaction()
             Assert.Equal("30 32", Hs(TORTERIOAcTools.getDBObjIDCol_ByBlockNamesLayoutsOnly(doc, "tuer,fen?ter", "")))
             Assert.Equal("30 31", Hs(TORTERIOAcTools.getBlockRefsByName(ta, db, "TUER.dwg")))
@@ -57,17 +59,22 @@ Public Class LibraryL06to09Tests
             Assert.Equal("TUER", TORTERIOAcTools.BlockNameToFullName(ta, db, "tuer.dwg", {lib1}, False))
             Assert.Equal(ventil, TORTERIOAcTools.BlockNameToFullName(ta, doc, "VENTIL", {"/gibt/es/nicht", lib1}, True))
             Assert.Equal("", TORTERIOAcTools.BlockNameToFullName(ta, db, "VENTIL", {lib1}, False))
+            ' The subfolder of a relative name is taken in the case it is given.
+            Assert.Equal(valve, TORTERIOAcTools.BlockNameToFullName(ta, db, "Sub2\valve", {lib1}, False))
             Assert.True(TORTERIOAcTools.isReferenced(ta, CType(ta.GetObject(Id(db, "33"), OpenMode.ForRead), BlockReference)))
             Assert.False(TORTERIOAcTools.isReferenced(ta, variant1))
             Dim xrefs As Collection = Nothing
             Assert.True(TORTERIOAcTools.getXRefFullnamesInDwg(db, xrefs))
-            Assert.Equal({"/plaene/plan.dwg"}, xrefs.Cast(Of String)())
+            ' A relative xref path is joined to the drawing's folder.
+            Assert.Equal({"/plaene/plan.dwg", IO.Path.Combine(IO.Path.GetDirectoryName(db.Filename), "sub/xref2.dwg")}, xrefs.Cast(Of String)())
             Assert.Equal(TORTERIOAcTools.getModelSpaceID(db), TORTERIOAcTools.getModelSpace(ta, db, OpenMode.ForRead).ObjectId)
             Assert.Equal("*Model_Space", TORTERIOAcTools.getActiveSpace(ta, db, OpenMode.ForRead).Name)
         End Using
         Assert.Equal("C:\a", TORTERIOAcTools.getDirName("C:\a\b.dwg"))
         Assert.Equal("b", TORTERIOAcTools.getFileName("C:\a\b.DWG", False))
         Assert.Equal("b.DWG", TORTERIOAcTools.getFileName("b.DWG", True))
+        Assert.Equal("/tmp/a", TORTERIOAcTools.getDirName("/tmp/a/b.dwg"))
+        Assert.Equal("b", TORTERIOAcTools.getFileName("/tmp/a/b.dwg", False))
     End Sub
 
     ' ---- L7 insert from a drawing file ----
@@ -268,10 +275,13 @@ Public Class LibraryL06to09Tests
             "Line Owner=PUMPE StartPoint=0,0,0 EndPoint=1,0,0",
             "BlockTableRecord Name=ANDERS",
             "Line Owner=ANDERS StartPoint=0,0,0 EndPoint=1,0,0",
+            "BlockTableRecord Name=VENTIL",
+            "Line Owner=VENTIL StartPoint=0,0,0 EndPoint=1,0,0",
             "BlockReference Handle=30 Block=PUMPE Position=0,0,0")
         Dim db = doc.Database
         Dim folder = TestDrawing.NewFolder()
         WriteDwg(folder, IO.Path.Combine("unter", "PUMPE.DWG"), "Database Insbase=5,0,0", "Circle Center=5,0,0 Radius=1")
+        WriteDwg(folder, "VENTIL.dwg", "Circle Center=0,0,0 Radius=2")
         TORTERIOAcadTools_BlockTools.BlockDefUpdate(db, folder, True, False)
         Using ta = db.TransactionManager.StartTransaction()
             Dim pumpe = TORTERIOAcTools.getBlockDef(ta, db, "PUMPE", OpenMode.ForRead)
@@ -279,6 +289,9 @@ Public Class LibraryL06to09Tests
             Assert.Equal(1, c.Count)
             Assert.Equal(Point3d.Origin, CType(c(0), Circle).Center)
             Assert.Equal(1, TORTERIOAcTools.getBlockDef(ta, db, "ANDERS", OpenMode.ForRead).Cast(Of ObjectId)().Count())
+            ' A drawing named *.dwg is found as well.
+            Dim ventil = TORTERIOAcTools.getBlockDef(ta, db, "VENTIL", OpenMode.ForRead).Cast(Of ObjectId)().Select(Function(i) ta.GetObject(i, OpenMode.ForRead))
+            Assert.Equal(2.0, CType(Assert.Single(ventil), Circle).Radius)
         End Using
         Dim before = MessagesLastID()
         TORTERIOAcadTools_BlockTools.BlockDefUpdate(db, IO.Path.Combine(folder, "fehlt"), False, False)

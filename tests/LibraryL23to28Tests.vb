@@ -98,6 +98,16 @@ Public Class LibraryL23to28Tests
         Assert.Equal({"Unbekannter Fehler aufgetreten"}, MessagesSince(id))
     End Sub
 
+    <Fact>
+    Public Sub L23_CreateBPolyReadsTheViewAndEndsAtTheHostsNativePixelCall()
+        Dim doc = TestDrawing.Open("bpoly4.dwg", Crossing)
+        Dim before = Host.ListDrawing(doc.Database)
+        Host.Input.Enqueue("3,4")
+        ' VIEWCTR and SCREENSIZE are read; the pixel↔world conversion is the host's native one, not here.
+        Assert.Throws(Of DllNotFoundException)(Sub() TORTERIOAcBPoly.createBPoly(doc))
+        Assert.Equal(before, Host.ListDrawing(doc.Database))
+    End Sub
+
     ' ---------------- L24 KPoly ----------------
 
     Private Shared Function PathLength(pts As IEnumerable(Of Point2d)) As Double
@@ -324,7 +334,9 @@ Public Class LibraryL23to28Tests
             "LayerTableRecord Handle=11 Name=HIDE",
             "LayerTableRecord Handle=12 Name=ONLYTEMPLATE",
             "BlockTableRecord Handle=20 Name=*Paper_Space1",
-            "Layout Handle=21 LayoutName=Plan Block=*Paper_Space1 TabOrder=2 Device=Plotter.pc3 Media=ISO_A3",
+            "Layout Handle=21 LayoutName=Plan Block=*Paper_Space1 TabOrder=2 Device=Plotter.pc3 Media=ISO_A3 PlotSettingsName=Seite1",
+            "DBDictionary Handle=30 Key=ACAD_PLOTSETTINGS",
+            "PlotSettings Handle=31 Owner=30 Key=Seite1 PlotSettingsName=Seite1 Device=Seite.pc3 Media=ISO_A1",
             "Viewport Handle=22 Owner=*Paper_Space1 CenterPoint=100,100,0 Width=150 Height=100 FrozenLayers=11,12 XData=""1001=ACAD|1000=MVIEW""",
             "Line Handle=23 Owner=*Paper_Space1 StartPoint=0,0,0 EndPoint=420,0,0"})
         Return file
@@ -349,6 +361,9 @@ Public Class LibraryL23to28Tests
             Dim frozen = vp.GetFrozenLayers().Cast(Of ObjectId)().Select(Function(id) CType(ta.GetObject(id, OpenMode.ForRead), LayerTableRecord)).OrderBy(Function(l) l.Name).ToArray()
             Assert.Equal({"HIDE", "ONLYTEMPLATE"}, frozen.Select(Function(l) l.Name).ToArray())
             Assert.Equal("2A", frozen(0).Handle.ToString())
+            ' The page setup the layout names comes along from the template.
+            Dim seite = CType(ta.GetObject(CType(ta.GetObject(db.PlotSettingsDictionaryId, OpenMode.ForRead), DBDictionary).GetAt("Seite1"), OpenMode.ForRead), PlotSettings)
+            Assert.Equal({"Seite1", "Seite.pc3", "ISO_A1"}, {seite.PlotSettingsName, seite.PlotConfigurationName, seite.CanonicalMediaName})
         End Using
     End Sub
 
@@ -372,7 +387,9 @@ Public Class LibraryL23to28Tests
         Dim doc = TestDrawing.Open("layout2.dwg",
             "BlockTableRecord Name=*Paper_Space1",
             "Layout LayoutName=Plan Block=*Paper_Space1 TabOrder=2",
-            "Line Owner=*Paper_Space1 EndPoint=5,0,0")
+            "Line Owner=*Paper_Space1 EndPoint=5,0,0",
+            "DBDictionary Handle=40 Key=ACAD_PLOTSETTINGS",
+            "PlotSettings Owner=40 Key=Seite1 PlotSettingsName=Seite1 Device=Eigen.pc3")
         Dim db = doc.Database
         Dim template = WriteTemplate()
         Dim regen As Boolean

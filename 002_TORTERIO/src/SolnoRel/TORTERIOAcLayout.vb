@@ -318,11 +318,11 @@ Public Class TORTERIOAcLayout
                                 'check, whether the copied layout has the right plotsettings attached
                                 Dim plotsetdic As DBDictionary = DirectCast(CurrentAcadDocTrAct.GetObject(AcadDoc.Database.PlotSettingsDictionaryId, OpenMode.ForRead), DBDictionary)
                                 ' This runs only when the copied layout names a page setup that
-                                ' the current drawing's dictionary already contains. A page setup
-                                ' of that name is then created and filled from the template's
+                                ' the current drawing's dictionary does not contain yet. A page
+                                ' setup of that name is then created and filled from the template's
                                 ' entry. A template without that entry throws, which discards the
                                 ' whole import.
-                                If Not String.IsNullOrEmpty(newlayout.PlotSettingsName) AndAlso plotsetdic.Contains(newlayout.PlotSettingsName) Then
+                                If Not String.IsNullOrEmpty(newlayout.PlotSettingsName) AndAlso Not plotsetdic.Contains(newlayout.PlotSettingsName) Then
 
                                     plotsetdic.UpgradeOpen()
                                     Dim newplotset As New PlotSettings(newlayout.ModelType)

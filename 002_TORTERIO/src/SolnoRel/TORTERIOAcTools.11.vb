@@ -249,11 +249,11 @@ Namespace SolnoRel
                     BNU = (BNU & ".dwg").ToUpper
 
                     Dim shType2Subpath As String = ""
-                    ' Splits a relative name, for example "SUB\VALVE.DWG" becomes subfolder "SUB"
-                    ' and file "VALVE.DWG". The subfolder is then looked up under each search
-                    ' root.
+                    ' Splits a relative name, for example "Sub\Valve" becomes subfolder "Sub" (in
+                    ' the caller's case) and file "VALVE.DWG". The subfolder is then looked up
+                    ' under each search root.
                     If Not BNU.IndexOf("\"c) < 0 Then
-                        shType2Subpath = Left(BNU, BNU.LastIndexOf("\"c))
+                        shType2Subpath = Left(BlockName, BNU.LastIndexOf("\"c))
                         BNU = BNU.Substring(BNU.LastIndexOf("\"c) + 1)
                     End If
 

@@ -471,11 +471,11 @@ Partial Public Class TORTERIOAcTools
     Public Shared Function getDirName(FullFileName As String) As String
         Dim RetVal As String = ""
         If FullFileName.Length > 0 Then
-            If FullFileName.IndexOf("\"c) >= 0 Then
-                ' Returns the text before the last backslash, without a trailing backslash.
-                ' Example: "C:\a\b.dwg" gives "C:\a". Input with no backslash is returned whole,
+            If FullFileName.IndexOfAny({"\"c, IO.Path.DirectorySeparatorChar}) >= 0 Then
+                ' Returns the text before the last backslash or path separator, without it.
+                ' Example: "C:\a\b.dwg" gives "C:\a". Input with neither is returned whole,
                 ' and an empty string returns "".
-                RetVal = Left(FullFileName, FullFileName.LastIndexOf("\"c))
+                RetVal = Left(FullFileName, FullFileName.LastIndexOfAny({"\"c, IO.Path.DirectorySeparatorChar}))
             Else
                 RetVal = FullFileName
             End If
@@ -485,10 +485,10 @@ Partial Public Class TORTERIOAcTools
     End Function
 
     Public Shared Function getFileName(FullFileName As String, WithExtension As Boolean) As String
-        ' Mid is 1-based, so LastIndexOf + 2 starts just after the last backslash. With no
-        ' backslash it starts at 1 and the whole string is taken. Example: "C:\a\b.DWG" with
-        ' WithExtension False gives "b".
-        Dim RetVal As String = Mid(FullFileName, FullFileName.LastIndexOf("\"c) + 2)
+        ' Mid is 1-based, so LastIndexOfAny + 2 starts just after the last backslash or path
+        ' separator. With neither it starts at 1 and the whole string is taken. Example:
+        ' "C:\a\b.DWG" with WithExtension False gives "b".
+        Dim RetVal As String = Mid(FullFileName, FullFileName.LastIndexOfAny({"\"c, IO.Path.DirectorySeparatorChar}) + 2)
         If Not WithExtension Then
             ' Only a ".dwg" extension is removed, compared ignoring case.
             If RetVal.ToUpper.EndsWith(".DWG") Then

@@ -203,13 +203,15 @@ Public Class TORTERIOAcDocDB
 
         If pAcadAppHandlerActive Then
             Try
-                ' Only the application-level handler needs explicit removal; database and editor
-                ' events are bound through WithEvents fields.
+                ' The application-level handler needs explicit removal; database and editor
+                ' events are bound through WithEvents fields, let go of below.
                 RemoveHandler Autodesk.AutoCAD.ApplicationServices.Core.Application.SystemVariableChanged, AddressOf pAcadApp_SysvarChanged
                 pAcadAppHandlerActive = False
             Catch ex As System.Exception
             End Try
         End If
+        pAcadDocDB_Event = Nothing
+        pAcadDocED_State = Nothing
         pRunningInstance = Nothing
         pIsFinalized = True
 

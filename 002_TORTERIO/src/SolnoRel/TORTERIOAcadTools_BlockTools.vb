@@ -179,9 +179,9 @@ Public Class TORTERIOAcadTools_BlockTools
             Dim FileListReadOnlyColl As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = Nothing
             'get all file-paths in Directory (check for sub-Directories according to Input-parameter
             If SearchRecursive Then
-                FileListReadOnlyColl = My.Computer.FileSystem.GetFiles(DirName, FileIO.SearchOption.SearchAllSubDirectories, {"*.DWG"})
+                FileListReadOnlyColl = My.Computer.FileSystem.GetFiles(DirName, FileIO.SearchOption.SearchAllSubDirectories, {"*.DWG", "*.dwg"})
             Else
-                FileListReadOnlyColl = My.Computer.FileSystem.GetFiles(DirName, FileIO.SearchOption.SearchTopLevelOnly, {"*.DWG"})
+                FileListReadOnlyColl = My.Computer.FileSystem.GetFiles(DirName, FileIO.SearchOption.SearchTopLevelOnly, {"*.DWG", "*.dwg"})
             End If
 
             If FileListReadOnlyColl IsNot Nothing Then

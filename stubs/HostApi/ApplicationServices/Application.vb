@@ -21,7 +21,8 @@ Namespace Autodesk.AutoCAD.ApplicationServices.Core
             {"CVPORT", CShort(2)},
             {"FILEDIA", CShort(1)},
             {"EXPERT", CShort(0)},
-            {"OFFSETGAPTYPE", CShort(0)}}
+            {"OFFSETGAPTYPE", CShort(0)},
+            {"SCREENSIZE", New Geometry.Point2d(800, 600)}}
 
         Public Shared ReadOnly Property DocumentManager As DocumentCollection
             Get
@@ -41,6 +42,12 @@ Namespace Autodesk.AutoCAD.ApplicationServices.Core
             Select Case name.ToUpperInvariant()
                 Case "LASTPROMPT" : Return Editor.LastPrompt
                 Case "PLATFORM" : Return Environment.OSVersion.ToString() & If(Environment.Is64BitProcess, " (x64)", " (x86)")
+                Case "VIEWCTR"
+                    ' The host program's one view (SCREENSIZE pixels) shows the drawing's extents, as
+                    ' GetCurrentAcGsView does; its centre is given in the user coordinate system.
+                    Dim doc = _documents.MdiActiveDocument
+                    Dim lo = doc.Database.Extmin, hi = doc.Database.Extmax
+                    Return (lo + (hi - lo) / 2).TransformBy(doc.Editor.CurrentUserCoordinateSystem.Inverse())
             End Select
             Dim db = HostApplicationServices.WorkingDatabase
             If db IsNot Nothing Then

@@ -109,6 +109,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Set
         End Property
 
+        <Saved>
         Public Property PlotSettingsName As String
             Get
                 Return _name
