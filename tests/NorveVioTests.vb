@@ -58,7 +58,7 @@ Public Class NorveVioTests
         Host.Execute("ATTPOSCHANGE")
         Assert.Equal(New Point3d(1, -2, 0), Att(doc, "101").Position)
         Assert.Equal(New Point3d(1, 1, 0), Att(doc, "102").Position)
-        Assert.Equal(New Point3d(2, 1, 0), Att(doc, "101").AlignmentPoint)
+        Assert.Equal(New Point3d(2, -2, 0), Att(doc, "101").AlignmentPoint)
         Assert.Equal(0, Host.Input.Count)
     End Sub
 

@@ -60,13 +60,18 @@ Public Class cLayoutGen
 
                     If att1 IsNot Nothing AndAlso att2 IsNot Nothing Then
 
-                        ' Temporary copy for the swap. Only Position changes; alignment points
-                        ' stay as they are.
+                        ' Temporary copy for the swap. Alignment points are swapped too, so
+                        ' justified attributes actually change places.
                         Dim dummy As Point3d = att1.Position
 
                         att1.Position = att2.Position
                         att2.Position = dummy
+
+                        Dim dummy2 As Point3d = att1.AlignmentPoint
+                        att1.AlignmentPoint = att2.AlignmentPoint
+                        att2.AlignmentPoint = dummy2
                         ta.Commit()
+                        ta.Dispose()
                     Else
                         ta.Dispose()
                         cont = False
@@ -136,6 +141,7 @@ Public Class cLayoutGen
                         ta.AddNewlyCreatedDBObject(cir, True)
 
                         ta.Commit()
+                        ta.Dispose()
                     Else
                         ta.Dispose()
                         cont = False
@@ -192,6 +198,7 @@ Public Class cLayoutGen
 
                         If dragStatus = PromptStatus.OK Then
                             ta.Commit()
+                            ta.Dispose()
                         Else
                             ta.Dispose()
                             cont = False
@@ -276,6 +283,7 @@ Public Class cLayoutGen
                                 block.ScaleFactors = New Scale3d(ScaleX, ScaleY, ScaleZ)
 
                                 ta.Commit()
+                                ta.Dispose()
                                 block = Nothing
                             Else
                                 ta.Dispose()
@@ -341,6 +349,7 @@ Public Class cLayoutGen
                             block.Position = pt1
 
                             ta.Commit()
+                            ta.Dispose()
                             block = Nothing
                         Else
                             ta.Dispose()
@@ -424,6 +433,7 @@ Public Class cLayoutGen
 
                     If cont Then
                         ta.Commit()
+                        ta.Dispose()
                     Else
                         ta.Dispose()
                     End If
