@@ -27,7 +27,7 @@ Friend Module AcadVersionSpecific
 
     '  DLL-Aufruf um ein Drawing unabhängig von der aktuellen Zeichnung anzeigen zu lassen
     <DllImport("acdb17.dll", EntryPoint:="?acdbDisplayPreviewFromDwg@@YA_NPB_WPAXPBK@Z", CharSet:=CharSet.Unicode, CallingConvention:=CallingConvention.Cdecl)> _
-    Public Function acdbDisplayPreviewFromDwg(ByVal FileName As String, ByVal Hwnd As IntPtr, ByVal BackColor As Integer) As Integer
+    Public Function acdbDisplayPreviewFromDwg(ByVal FileName As String, ByVal Hwnd As IntPtr, ByRef BackColor As Integer) As Integer
     End Function
 
   ''' <summary>
