@@ -82,11 +82,11 @@ Public Module AcadVersionSpecific
 	Public Function addClipFilter64(pBlkRef As IntPtr, pFilter As IntPtr) As IntPtr
 	End Function
 	<DllImport("acdb24.dll", CharSet:=CharSet.Unicode, CallingConvention:=CallingConvention.Cdecl, EntryPoint:="?acdbDisplayPreviewFromDwg@@YA_NPB_WPAXPBI@Z")> _
-	Public Function acdbDisplayPreviewFromDwg32(ByVal FileName As String, Hwnd As IntPtr, BackColor As Integer) As Integer
+	Public Function acdbDisplayPreviewFromDwg32(ByVal FileName As String, Hwnd As IntPtr, ByRef BackColor As Integer) As Integer
 	End Function
 
 	<DllImport("acdb24.dll", CharSet:=CharSet.Unicode, CallingConvention:=CallingConvention.Cdecl, EntryPoint:="?acdbDisplayPreviewFromDwg@@YA_NPEB_WPEAXPEBI@Z")> _
-	Public Function acdbDisplayPreviewFromDwg64(ByVal FileName As String, Hwnd As IntPtr, BackColor As Integer) As Integer
+	Public Function acdbDisplayPreviewFromDwg64(ByVal FileName As String, Hwnd As IntPtr, ByRef BackColor As Integer) As Integer
 	End Function
 
 	<DllImportAttribute("accore.dll", CharSet:=CharSet.Ansi, CallingConvention:=CallingConvention.Cdecl, EntryPoint:="?acedRegisterFilterWinMsg@@YAHQ6AHPAUtagMSG@@@Z@Z")>
@@ -470,7 +470,7 @@ Public Module AcadVersionSpecific
 		' specular are ignored.
 		If MatDict.Contains(MatName) = False Then
 			Dim TmpMat As New Material()
-			Dim TmpMColor As New AcGi.MaterialColor(AcGi.Method.Override, 1.0, New EntityColor(MatColor.ToArgb))
+			Dim TmpMColor As New AcGi.MaterialColor(AcGi.Method.Override, 1.0, New EntityColor(MatColor.R, MatColor.G, MatColor.B))
 			TmpMat.Name = MatName
 			TmpMat.Diffuse = New AcGi.MaterialDiffuseComponent(TmpMColor, Nothing)
 			TmpMat.Specular = New AcGi.MaterialSpecularComponent(TmpMColor, Nothing, Specular)
@@ -495,7 +495,7 @@ Public Module AcadVersionSpecific
 			' UseTextureAsBump is set.
 			Dim mapDiff As New AcGi.MaterialMap(AcGi.Source.File, imageTexture, 1.0, TmpMapper)
 			Dim TmpMat As New Material()
-			Dim TmpMColor As New AcGi.MaterialColor(AcGi.Method.Override, 1.0, New EntityColor(MatColor.ToArgb))
+			Dim TmpMColor As New AcGi.MaterialColor(AcGi.Method.Override, 1.0, New EntityColor(MatColor.R, MatColor.G, MatColor.B))
 			TmpMat.Name = MatName
 			TmpMat.Diffuse = New AcGi.MaterialDiffuseComponent(TmpMColor, mapDiff)
 			TmpMat.Specular = New AcGi.MaterialSpecularComponent(TmpMColor, mapDiff, Specular)
