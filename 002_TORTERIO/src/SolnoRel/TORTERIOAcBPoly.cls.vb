@@ -200,6 +200,14 @@ Public Class TORTERIOAcBPoly
                 Next
             End If
 
+            ' Pieces that did not enter the data are released here; entered ones are released by BPolyData.myFinalize.
+            For Each CPiece As Curve In explodedEnts
+                If CPiece.IsTransactionResident = False AndAlso CPiece.IsDisposed = False Then
+                    Dim PieceKey As String = BPolyEnt.getKey(CPiece)
+                    If retData.pInterSectionEntColl.Contains(PieceKey) = False OrElse CType(retData.pInterSectionEntColl(PieceKey), BPolyEnt).pCurve IsNot CPiece Then CPiece.Dispose()
+                End If
+            Next
+
         End If
 
 
@@ -276,7 +284,7 @@ Public Class TORTERIOAcBPoly
         Dim retValue As Point3d
         Dim PrPtRes As PromptPointResult = AcadDoc.Editor.GetPoint(MsgText)
         If Not PrPtRes Is Nothing AndAlso PrPtRes.Status = PromptStatus.OK Then
-            retValue = PrPtRes.Value
+            retValue = PrPtRes.Value.TransformBy(AcadDoc.Editor.CurrentUserCoordinateSystem)
         Else
             Throw New Exception(ErrReturnText)
         End If
@@ -393,6 +401,11 @@ Public Class TORTERIOAcBPoly
             If pInterSectionEntColl Is Nothing = False AndAlso pInterSectionEntColl.Count > 0 Then
                 For Each cEnt As BPolyEnt In pInterSectionEntColl
                     cEnt.myFinalize()
+                Next
+            End If
+            If pInterSectionPntColl Is Nothing = False AndAlso pInterSectionPntColl.Count > 0 Then
+                For Each cPnt As BPolyPoint In pInterSectionPntColl
+                    cPnt.myFinalize()
                 Next
             End If
         End Sub
@@ -776,7 +789,7 @@ Public Class TORTERIOAcBPoly
             Try
                 ' The sort value is the distance along the curve to the closest point. Points that
                 ' project onto the start (under 1e-5) get minus their distance from the start.
-                ' Points within 0.1 of the end get their distance from the end added. This way,
+                ' Points that project onto the end get their distance from the end added. This way,
                 ' points off the curve ends still sort before the start or after the end. Example:
                 ' on a curve of length 10, a point 0.002 beyond the end gets 10.002.
                 pDistOnEnt = BaseEnt.pCurve.GetDistAtPoint(BaseEnt.pCurve.GetClosestPointTo(pPnt, False))
@@ -784,7 +797,7 @@ Public Class TORTERIOAcBPoly
                     'Prüfen ob Pnt = Startpnt Baseent
                     Dim DistStart As Double = BaseEnt.pCurve.StartPoint.DistanceTo(pPnt)
                     If DistStart <> pDistOnEnt Then pDistOnEnt = -1 * DistStart
-                ElseIf pDistOnEnt > TORTERIOAcTools.CurveLength(BaseEnt.pCurve) - 0.1 Then
+                ElseIf pDistOnEnt > TORTERIOAcTools.CurveLength(BaseEnt.pCurve) - 0.00001 Then
                     'Prüfen ob Dist = endwert
                     Dim Distend As Double = BaseEnt.pCurve.EndPoint.DistanceTo(pPnt)
                     If Distend <> pDistOnEnt Then pDistOnEnt += Distend
@@ -832,7 +845,7 @@ Public Class TORTERIOAcBPoly
         End Sub
 
         Friend Sub myFinalize()
-            If pSegEnt.IsTransactionResident = False Then pSegEnt.Dispose()
+            If pSegEnt Is Nothing = False AndAlso pSegEnt.IsTransactionResident = False AndAlso pSegEnt.IsDisposed = False Then pSegEnt.Dispose()
         End Sub
 
         Friend ReadOnly Property SegDistStart As Double
