@@ -271,6 +271,8 @@ Namespace SolnoRel
                         ' is dropped.
                         If Not DcImg.ContainsKey(ent) Then
                             DcImg.Add(ent, Img)
+                        ElseIf Img IsNot Nothing Then
+                            Img.Dispose()
                         End If
                     End If
                 Next
