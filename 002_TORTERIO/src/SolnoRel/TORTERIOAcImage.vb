@@ -48,14 +48,14 @@ Throw new System.Exception("File does not exist: '" & FullFileName & "' (TORTERI
       ' half the width.
       Dim orig As New Point3d(InsPnt.X - Width / 2, InsPnt.Y, InsPnt.Z)
 
-      Dim actCurImgWidth As Double = RasterImage.Width
-      Dim actCurImgHeight As Double = RasterImage.Height
+      Dim actCurImgWidth As Double = RasterImageDef.Size.X
+      Dim actCurImgHeight As Double = RasterImageDef.Size.Y
 
       ' Scales both sides by one factor to keep the aspect ratio. For example, Width 10 with a
       ' current size of 2 by 1.5 gives factor 5 and a height of 7.5.
       Dim ImageScaleFactor As Double = Width / actCurImgWidth
 
-      RasterImage.Orientation = New CoordinateSystem3d(orig, Vector3d.XAxis * RasterImage.Width * ImageScaleFactor, Vector3d.YAxis * actCurImgHeight * ImageScaleFactor)
+      RasterImage.Orientation = New CoordinateSystem3d(orig, Vector3d.XAxis * actCurImgWidth * ImageScaleFactor, Vector3d.YAxis * actCurImgHeight * ImageScaleFactor)
 
       ' Rotates by Rot radians about the insertion point, around the Z axis.
       RasterImage.TransformBy(Matrix3d.Rotation(Rot, New Vector3d(0, 0, 1), InsPnt))
