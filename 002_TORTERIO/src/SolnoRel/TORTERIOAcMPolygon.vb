@@ -11,6 +11,7 @@ Public Class TORTERIOAcMPolygon
 ''' </summary>
 Public Shared Function getMPolyFromEnt(ByRef Ent As Polyline) As MPolygon
     Dim MPoly2d As MPolygon = Nothing
+    Dim Ent1 As Polyline = Nothing
     Try
         MPoly2d = New MPolygon
         Call MPoly2d.AppendLoopFromBoundary(Ent, False, 0.0001)
@@ -20,7 +21,6 @@ Public Shared Function getMPolyFromEnt(ByRef Ent As Polyline) As MPolygon
             If MPoly2d.Area < 0 Then
                 MPoly2d.Dispose()
                 MPoly2d = Nothing
-                Dim Ent1 As Polyline
                 Ent1 = TORTERIOAcPLine.revertLwPoly(Ent)
                 MPoly2d = New MPolygon
                 Call MPoly2d.AppendLoopFromBoundary(Ent1, False, 0.0001)
@@ -32,6 +32,8 @@ Public Shared Function getMPolyFromEnt(ByRef Ent As Polyline) As MPolygon
             MPoly2d.Dispose()
         End If
     Catch ex As Exception
+        If Not Ent1 Is Nothing Then Ent1.Dispose()
+        If Not MPoly2d Is Nothing Then MPoly2d.Dispose()
         Call TORTERIOMessaging.MessageAdd2("Fehler bei Erstellung eines MPolygons", ex, TORTERIOMessaging.MsgTypes.MsgErr, False, Nothing)
     End Try
 End Function
@@ -51,6 +53,7 @@ Public Shared Function getMPolyFromEnt(ByRef Ent As Polyline2d) As MPolygon
             MPoly2d.Dispose()
         End If
     Catch ex As Exception
+        If Not MPoly2d Is Nothing Then MPoly2d.Dispose()
         Call TORTERIOMessaging.MessageAdd2("Fehler bei Erstellung eines MPolygons", ex, TORTERIOMessaging.MsgTypes.MsgErr, False, Nothing)
     End Try
 End Function
@@ -260,16 +263,17 @@ Public Class MPolygon_TORTERIO
         Else
             getCurvePnts = TORTERIOAcTools.CurveToPoints_SegArcsOnly_noExplode(Curve, SegDist)
         End If
-        If getCurvePnts Is Nothing AndAlso getCurvePnts.Count = 0 Then getCurvePnts = Nothing
+        If getCurvePnts Is Nothing OrElse getCurvePnts.Count = 0 Then getCurvePnts = Nothing
     End Function
 
     ''' <summary>
-    ''' Needs at least one point. The summed angle steps divided by 2π give the winding count. Only
+    ''' Without points the result is False. The summed angle steps divided by 2π give the winding count. Only
     ''' a magnitude within 0.0001 of 1 counts as inside, so a loop wound twice around the point
     ''' reports outside.
     ''' </summary>
     Private Function isInsidePoly(ByRef CurvePnts As Point3dCollection, ByRef Pnt As Point3d) As Boolean
         isInsidePoly = False
+        If CurvePnts Is Nothing OrElse CurvePnts.Count = 0 Then Return False
         Dim Angle As Double = 0
         Dim AngleOld As Double = TORTERIOAcTools.getAngle(Pnt, CurvePnts(0))
         Dim AngleNew As Double = 0
