@@ -53,7 +53,7 @@ Namespace SolnoRel
                                     End If
                                     lDBText.HorizontalMode = lAttRef.HorizontalMode
                                     lDBText.VerticalMode = lAttRef.VerticalMode
-                                    If lDBText.VerticalMode = TextVerticalMode.TextBase AndAlso lDBText.HorizontalMode = TextHorizontalMode.TextLeft Or lDBText.HorizontalMode = TextHorizontalMode.TextAlign Or lDBText.HorizontalMode = TextHorizontalMode.TextFit Then
+                                    If lDBText.VerticalMode = TextVerticalMode.TextBase AndAlso lDBText.HorizontalMode = TextHorizontalMode.TextLeft Then
                                         lDBText.Position = lAttRef.Position
                                     Else
                                         lDBText.AlignmentPoint = lAttRef.AlignmentPoint
@@ -98,7 +98,13 @@ Namespace SolnoRel
                         Next
                     End If
                 Catch ex As Exception
-
+                    TORTERIOMessaging.MessageAdd2("Unknown Error while Block-Explode", ex, TORTERIOMessaging.MsgTypes.All, False, Nothing)
+                    If TrAct Is Nothing AndAlso lTransAct IsNot Nothing Then
+                        lTransAct.Abort()
+                        lTransAct.Dispose()
+                        lTransAct = Nothing
+                        retCol.Clear()
+                    End If
                 End Try
                 If TrAct Is Nothing AndAlso lTransAct IsNot Nothing Then
                     lTransAct.Commit()
@@ -149,6 +155,7 @@ Namespace SolnoRel
                                 Dim static_entity As Entity = convertAttRefToText(TrAct, BlRef, attRef)
                                 If static_entity IsNot Nothing Then retCol.Add(static_entity)
                             End If
+                            attDef.Dispose()
                         Else
                             ' Explode returns new entities that are not yet in the database. They
                             ' are appended together below.
@@ -212,6 +219,8 @@ Namespace SolnoRel
                 new_text.VerticalMode = AttRef.VerticalMode
                 Dim pntPosition As Point3d = getTextPositionPoint(AttRef)
                 setPositionPoint(new_text, pntPosition)
+                ' Aligned and fitted text also needs its second point.
+                If new_text.HorizontalMode = TextHorizontalMode.TextAlign OrElse new_text.HorizontalMode = TextHorizontalMode.TextFit Then new_text.AlignmentPoint = AttRef.AlignmentPoint
 
                 new_text.Normal = AttRef.Normal
                 new_text.WidthFactor = AttRef.WidthFactor
@@ -221,7 +230,7 @@ Namespace SolnoRel
 
             ' After explosion there is no block left to inherit from, so a ByBlock colour (index
             ' 0), linetype and lineweight resolve to the source reference's values.
-            If AttRef.ColorIndex = 0 Then static_entity.ColorIndex = SourceBlkRef.ColorIndex
+            If AttRef.ColorIndex = 0 Then static_entity.Color = SourceBlkRef.Color
             If AttRef.Linetype.ToUpper = "BYBLOCK" Then static_entity.LinetypeId = SourceBlkRef.LinetypeId
 
             If AttRef.LineWeight = LineWeight.ByBlock Then static_entity.LineWeight = SourceBlkRef.LineWeight
