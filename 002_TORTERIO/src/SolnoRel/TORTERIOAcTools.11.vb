@@ -154,6 +154,7 @@ Namespace SolnoRel
 
                 BlRef = New BlockReference(New Point3d(), BlDefID)
                 modSpaceBTR.AppendEntity(BlRef)
+                myTrans.AddNewlyCreatedDBObject(BlRef, True)
 
                 BlRef.ConvertToStaticBlock()
 
