@@ -277,7 +277,8 @@ Namespace SolnoRel
                             trAct = BlRef.Database.TransactionManager.StartTransaction()
                             blRefWork = trAct.GetObject(BlRef.ObjectId, OpenMode.ForWrite)
                         Catch ex As Exception
-                            If Not trAct Is Nothing Then trAct.Dispose()
+                            If Not trAct Is Nothing Then trAct.Dispose() : trAct = Nothing
+                            Throw
                         End Try
                     End If
                     ' The collection is read again from the object that is actually written, so
