@@ -437,9 +437,7 @@ Namespace SolnoRel
 				Case GetType(DatabaseServices.AttributeReference).ToString
 					With DirectCast(DBEnt, DatabaseServices.AttributeReference)
 						Dim DBTextTxt = .TextString
-						If DBTextTxt.Length = 0 Then
-							.TextString = "Tg" & Mid(DBTextTxt, 3)
-						End If
+						.TextString = "Tg" & Mid(DBTextTxt, 3)
 						DirectCast(DBEnt.AcadObject, Interop.Common.AcadEntity).GetBoundingBox(pt1, pt2)
 						.TextString = DBTextTxt
 					End With
