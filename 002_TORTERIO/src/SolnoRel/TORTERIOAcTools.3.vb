@@ -480,6 +480,7 @@ Namespace SolnoRel
 			If DoNow Then
 				pDrawOrderMoveDown_EntColl.Dispose() : pDrawOrderMoveDown_EntColl = Nothing
 				pDrawOrderMoveUp_EntColl.Dispose() : pDrawOrderMoveUp_EntColl = Nothing
+				If Not IsNothing(pAcadDoc) Then RemoveHandler pAcadDoc.Editor.EnteringQuiescentState, AddressOf DrawOrder_DoNow
 				pAcadDoc = Nothing
 			End If
 			On Error GoTo 0
@@ -542,6 +543,15 @@ Namespace SolnoRel
 				End If
 			Catch ex As Exception
 				TORTERIOMessaging.MessageAdd2("Unknown error running DrawOrder", ex, MsgTypes.Err, False, Nothing)
+			Finally
+				If Not TrAc Is Nothing Then
+					TrAc.Dispose()
+					TrAc = Nothing
+				End If
+				If Not _acadDocLock Is Nothing Then
+					_acadDocLock.Dispose()
+					_acadDocLock = Nothing
+				End If
 			End Try
 		End Function
 	#End Region
