@@ -585,7 +585,7 @@ Partial Public Class TORTERIOAcTools
                 Loop
 
                 If _newPoints.Count = 1 Then
-                    _newPoints.Add(_origPoints(_origPoints.Count - 1))
+                    _newPoints.Add(Curve.GetPointAtDist(_ParamEnd))
                 End If
             End If
         Next
