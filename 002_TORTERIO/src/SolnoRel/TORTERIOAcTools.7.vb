@@ -230,6 +230,8 @@ Partial Public Class TORTERIOAcTools
 				End If
 			Loop
 		Catch ex As System.Exception
+			TORTERIOMessaging.MessageAdd2("Fehler bei Objektselektion", ex, TORTERIOMessaging.MsgTypes.ErrorLog, False, Nothing)
+			selectSingle_byGeomName = Nothing
 		Finally
 			If bStartTrans Then
 				If Not AcadTrans Is Nothing Then
@@ -580,6 +582,7 @@ Partial Public Class TORTERIOAcTools
 		If includeSplines Then objectTypes &= ",SPLINE"
 		If includeRegions Then objectTypes &= ",REGION"
 
+		Try
 		Dim selResult As SelectionSet = getSelectionSet_ByObjectType(AcadDoc.Editor, objectTypes, tempLayerNames, ModelSpaceOnly, SelectManual, vbCr & MsgText)
 		If Not selResult Is Nothing AndAlso selResult.GetObjectIds.Length > 0 Then
 			For Each tempID As ObjectId In selResult.GetObjectIds
@@ -602,12 +605,14 @@ Partial Public Class TORTERIOAcTools
 		Else
 		End If
 
+		Finally
 		If bStartTrans Then
 			If Not AcadTrans Is Nothing Then
 				AcadTrans.Dispose()
 				AcadTrans = Nothing
 			End If
 		End If
+		End Try
 		' An empty result is returned as Nothing, not as an empty collection. Callers must test
 		' for Nothing, not for Count = 0.
 		If Not selectMultipleCurves Is Nothing AndAlso selectMultipleCurves.Count = 0 Then selectMultipleCurves = Nothing
