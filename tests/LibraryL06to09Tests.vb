@@ -83,7 +83,8 @@ Public Class LibraryL06to09Tests
         "Database Insbase=0,0,0",
         "Circle Center=0,0,0 Radius=1",
         "AttributeDefinition Tag=NR Prompt=Nummer TextString=V1 Position=1,0,0 Height=0.5",
-        "AttributeDefinition Tag=TYP Prompt=Typ TextString=K Position=1,-1,0 Height=0.5"}
+        "AttributeDefinition Tag=TYP Prompt=Typ TextString=K Position=1,-1,0 Height=0.5",
+        "AttributeDefinition Tag=HERST Prompt=Hersteller TextString=H Position=1,-2,0 Height=0.5 Constant=True"}
 
     <Fact>
     Public Sub L7_BlockIsInsertedFromADrawingFileWithItsAttributes()
@@ -111,6 +112,8 @@ Public Class LibraryL06to09Tests
         Dim atts = TestDrawing.Atts(db, refId.Handle.ToString())
         Assert.Equal("V1", atts("NR"))
         Assert.Equal("K", atts("TYP"))
+        ' A constant attribute is shown by the definition; the reference gets no attribute for it.
+        Assert.False(atts.ContainsKey("HERST"))
         Using ta = db.TransactionManager.StartTransaction()
             Dim nr = TORTERIOAcTools.BlockRefGetAttRef(ta, refId, "NR")
             Assert.Equal(New Point3d(12, 10, 0), nr.Position)
@@ -123,6 +126,7 @@ Public Class LibraryL06to09Tests
             Dim secondRef = CType(ta.GetObject(second, OpenMode.ForRead), BlockReference)
             Assert.Equal("Schacht", secondRef.Name)
             Assert.Equal("V1", TORTERIOAcTools.BlockRefGetAttValue(ta, secondRef.AttributeCollection, "NR"))
+            Assert.Equal(2, secondRef.AttributeCollection.Count)
             Dim schieber = TORTERIOAcTools.BlockRefInsert(ta, ms, "SCHIEBER", bibliothek, New Point3d(5, 0, 0), ObjectId.Null, New Scale3d(1, 1, 1), Math.PI / 2)
             Dim dn = TORTERIOAcTools.BlockRefGetAttRef(ta, schieber, "DN")
             Assert.Equal("100", dn.TextString)
@@ -133,6 +137,8 @@ Public Class LibraryL06to09Tests
             Dim renamedRef = CType(ta.GetObject(renamed, OpenMode.ForRead), BlockReference)
             Assert.Equal("VENTIL_NEU", renamedRef.Name)
             Assert.Equal(0, renamedRef.AttributeCollection.Count)
+            Dim withAtts = TORTERIOAcTools.BlockRefInsertNewName(ta, doc, Nothing, ventil, "VENTIL_NEU", New Point3d(0, 10, 0), ObjectId.Null, New Scale3d(1, 1, 1), 0)
+            Assert.Equal(2, CType(ta.GetObject(withAtts, OpenMode.ForRead), BlockReference).AttributeCollection.Count)
             ta.Commit()
         End Using
     End Sub

@@ -352,6 +352,7 @@ Partial Public Class TORTERIOAcTools
             TransActLoc = TrAct
         End If
 
+        Try
         If Not TransActLoc Is Nothing Then
             Dim AcadBlockTable As BlockTable = TransActLoc.GetObject(AcadDoc.Database.BlockTableId, OpenMode.ForRead, False, True)
 
@@ -391,10 +392,10 @@ Partial Public Class TORTERIOAcTools
                             TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error opening BlockFile ('" & FullFileName & "') into AcadDocCOM", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.Exception, False, Nothing)
                         End Try
                         If Not LibriBlkRef Is Nothing Then
-                            BlkTbRecID = AcadBlockTable(blockName)
-                            ' If the name lookup yields an erased record, the definition is taken
+                            If AcadBlockTable.Has(blockName) Then BlkTbRecID = AcadBlockTable(blockName)
+                            ' If the name lookup yields no live record, the definition is taken
                             ' from the temporary reference instead.
-                            If BlkTbRecID.IsErased = True Then
+                            If BlkTbRecID.IsValid = False OrElse BlkTbRecID.IsErased = True Then
                                 BlkTbRecID = DirectCast(TORTERIOAcTools.getObjectByHandle(TransActLoc, AcadDoc.Database, LibriBlkRef.Handle, OpenMode.ForRead), BlockReference).BlockTableRecord
                             End If
                             LibriBlkRef.Delete()
@@ -429,9 +430,9 @@ Partial Public Class TORTERIOAcTools
                     Dim BtRec2 As BlockTableRecord = TransActLoc.GetObject(BlkTbRecID, OpenMode.ForRead, True, True)
                     For Each BtRecID2 As ObjectId In BtRec2
                         Dim BtRecAtt2 As Entity = TransActLoc.GetObject(BtRecID2, OpenMode.ForRead, True, True)
-                        ' The type names are compared, so only exact AttributeDefinition objects
-                        ' are copied, never derived types.
-                        If BtRecAtt2.GetType().ToString = GetType(AttributeDefinition).ToString Then
+                        ' The type names are compared, so only exact, non-constant AttributeDefinition
+                        ' objects are copied, never derived types.
+                        If BtRecAtt2.GetType().ToString = GetType(AttributeDefinition).ToString AndAlso Not DirectCast(BtRecAtt2, AttributeDefinition).Constant Then
                             Dim newAD As AttributeDefinition = BtRecAtt2
                             Dim newAF As AttributeReference = New AttributeReference
                             ' The block transform places each attribute with the reference's
@@ -465,6 +466,16 @@ Partial Public Class TORTERIOAcTools
         Else
             TORTERIOTools.TORTERIOMessaging.MessageAdd2("Could not initiate TransAction", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.Exception, False, Nothing)
         End If
+        Finally
+            If TrAct Is Nothing AndAlso Not TransActLoc Is Nothing Then
+                TransActLoc.Dispose()
+                TransActLoc = Nothing
+            End If
+            If Not DocLock Is Nothing Then
+                DocLock.Dispose()
+                DocLock = Nothing
+            End If
+        End Try
 
         BlockRefInsertNewName = retID
 

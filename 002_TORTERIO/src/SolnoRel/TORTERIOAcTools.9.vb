@@ -155,7 +155,7 @@ Namespace SolnoRel
                             Dim obj As Entity = TrActLocal.GetObject(attID, OpenMode.ForRead, True)
                             ' The type names are compared exactly, so only objects whose runtime
                             ' type is AttributeDefinition itself are copied, not derived types.
-                            If obj.GetType.ToString() = GetType(Autodesk.AutoCAD.DatabaseServices.AttributeDefinition).ToString Then
+                            If obj.GetType.ToString() = GetType(Autodesk.AutoCAD.DatabaseServices.AttributeDefinition).ToString AndAlso Not CType(obj, AttributeDefinition).Constant Then
                                 Dim attDef As AttributeDefinition = obj
                                 Dim attRef As AttributeReference = New AttributeReference()
                                 ' BlockTransform carries the insert point, scale and rotation, so
@@ -282,7 +282,7 @@ Namespace SolnoRel
                             Dim blkTblRec As BlockTableRecord = TrAct.GetObject(BlockObjID, OpenMode.ForRead, True)
                             For Each attID In blkTblRec
                                 Dim obj As Entity = TrAct.GetObject(attID, OpenMode.ForRead, True)
-                                If obj.GetType.ToString() = GetType(Autodesk.AutoCAD.DatabaseServices.AttributeDefinition).ToString Then
+                                If obj.GetType.ToString() = GetType(Autodesk.AutoCAD.DatabaseServices.AttributeDefinition).ToString AndAlso Not CType(obj, AttributeDefinition).Constant Then
                                     Dim attDef As AttributeDefinition = obj
                                     Dim attRef As AttributeReference = New AttributeReference()
                                     attRef.SetAttributeFromBlock(attDef, BlockRef.BlockTransform)
@@ -405,7 +405,7 @@ Namespace SolnoRel
                             Dim blkTblRec As BlockTableRecord = TrAct.GetObject(BlockObjID, OpenMode.ForRead, True)
                             For Each attID In blkTblRec
                                 Dim obj As Entity = TrAct.GetObject(attID, OpenMode.ForRead, True)
-                                If obj.GetType.ToString() = GetType(Autodesk.AutoCAD.DatabaseServices.AttributeDefinition).ToString Then
+                                If obj.GetType.ToString() = GetType(Autodesk.AutoCAD.DatabaseServices.AttributeDefinition).ToString AndAlso Not CType(obj, AttributeDefinition).Constant Then
                                     Dim attDef As AttributeDefinition = obj
                                     Dim attRef As AttributeReference = New AttributeReference()
                                     attRef.SetAttributeFromBlock(attDef, BlockRef.BlockTransform)

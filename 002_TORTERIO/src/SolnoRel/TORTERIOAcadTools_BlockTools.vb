@@ -312,6 +312,7 @@ Public Class TORTERIOAcadTools_BlockTools
                         If ObjId.IsValid AndAlso Not ObjId.IsErased AndAlso ObjId.ObjectClass.DxfName = "ATTDEF" Then
                             'open the attribute def entity
                             Dim AcAttDef As Autodesk.AutoCAD.DatabaseServices.AttributeDefinition = TrAct.GetObject(ObjId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
+                            If AcAttDef.Constant Then Continue For
                             'create reference based on attribute definitions
                             Dim AcAttRef As New Autodesk.AutoCAD.DatabaseServices.AttributeReference
                             'set the attributer reference with values of the definition
@@ -372,6 +373,7 @@ Public Class TORTERIOAcadTools_BlockTools
                 If ObjId.IsValid AndAlso Not ObjId.IsErased AndAlso ObjId.ObjectClass.DxfName = "ATTDEF" Then
                     'open the attribute def entity
                     Dim AcAttDef As Autodesk.AutoCAD.DatabaseServices.AttributeDefinition = TrAct.GetObject(ObjId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
+                    If AcAttDef.Constant Then Continue For
 
                     'Test if BlockRef already has AttributeRef
                     Dim WasFound As Boolean = True
@@ -566,6 +568,7 @@ Public Class TORTERIOAcadTools_BlockTools
                             If ObjId.IsValid AndAlso Not ObjId.IsErased AndAlso ObjId.ObjectClass.DxfName = "ATTDEF" Then
                                 'open the attribute def entity
                                 Dim AcAttDef As Autodesk.AutoCAD.DatabaseServices.AttributeDefinition = TrActEmbedded.GetObject(ObjId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
+                                If AcAttDef.Constant Then Continue For
                                 'create reference based on attribute definitions
                                 Dim AcAttRef As New Autodesk.AutoCAD.DatabaseServices.AttributeReference
                                 'set the attributer reference with values of the definition

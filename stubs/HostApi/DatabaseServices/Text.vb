@@ -263,7 +263,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
 
         <Saved>
-        Friend Property Constant As Boolean
+        Public Property Constant As Boolean
             Get
                 Return _constant
             End Get
