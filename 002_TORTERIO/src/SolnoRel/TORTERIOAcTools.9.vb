@@ -63,6 +63,7 @@ Namespace SolnoRel
                 TrActLocal = TrAct
             End If
             If Not TrActLocal Is Nothing Then
+                Try
                 Dim BlockTable As BlockTable = TrActLocal.GetObject(AcadDoc.Database.BlockTableId, OpenMode.ForRead)
                 Dim BlockObjID As ObjectId = Nothing
 
@@ -180,6 +181,7 @@ Namespace SolnoRel
                     End If
                 End If
 
+                Finally
                 ' When the block could not be resolved, the own transaction is disposed without a
                 ' commit, and the method returns the empty ObjectId.
                 If TrAct Is Nothing AndAlso Not TrActLocal Is Nothing Then
@@ -191,6 +193,7 @@ Namespace SolnoRel
                     AcadDocLock.Dispose()
                     AcadDocLock = Nothing
                 End If
+                End Try
             Else
                 Call MessageAdd2("Could not initiate TransAction", , CriticalErrMsgType)
             End If  'if not TrActLocal Is Nothing Then
@@ -342,7 +345,7 @@ Namespace SolnoRel
 
                                 ' This transaction on the file database is only read and is
                                 ' disposed without a commit.
-                                Dim TrFile As Transaction = dbTemp.TransactionManager.StartTransaction()
+                                Using TrFile As Transaction = dbTemp.TransactionManager.StartTransaction()
                                 Dim BlockTableFile As BlockTable = TrFile.GetObject(dbTemp.BlockTableId, OpenMode.ForRead)
                                 ' If the file has no block with this name, nothing is cloned and
                                 ' no message is written; BlockObjID stays invalid and no reference
@@ -355,7 +358,7 @@ Namespace SolnoRel
                                     ' DuplicateRecordCloning.Ignore keeps records that already
                                     ' exist in the target under the same name, such as layers or
                                     ' nested blocks used by the cloned block.
-                                    db.WblockCloneObjects(IDCollection, db.BlockTableId, idMap, DuplicateRecordCloning.Ignore, False)
+                                    dbTemp.WblockCloneObjects(IDCollection, db.BlockTableId, idMap, DuplicateRecordCloning.Ignore, False)
                                     If Not idMap Is Nothing Then
                                         idMap.Dispose()
                                         idMap = Nothing
@@ -365,7 +368,7 @@ Namespace SolnoRel
                                     BlockObjID = BlockRecTableID(TrAct, db, Blockname, False)
 
                                 End If
-                                TrFile.Dispose()
+                                End Using
 
                                 dbTemp.CloseInput(True)
 
