@@ -78,7 +78,7 @@ Public Class TORTERIOAcadLisp
             End If
 
         Else
-           Return TORTERIOAcadLisp2.LispEval(LispStr, "")
+           Return TORTERIOAcadLisp2.LispEval(LispStr, LspFile)
         End If
 
         Return RetObj
