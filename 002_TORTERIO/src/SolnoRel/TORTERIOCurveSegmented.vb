@@ -141,6 +141,9 @@ Public Class TORTERIOCurveSegmented
                 Next
                 ' The closed flag is taken over from the spline.
                 If CType(Spline, Curve).Closed Then
+                    If PL.NumberOfVertices > 2 AndAlso PL.GetPoint2dAt(0).GetDistanceTo(PL.GetPoint2dAt(PL.NumberOfVertices - 1)) <= 0.0001 Then
+                        PL.RemoveVertexAt(PL.NumberOfVertices - 1)
+                    End If
                     PL.Closed = True
                 End If
                 RetLwPL = PL
@@ -168,9 +171,12 @@ Public Class TORTERIOCurveSegmented
             ' The curve is opened for read, skipping erased objects, and forced open even on a
             ' locked layer.
             Dim Curve As Curve = CType(TrAct.TransactionManager.GetObject(ObjID, OpenMode.ForRead, False, True), Curve)
-            PntColl = CurveToPoints(Curve, Count, StartAt0)
+            Dim Result As Point3dCollection = CurveToPoints(Curve, Count, StartAt0)
+            PntColl.Dispose()
+            PntColl = Result
             Curve = Nothing
         Catch ex As Exception
+            Call TORTERIOMessaging.MessageAdd2("Error during segmentation of curve", ex, TORTERIOMessaging.MsgTypes.All, False, Nothing)
         End Try
         Return PntColl
     End Function
@@ -277,8 +283,8 @@ Public Class TORTERIOCurveSegmented
                             Case SegmentType.Empty
                                 Debug.Print("not handled yet")
                             Case SegmentType.Line
-                                Dim Pnt1 As Point3d = AcPL.GetPoint3dAt(i)
-                                Dim Pnt2 As Point3d = AcPL.GetPoint3dAt(i + 1)
+                                Dim Pnt1 As Point3d = New Point3d(AcPL.GetPoint2dAt(i).X, AcPL.GetPoint2dAt(i).Y, AcPL.Elevation)
+                                Dim Pnt2 As Point3d = New Point3d(AcPL.GetPoint2dAt((i + 1) Mod AcPL.NumberOfVertices).X, AcPL.GetPoint2dAt((i + 1) Mod AcPL.NumberOfVertices).Y, AcPL.Elevation)
                                 If AcPL.Normal <> Vector3d.ZAxis Then
                                     Pnt1 = Pnt1.TransformBy(ecs)
                                     Pnt2 = Pnt2.TransformBy(ecs)
