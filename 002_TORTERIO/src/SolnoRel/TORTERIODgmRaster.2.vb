@@ -69,7 +69,7 @@ Namespace SolnoRel
                 AcBlRef = TrAct.GetObject(pDgmBlockRefID, OpenMode.ForRead)
                 pDgmBlockRefTransform = AcBlRef.BlockTransform
 
-            ElseIf (pDgmBlockRefID.IsValid = True AndAlso pDgmBlockRefID.IsErased = False) OrElse replaceIfExisting = True Then
+            ElseIf createIfMissing = True OrElse replaceIfExisting = True Then
                 Try
                     'CHECK if DgmBlockRef is existing as an xrecord inside the DgmBlockDef:
                     pDgmBlockDefID = ObjectId.Null
@@ -124,7 +124,7 @@ Namespace SolnoRel
                             Dim iActive As Integer = 0
                             Dim DeletedRefID As ObjectId = ObjectId.Null
                             For Each BlRefID As ObjectId In AllBLRefIDs
-                                If BlRefID.IsValid = True AndAlso BlRefID.IsErased = True Then
+                                If BlRefID.IsValid = True AndAlso BlRefID.IsErased = False Then
                                     If DeletedRefID.IsValid = False Then
                                         DeletedRefID = BlRefID
                                     End If
@@ -170,8 +170,8 @@ Namespace SolnoRel
                     Call TORTERIOMessaging.MessageAdd2("Error during DGM-Base creation", ex, TORTERIOMessaging.MsgTypes.All, False, Nothing)
                 End Try
             Else
-                ' With no live stored reference and no replace, the block is not looked up by name
-                ' and Null is returned.
+                ' With no live stored reference, no replace and no creation requested, the block is
+                ' not looked up by name and Null is returned.
                 pDgmBlockRefID = ObjectId.Null
             End If
             Return pDgmBlockRefID
@@ -230,20 +230,22 @@ Namespace SolnoRel
                     'Save Details:
                     setPoints = saveDgmDetails_Points(TrAct, PntColl, RadiusColl)
 
-                    'Create new outline if desired:
-                    If createNewOutlineAutomatically = True Then
-                        ' The outline is rebuilt from the points just saved, before the grid is
-                        ' recomputed.
-                        Me.getDgmOutline(TrAct, False, "", OutlineLayer, True, True)
+                    If setPoints = True Then
+                        'Create new outline if desired:
+                        If createNewOutlineAutomatically = True Then
+                            ' The outline is rebuilt from the points just saved, before the grid is
+                            ' recomputed.
+                            Me.getDgmOutline(TrAct, False, "", OutlineLayer, True, True)
+                        End If
+
+                        'Grid-Values are not valid anymore:
+                        IsValid_GridXY = False
+
+                        'Recalculate Raster:
+                        Call updateDgm_ALL(TrAct)
+
+                        setPoints = True
                     End If
-
-                    'Grid-Values are not valid anymore:
-                    IsValid_GridXY = False
-
-                    'Recalculate Raster:
-                    Call updateDgm_ALL(TrAct)
-
-                    setPoints = True
                 Else
                     Call TORTERIOMessaging.MessageAdd2("Different number of points and radii: " & PntColl.Count & " points, " & RadiusColl.Count & " radii.", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
                     setPoints = False
@@ -302,6 +304,7 @@ Namespace SolnoRel
                                 TypedValuesPnts(c) = New TypedValue(10, PntCurr)
                                 TypedValuesRadii(c) = New TypedValue(1040, rCurr)
                                 c += 1
+                                UsedPnts.Add(Pnt2D)
                             Else
                                 Call TORTERIOMessaging.MessageAdd2("Double/mutiple points at X/Y:" & Format(PntCurr.X, "0.000") & "/" & Format(PntCurr.Y, "0.000") & "...ignored", Nothing, TORTERIOMessaging.MsgTypes.Warning, False, Nothing)
                                 c_ignored += 1
@@ -451,14 +454,16 @@ Namespace SolnoRel
                             Next
                         Next
 
-                        ' The properties record is opened for read here, and its data is not
+                        ' The properties record is opened for write here, and its data is
                         ' assigned back.
-                        Dim AcDbR_DgmBlockExt As Xrecord = TrAct.GetObject(Ac_DgmBlockDefExtDict.GetAt(XRecName_Properties), OpenMode.ForRead)
+                        Dim AcDbR_DgmBlockExt As Xrecord = TrAct.GetObject(Ac_DgmBlockDefExtDict.GetAt(XRecName_Properties), OpenMode.ForWrite)
                         If AcDbR_DgmBlockExt IsNot Nothing Then
                             If AcDbR_DgmBlockExt.Data IsNot Nothing Then
                                 Dim TypedValuesSize() As TypedValue = AcDbR_DgmBlockExt.Data.AsArray
                                 TypedValuesSize.SetValue(New TypedValue(400, N_X), 1)
                                 TypedValuesSize.SetValue(New TypedValue(400, N_Y), 2)
+                                Dim ResBufSize As New ResultBuffer(TypedValuesSize)
+                                AcDbR_DgmBlockExt.Data = ResBufSize
                             End If
                         End If
 
