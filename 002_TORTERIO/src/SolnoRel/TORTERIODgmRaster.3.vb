@@ -52,7 +52,7 @@ Partial Public Class TORTERIODgmRaster
                                 If (Not PntDataXRec Is Nothing) AndAlso (Not RadiiDataXrec Is Nothing) Then
                                     'PntDataXRec stores 3dPnts as tvPoint
                                     'RadiiDataXrec stores radii as RealX type
-                                    If (Not PntDataXRec.Data Is Nothing) AndAlso (Not PntDataXRec.Data Is Nothing) Then
+                                    If (Not PntDataXRec.Data Is Nothing) AndAlso (Not RadiiDataXrec.Data Is Nothing) Then
                                         Dim ResultBufferPnts As ResultBuffer = PntDataXRec.Data
                                         Dim ResultBufferRadii As ResultBuffer = RadiiDataXrec.Data
                                         Dim tvalsPnts() As TypedValue = ResultBufferPnts.AsArray
@@ -61,8 +61,8 @@ Partial Public Class TORTERIODgmRaster
                                         For i As Integer = 0 To tvalsPnts.Length - 1
                                             'here the real square grid will be read, including points that will appear
                                             'more than once in the grid (this is intended)
-                                            ret.Add(CType(tvalsPnts(i).Value, Point3d),
-                                                    Val(tvalsRadii(i).Value))
+                                            ret(CType(tvalsPnts(i).Value, Point3d)) =
+                                                    Val(tvalsRadii(i).Value)
                                         Next
                                     End If
                                 End If
@@ -205,7 +205,7 @@ Partial Public Class TORTERIODgmRaster
                         For Each id As ObjectId In ACBlkTblRec
                             ' Every entity in the definition is opened for write, so the caller's
                             ' transaction must allow write access.
-                            Dim dbobj As DBObject = TrAct.GetObject(id, OpenMode.ForWrite)
+                            Dim dbobj As DBObject = TrAct.GetObject(id, OpenMode.ForWrite, False, True)
                             ' This is an exact type match, so objects of types derived from Face
                             ' are not collected.
                             If dbobj.GetType.Equals(GetType(Face)) Then
