@@ -193,7 +193,8 @@ Partial Public Class TORTERIODgmRaster
                 Dim Vtx As AcDg.Point3d = Face.GetVertexAt(CShort(VtxIdx))
                 ' Skipping a vertex already held keeps a triangular face with a repeated corner to
                 ' three edges.
-                If Not Vertices.Contains(Vtx) Then Vertices.Add(New AcDg.Point3d(Math.Round(Vtx.X, 4), Math.Round(Vtx.Y, 4), Math.Round(Vtx.Z, 4)))
+                Dim RndVtx As New AcDg.Point3d(Math.Round(Vtx.X, 4), Math.Round(Vtx.Y, 4), Math.Round(Vtx.Z, 4))
+                If Not Vertices.Contains(RndVtx) Then Vertices.Add(RndVtx)
             Catch ex As Exception
             End Try
         Next
@@ -249,6 +250,7 @@ Partial Public Class TORTERIODgmRaster
                         ' An edge lying exactly on the level becomes the whole contour piece for
                         ' that level.
                         If EdgeMaxZ = EdgeMinZ Then
+                            Contour.Dispose()
                             Contour = New AcDb.Polyline
                             Contour.AddVertexAt(Contour.NumberOfVertices, StartPnt.Convert2d(LevelPlane), 0, 0, 0)
                             Contour.AddVertexAt(Contour.NumberOfVertices, EndPnt.Convert2d(LevelPlane), 0, 0, 0)
@@ -290,12 +292,17 @@ Partial Public Class TORTERIODgmRaster
                         ' lifts it to the level; the major/minor split later reads that elevation.
                         Contour.TransformBy(AcDg.Matrix3d.Displacement(New AcDg.Vector3d(0, 0, Level)))
                         Result.Add(Contour)
+                    Else
+                        Contour.Dispose()
                     End If
                 Catch ex As Exception
                     Msg.MessageAdd2("Error while calculating contours", Nothing, Msg.MsgTypes.Error, False, Nothing)
                 End Try
-                Level += pContourDistMinor
+                Level = Math.Round(Level + pContourDistMinor, 8)
             Loop
+            For Each Edge As AcDb.Line In Edges
+                Edge.Dispose()
+            Next
         End If
         Return Result
     End Function
