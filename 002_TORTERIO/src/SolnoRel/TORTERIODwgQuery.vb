@@ -184,14 +184,14 @@ Public Class TORTERIODwgQuery
                 pLayerNames = New Collection
               End If
               ' Wildcard names are stored without a key, so only the loop in isLayerMatching
-              ' reaches them. They are trimmed, while exact names keep any inner spaces.
+              ' reaches them. All names are trimmed, and exact names keep any inner spaces.
               If name.Contains("*") OrElse name.Contains("?") Then
                 pLayerNamesContainsWildChar = rVal
                 pLayerNames.Add(name.ToUpper.Trim)
               Else
                 ' Exact names are stored as keys. The same exact name given twice makes Add throw,
                 ' because the key already exists.
-                pLayerNames.Add(name.ToUpper, name.ToUpper)
+                pLayerNames.Add(name.ToUpper.Trim, name.ToUpper.Trim)
               End If
             End If
           Next
@@ -404,10 +404,10 @@ Public Class TORTERIODwgQuery
                 End If
                 Debug.Print("")
               Next
-              If ismat IsNot Nothing Then
-                ismat.Dispose()
-                ismat = Nothing
-              End If
+            End If
+            If ismat IsNot Nothing Then
+              ismat.Dispose()
+              ismat = Nothing
             End If
 
             If destTrans IsNot Nothing Then
