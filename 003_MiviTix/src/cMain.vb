@@ -13,6 +13,7 @@ Imports BricscadApp
 Public Class cMain
     Implements Teigha.Runtime.IExtensionApplication
     Private AcadAppCom As BricscadApp.AcadApplication
+    Private saveDoc As Document = Nothing
 
 
     Public Sub Initialize() Implements Teigha.Runtime.IExtensionApplication.Initialize
@@ -85,7 +86,12 @@ Public Class cMain
         Return
     End Sub
     Public Sub startSave(ByVal sender As Object, ByVal e As DatabaseIOEventArgs)
-        DoPlotVorb() 'speichern anhalten selbst sinnlos ?
+        saveDoc = Bricscad.ApplicationServices.Application.DocumentManager.GetDocument(CType(sender, Database))
+        Try
+            DoPlotVorb() 'speichern anhalten selbst sinnlos ?
+        Finally
+            saveDoc = Nothing
+        End Try
     End Sub
     ''' <summary>
     ''' Parts of the drawing file name. Any of them stays Nothing when the name does not carry it.
@@ -146,7 +152,7 @@ Public Class cMain
         Dim lock As DocumentLock = Nothing
         Try
 
-            Dim acaddoc As Document = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+            Dim acaddoc As Document = If(saveDoc, Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument)
             ta = acaddoc.Database.TransactionManager.StartTransaction()
             lock = acaddoc.LockDocument()
 
@@ -229,7 +235,9 @@ Public Class cMain
 
                                             ' Name of the folder two levels up, the same value
                                             ' TECHABT gets. In the example above this is "HB".
-                                            Dim orgName As String = System.IO.Path.GetDirectoryName(System.IO.Path.GetDirectoryName(acaddoc.Name))
+                                            Dim orgName As String = System.IO.Path.GetDirectoryName(acaddoc.Name)
+                                            If Not String.IsNullOrEmpty(orgName) Then orgName = System.IO.Path.GetDirectoryName(orgName)
+                                            If orgName Is Nothing Then orgName = ""
                                             orgName = orgName.Substring(orgName.LastIndexOf("\") + 1)
                                             TORTERIOAcTools.BlockRefSetAttValue(ta, .AttributeCollection, "FMSORGNAME", orgName, False, False)
 
@@ -368,11 +376,11 @@ Public Class cMain
 
                     Dim strMassst As String = ""
                     ' Masstab vom Layoutnamen abschneiden.
-                    While Len(strMassst) < Len(lay.LayoutName) And Right(lay.LayoutName, Len(strMassst) + 1) >= "0" And Right(lay.LayoutName, Len(strMassst) + 1) <= "9"
+                    While Len(strMassst) < Len(lay.LayoutName) AndAlso Mid(lay.LayoutName, Len(lay.LayoutName) - Len(strMassst), 1) >= "0" AndAlso Mid(lay.LayoutName, Len(lay.LayoutName) - Len(strMassst), 1) <= "9"
                         strMassst = Right(lay.LayoutName, Len(strMassst) + 1)
                     End While
 
-                    str_out = "1:" & strMassst
+                    If strMassst <> "" Then str_out = "1:" & strMassst
 
                 Case "DRUCKDAT"
                     str_out = Format(Now(), "dd.MM.yyyy")
