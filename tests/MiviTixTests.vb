@@ -69,4 +69,23 @@ Public Class MiviTixTests
         Assert.Equal(10, TestDrawing.Atts(doc.Database, "300").Keys.Where(Function(k) k.StartsWith("FMS")).Count())
     End Sub
 
+    <Fact>
+    Public Sub SavingADrawingThatIsNotActiveFillsThatDrawingAndALayoutWithoutScaleKeepsMasstab()
+        Dim first = TestDrawing.Open(IO.Path.Combine("ABT", "P4711-Halle", "035_001_DI-07002.dwg"), Drawing)
+        Host.LoadPlugin(GetType(MiviTix.cMain).Assembly)
+        Dim file = IO.Path.Combine(TestDrawing.NewFolder(), "ABT", "P4712-Halle", "036_001_DI-07002.dwg")
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(file))
+        IO.File.WriteAllLines(file, Drawing.Select(Function(l) l.Replace("LayoutName=A3_100", "LayoutName=Plan")))
+        Dim second = Host.OpenDrawing(file)
+
+        Host.Execute("QSAVE")
+        Assert.Equal("?", TestDrawing.Atts(second.Database, "100")("MASSTAB"))
+        Assert.Equal("P4712", TestDrawing.Atts(second.Database, "100")("PROJEKTNR"))
+
+        ' Saving the drawing that is not active fills that drawing.
+        first.Database.SaveAs(first.Name, DwgVersion.Current)
+        Assert.Equal("1:100", TestDrawing.Atts(first.Database, "100")("MASSTAB"))
+        Assert.Equal("P4711", TestDrawing.Atts(first.Database, "100")("PROJEKTNR"))
+    End Sub
+
 End Class

@@ -11,6 +11,7 @@ Public Class cMain
     Implements IExtensionApplication
 
     Private AcadAppCom As Autodesk.AutoCAD.Interop.AcadApplication
+    Private saveDoc As Autodesk.AutoCAD.ApplicationServices.Document = Nothing
 
 
     Public Sub Initialize() Implements IExtensionApplication.Initialize
@@ -69,7 +70,12 @@ L0:
     End Sub
 
     Public Sub startSave(ByVal sender As Object, ByVal e As Autodesk.AutoCAD.DatabaseServices.DatabaseIOEventArgs)
-        Call DoPlotVorb()
+        saveDoc = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.GetDocument(CType(sender, Database))
+        Try
+            Call DoPlotVorb()
+        Finally
+            saveDoc = Nothing
+        End Try
     End Sub
 
     Private Structure KMFileNameInfos
@@ -111,7 +117,7 @@ L0:
         Dim ta As Transaction = Nothing
         Dim dl As DocumentLock = Nothing
         Try
-            Dim doc As Autodesk.AutoCAD.ApplicationServices.Document = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+            Dim doc As Autodesk.AutoCAD.ApplicationServices.Document = If(saveDoc, Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument)
             ta = doc.Database.TransactionManager.StartTransaction
             ' Changes from event handlers need a document lock, because save and plot events can
             ' fire outside a normal command context.
@@ -191,7 +197,9 @@ L0:
                                         ' DWFNAME       = Projektnummer-dateiname
                                         BlockRefSetAttValue(ta, entblk.AttributeCollection, "DWFNAME", BlockRefGetAttValue(ta, bl.AttributeCollection, "PROJEKTNR") & "-" & IO.Path.GetFileNameWithoutExtension(doc.Name), False, False)
                                         'FMSORGNAME ist das Laufwerk 
-                                        Dim fmsorgname As String = IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(doc.Name))
+                                        Dim fmsorgname As String = IO.Path.GetDirectoryName(doc.Name)
+                                        If Not String.IsNullOrEmpty(fmsorgname) Then fmsorgname = IO.Path.GetDirectoryName(fmsorgname)
+                                        If fmsorgname Is Nothing Then fmsorgname = ""
                                         fmsorgname = fmsorgname.Substring(fmsorgname.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
                                         BlockRefSetAttValue(ta, entblk.AttributeCollection, "FMSORGNAME", fmsorgname, False, False)
                                         ' VB does not escape backslashes, so the value keeps a
@@ -315,11 +323,11 @@ L0:
                     ' Collects the trailing digits of the layout name one character at a time,
                     ' growing the suffix while its next character is between "0" and "9". For
                     ' example "A3_100" gives "100" and so "1:100". A name with no trailing digit
-                    ' gives "1:" alone.
+                    ' gives an empty string, so the attribute keeps its text.
                     While ((Len(subs) < Len(lay.LayoutName)) And (Strings.Left(Strings.Right(lay.LayoutName, Len(subs) + 1), 1) >= "0") And (Strings.Left(Strings.Right(lay.LayoutName, Len(subs) + 1), 1) <= "9"))
                         subs = Strings.Right(lay.LayoutName, Len(subs) + 1)
                     End While
-                    get_auto_string = "1:" & subs
+                    If subs <> "" Then get_auto_string = "1:" & subs
                 Case "DRUCKDAT"
                     ' The format is fixed regardless of the system culture.
                     get_auto_string = Format(Now, "dd.MM.yyyy")
@@ -357,11 +365,9 @@ L0:
                                 For Each attref As Autodesk.AutoCAD.DatabaseServices.ObjectId In bl.AttributeCollection
                                     Dim attt As AttributeReference = ta.GetObject(attref, OpenMode.ForRead)
                                     If Strings.Left(attt.Tag, 5) = "DATUM" And (IsDate(attt.TextString)) Then
-                                        ' refDat is read back by fixed positions, so it has to
-                                        ' stay in dd.MM.yyyy form. An attribute text that IsDate
-                                        ' accepts in another form makes this conversion throw on
-                                        ' the next pass, and the catch returns an empty string.
-                                        If CType(attt.TextString, Date) > New Date(CInt(refDat.Substring(6, 4)), CInt(refDat.Substring(3, 2)), CInt(refDat.Substring(0, 2))) Then
+                                        ' refDat is compared as a date, so it may keep any
+                                        ' form that IsDate accepts.
+                                        If CType(attt.TextString, Date) > CType(refDat, Date) Then
                                             refDat = attt.TextString
                                             ' The last two characters of the DATUM tag select the
                                             ' matching INDEX tag. For example, DATUM03 leads to

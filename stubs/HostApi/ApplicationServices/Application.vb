@@ -148,6 +148,11 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             End Get
         End Property
 
+        ''' <summary>The open document that holds the database, or Nothing.</summary>
+        Public Function GetDocument(db As Database) As Document
+            Return _documents.FirstOrDefault(Function(d) d.Database Is db)
+        End Function
+
         ''' <summary>Opens a drawing file as a new document and makes it active (an open one is only activated).</summary>
         Public Function Open(fileName As String, forReadOnly As Boolean) As Document
             Dim full = IO.Path.GetFullPath(fileName)
