@@ -101,7 +101,7 @@ Public Class F_MessagesMain
         ' Rows created with grouping off have only three subitems, so the counter column is added
         ' here.
         If Item.SubItems.Count = 3 Then
-            Item.SubItems.Add("1")
+            Item.SubItems.Add("2")
         Else
             ' The counter text is only ever written by this class as an integer.
             Dim itemcounter = CInt((Item.SubItems(3).Text))
