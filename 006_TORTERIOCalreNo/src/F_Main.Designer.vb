@@ -222,8 +222,8 @@ Partial Class F_Main
         'CHK_Export_BlGroupToSubdir
         '
         Me.CHK_Export_BlGroupToSubdir.BackColor = System.Drawing.SystemColors.Control
-        Me.CHK_Export_BlGroupToSubdir.Checked = My.MySettings.Default.FORM_BlGroupToSubdir
         Me.CHK_Export_BlGroupToSubdir.CheckState = System.Windows.Forms.CheckState.Checked
+        Me.CHK_Export_BlGroupToSubdir.Checked = My.MySettings.Default.FORM_BlGroupToSubdir
         Me.CHK_Export_BlGroupToSubdir.Cursor = System.Windows.Forms.Cursors.Default
         Me.CHK_Export_BlGroupToSubdir.FlatStyle = System.Windows.Forms.FlatStyle.Flat
         Me.CHK_Export_BlGroupToSubdir.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
@@ -242,8 +242,8 @@ Partial Class F_Main
         'CHK_BlScaleMode
         '
         Me.CHK_BlScaleMode.BackColor = System.Drawing.SystemColors.Control
-        Me.CHK_BlScaleMode.Checked = My.MySettings.Default.FORM_BlScaleMode
         Me.CHK_BlScaleMode.CheckState = System.Windows.Forms.CheckState.Checked
+        Me.CHK_BlScaleMode.Checked = My.MySettings.Default.FORM_BlScaleMode
         Me.CHK_BlScaleMode.Cursor = System.Windows.Forms.Cursors.Default
         Me.CHK_BlScaleMode.FlatStyle = System.Windows.Forms.FlatStyle.Flat
         Me.CHK_BlScaleMode.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
