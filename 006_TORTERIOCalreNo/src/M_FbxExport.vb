@@ -112,7 +112,7 @@ Module M_FbxExport
                                 ' The comparison is strict, so among hatches of equal area the
                                 ' first one found wins. A hatch whose outline has no area never
                                 ' becomes the ground.
-                                If (PolTemp.Area > LargestArea) Then
+                                If (PolTemp IsNot Nothing AndAlso PolTemp.Area > LargestArea) Then
                                     PolBoden = PolTemp
                                     LargestArea = PolTemp.Area
                                 End If
@@ -167,6 +167,10 @@ Module M_FbxExport
                 ' addMaterialToLibrary returns ObjectId.Null when "VZ" already exists. A drawing
                 ' that already holds that material therefore stops here, and no slab is built.
                 Success = MatObjId.IsValid()
+            End If
+            If bmpPreview IsNot Nothing Then
+                bmpPreview.Dispose()
+                bmpPreview = Nothing
             End If
 
             '----------------------------------------------------------------------------
@@ -228,7 +232,7 @@ Module M_FbxExport
             TORTERIOAcConn.AcSendCommand("_-FBXEXPORT " &
                                    "_SELECT" & " (ssget " & Chr(34) & "X" & Chr(34) & " '((0 . " & Chr(34) & "3DSOLID" & Chr(34) & ")))" &
                                    " " &
-                                   " _SETTINGS _YES _NO _NO _YES _REF " & fbxFilename & vbCrLf)
+                                   " _SETTINGS _YES _NO _NO _YES _REF " & Chr(34) & fbxFilename & Chr(34) & vbCrLf)
         Catch ex As Exception
             ' Errors are only printed, and the caller gets no failure signal.
             Debug.Print("Error during FbxExport")
@@ -534,6 +538,7 @@ Module M_FbxExport
             Dim ImgSnap As Bitmap = vDm.GetSnapshot(ResRect)
             If ImgSnap IsNot Nothing Then
                 getImage = getImgCropped(ImgSnap)
+                ImgSnap.Dispose()
             End If
         Catch ex As Exception
             Debug.Print("Unknown Error getting Block-PreviewImage")
@@ -634,7 +639,7 @@ Module M_FbxExport
                         'Remember, Z is the right
                         'The first non-empty X will become our New Width.
                         'This is because we are looking for the first non-empty column from the right
-                        newWidth = Z + 1
+                        newWidth = Z + 2
 
                         'Exit the Y loop (we have a non-empty pixel)
                         Exit For
@@ -936,7 +941,7 @@ Module M_FbxExport
                         Case "HATCH"
                             Dim SourceHatch As Hatch = TrAct.GetObject(ObjId, OpenMode.ForRead) 'type Hatch
                             Dim PolTemp As Polyline = getMaxOutlinefromHatchBordersSegmented(TrAct, SourceHatch, HatchOutlineBorderSegSize)
-                            If (PolTemp.Area > LargestArea) Then
+                            If (PolTemp IsNot Nothing AndAlso PolTemp.Area > LargestArea) Then
                                 PolBoden = PolTemp
                                 LargestArea = PolTemp.Area
                             End If
@@ -964,6 +969,9 @@ Module M_FbxExport
             '----------------------------------------------------------------------------
             'create 3d Solid for Bodenplan from the largest hatch outline
             '----------------------------------------------------------------------------
+            If BtrMod.IsWriteEnabled = False Then
+                BtrMod = TORTERIOAcTools.getModelSpace(TrAct, AcadDoc.Database, OpenMode.ForWrite)
+            End If
             If (PolBoden IsNot Nothing) Then
                 Dim dbColl As New DBObjectCollection
                 dbColl.Add(PolBoden)
