@@ -16,10 +16,15 @@ Module M_PreviewAndProperties
         'open the new drawing
         Dim GrMgdEntArr(0) As Short
         Dim DataArr(0) As Object
-        ' From here on a failing call is skipped and the next line runs, so no error reaches the
-        ' caller.
+        ' From here on a failing call is skipped and the next line runs; only a failed open or
+        ' save reaches the caller.
         On Error Resume Next
         Dim acadDocNew As AcadDocument = Application.AcadApp.Documents.Open(filename)
+        If Err.Number <> 0 Then
+            Dim openEx As Exception = Err.GetException()
+            On Error GoTo 0
+            Throw openEx
+        End If
 
         'turn off attribute definitions
         For Each AcadEnt As AcadEntity In acadDocNew.ModelSpace
@@ -54,9 +59,12 @@ Module M_PreviewAndProperties
         End If
 
         ' Close(False) discards unsaved changes, so Save has to come first.
+        Err.Clear()
         acadDocNew.Save()
+        Dim saveEx As Exception = If(Err.Number <> 0, Err.GetException(), Nothing)
         acadDocNew.Close(False)
         On Error GoTo 0
+        If saveEx IsNot Nothing Then Throw saveEx
 
     End Sub
 
