@@ -36,6 +36,9 @@ Public Class ConvertTests
         "Line Handle=C1 StartPoint=0,0,0 EndPoint=10,0,0 Linetype=JIS_02_4.0",
         "AttributeDefinition Handle=C2 Tag=FARBE Prompt=Farbe Position=0,3,0 Height=2.5"}
     Private Shared ReadOnly Schild As String() = {
+        "LinetypeTableRecord Name=JIS_02_4.0",
+        "Line Handle=D3 StartPoint=0,0,0 EndPoint=10,0,0 Linetype=JIS_02_4.0",
+        "Line Handle=D4 StartPoint=0,5,0 EndPoint=10,5,0 Linetype=JIS_02_4.0",
         "Circle Handle=D1 Center=0,0,0 Radius=3",
         "AttributeDefinition Handle=D2 Tag=NOTE Prompt=Notiz Position=0,0,0 Height=0.02"}
 
@@ -146,6 +149,8 @@ Public Class ConvertTests
                 Assert.Equal("Farbe", ModelSpace(b).OfType(Of AttributeDefinition)().Single().Prompt)
                 Dim c = ReadDrawing(IO.Path.Combine(dest, "SCHILDER", "schild.dwg"))
                 Assert.Equal("Notiz || Note", ModelSpace(c).OfType(Of AttributeDefinition)().Single().Prompt)
+                ' Both lines of the renamed linetype carry the new name, and neither counts as a linetype error.
+                Assert.Equal({"ELVONIA_HIDDEN04", "ELVONIA_HIDDEN04"}, ModelSpace(c).OfType(Of Line)().Select(Function(l) l.Linetype))
 
                 ' The report windows.
                 Assert.Equal(5, ListWindows().Count)

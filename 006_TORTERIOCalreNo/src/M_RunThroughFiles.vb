@@ -226,6 +226,7 @@ Module M_RunThroughFiles
         Else
 
             Dim lDb As Autodesk.AutoCAD.DatabaseServices.Database = Nothing
+            Dim lTrAct As Autodesk.AutoCAD.DatabaseServices.Transaction = Nothing
 
             lRC = True
             Try
@@ -240,7 +241,6 @@ Module M_RunThroughFiles
                 lDb.CloseInput(True)
 
                 ' Open a Transaction inside of our database (not tied to the actual drawing database)
-                Dim lTrAct As Autodesk.AutoCAD.DatabaseServices.Transaction = Nothing
                 Dim lModelSpaceBTR As Autodesk.AutoCAD.DatabaseServices.BlockTableRecord = Nothing
                 If lRC = True _
                    AndAlso
@@ -358,6 +358,8 @@ Module M_RunThroughFiles
                                             If Not (renameLinetype(lDb, lTrAct, lEnt.Linetype, "ELVONIA_DASHED01")) Then
                                                 sendMsg("Error renaming linetype '" & lEnt.Linetype & "' / File: " & SourceFileName, False)
                                             End If
+                                        Case "ELVONIA_HIDDEN04", "ELVONIA_PHANTOM10", "ELVONIA_DASHED01"
+                                            'already renamed
                                         Case Else
                                             Dim lMyEnt As New myEnt(SourceFileName, lEnt)
                                             If Not pList_LineTypeErr01.ContainsKey(lMyEnt.getKey1) Then
@@ -663,6 +665,8 @@ Module M_RunThroughFiles
                 If lRC = True Then
                     If Not lTrAct Is Nothing Then
                         lTrAct.Commit()
+                        lTrAct.Dispose()
+                        lTrAct = Nothing
                     End If
 
                     ' And eventually save the database
@@ -725,6 +729,10 @@ Module M_RunThroughFiles
                 sendMsg("Error with file '" & SourceFileName & "'!" & vbNewLine & ex.Message, False)
                 lRC = False
             Finally
+                If Not (lTrAct Is Nothing) Then
+                    lTrAct.Dispose()
+                    lTrAct = Nothing
+                End If
                 If Not (lDb Is Nothing) Then
                     If lDb.IsDisposed = False Then
                         lDb.Dispose()
