@@ -1,14 +1,10 @@
 ' Part of the host stand-in, written from the project's calls: a colour as the graphics side takes it,
-' given as one number (alpha, red, green and blue bytes, as System.Drawing.Color.ToArgb gives them).
+' given by its red, green and blue bytes.
 
 Namespace Autodesk.AutoCAD.Colors
 
     Public Structure EntityColor
         Private ReadOnly _value As Integer
-
-        Public Sub New(value As Integer)
-            _value = value
-        End Sub
 
         Public Sub New(red As Byte, green As Byte, blue As Byte)
             _value = (CInt(red) << 16) Or (CInt(green) << 8) Or blue

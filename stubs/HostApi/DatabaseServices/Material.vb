@@ -123,7 +123,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Private Shared Function ParseColor(text As String) As AcGi.MaterialColor
             If String.IsNullOrEmpty(text) Then Return Nothing
             Dim n = text.Split(","c).Select(Function(x) Integer.Parse(x.Trim(), CultureInfo.InvariantCulture)).ToArray()
-            Return New AcGi.MaterialColor(AcGi.Method.Override, 1.0, New EntityColor(Drawing.Color.FromArgb(n(0), n(1), n(2)).ToArgb()))
+            Return New AcGi.MaterialColor(AcGi.Method.Override, 1.0, New EntityColor(CByte(n(0)), CByte(n(1)), CByte(n(2))))
         End Function
 
         Private Shared Function FileMap(fileName As String) As AcGi.MaterialMap
