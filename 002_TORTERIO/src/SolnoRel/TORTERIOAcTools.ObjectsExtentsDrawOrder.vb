@@ -19,12 +19,12 @@ Imports TORTERIO.TORTERIOTools.TORTERIOInputResults
 Namespace SolnoRel
 
 	Partial Public Class TORTERIOAcTools
-	#Region "TORTERIOAcTools(3) / Eigenschaften"
+	#Region "TORTERIOAcTools / Eigenschaften"
 
 #End Region
 
-	#Region "TORTERIOAcTools(3) / Funktionen (Global)"
-	#Region "TORTERIOAcTools(3) / Funktionen (Global) / Allgemeine Funktionen für die Arbeit in AutoCad"
+	#Region "TORTERIOAcTools / Funktionen (Global)"
+	#Region "TORTERIOAcTools / Funktionen (Global) / Allgemeine Funktionen für die Arbeit in AutoCad"
 
 		''' <summary>
 		''' Returns a closed four-vertex polyline around the attribute's text, in the attribute's
@@ -296,7 +296,7 @@ Namespace SolnoRel
 		End Function
 
 	#End Region
-	#Region "TORTERIOAcTools(3) / Funktionen (Global) / Funktionen zum suchen von Objekten in den Datenbanken"
+	#Region "TORTERIOAcTools / Funktionen (Global) / Funktionen zum suchen von Objekten in den Datenbanken"
 
 		Shared Function getObjectIDByHandle(ByRef AcadDocDB As Database, ByVal HandleStr As String) As ObjectId
 			On Error Resume Next
@@ -406,7 +406,7 @@ Namespace SolnoRel
 		End Function
 
 	#End Region
-	#Region "TORTERIOAcTools(3) / Funktionen (Global) / setObjectDrawOrder"
+	#Region "TORTERIOAcTools / Funktionen (Global) / setObjectDrawOrder"
 
 		''' <summary>
 		''' Queues the id for bottom or top. The first queued id hooks EnteringQuiescentState on
@@ -555,7 +555,7 @@ Namespace SolnoRel
 			End Try
 		End Function
 	#End Region
-	#Region "TORTERIOAcTools(3) / Funktionen (Global) / Funktionen zur Highlightdarstellung von Objekten"
+	#Region "TORTERIOAcTools / Funktionen (Global) / Funktionen zur Highlightdarstellung von Objekten"
 
 		''' <summary>
 		''' Returns True when no entity is found, since there is nothing to change, and False on
