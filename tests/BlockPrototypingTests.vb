@@ -4,7 +4,7 @@ Imports Autodesk.AutoCAD.Geometry
 Imports HostStandIn
 Imports TORTERIO.CalreNo
 
-''' <summary>P3: the buttons of CalreNo's window BlockPrototyping (Create Definition, Export, Insert, Export block definitions).</summary>
+''' <summary>The buttons of CalreNo's window BlockPrototyping (Create Definition, Export, Insert, Export block definitions).</summary>
 Public Class BlockPrototypingTests
 
     ''' <summary>Answers the message boxes (MsgBox) shown while it lives with OK and keeps their texts.</summary>

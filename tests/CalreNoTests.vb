@@ -3,7 +3,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports HostStandIn
 Imports TORTERIO.CalreNo
 
-''' <summary>P3 (start): CalreNo's window BlockPrototyping (TORTERIO_BPStart) and TORTERIO_BP_CarloCOtoSW.</summary>
+''' <summary>CalreNo's window BlockPrototyping (TORTERIO_BPStart) and TORTERIO_BP_CarloCOtoSW.</summary>
 Public Class CalreNoTests
 
     Private Shared Function BPWindows() As List(Of F_Main)

@@ -4,7 +4,7 @@ Imports Autodesk.AutoCAD.Geometry
 Imports HostStandIn
 Imports TORTERIO.CalreNo
 
-''' <summary>P3 Convert: the BlockPrototyping window's batch run over a folder of drawings (steps 01-04, report windows).</summary>
+''' <summary>Convert: the BlockPrototyping window's batch run over a folder of drawings (steps 01-04, report windows).</summary>
 Public Class ConvertTests
 
     ' The active drawing: the frame block that step 04 (CreateDefByBlock) inserts.

@@ -4,7 +4,7 @@ Imports Autodesk.AutoCAD.Geometry
 Imports HostStandIn
 Imports TORTERIO.SolnoRel
 
-''' <summary>P5: the library's own commands TestMoveRotationScaleJig and TestRectangDrawJig (TORTERIOAcJig), run in the host.</summary>
+''' <summary>The library's own commands TestMoveRotationScaleJig and TestRectangDrawJig (TORTERIOAcJig), run in the host.</summary>
 Public Class JigTests
 
     Private Shared ReadOnly Drawing As String() = {

@@ -3,7 +3,7 @@ Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO.SolnoRel
 Imports TORTERIO.TORTERIOTools
 
-''' <summary>L14 curves and points, L15 plane and 2D math: library calls of TORTERIO.SolnoRel on drawings made for them.</summary>
+''' <summary>Curves and points, plane and 2D math: library calls of TORTERIO.SolnoRel on drawings made for them.</summary>
 Public Class LibraryCurvesTests
 
     ' A polyline: 4 straight, a half circle of radius 2 (counter-clockwise, below the X axis), 4 straight.
@@ -27,10 +27,10 @@ Public Class LibraryCurvesTests
         Return TORTERIOMessaging.getMessages(TORTERIOMessaging.MsgTypes.unknown, fromId).Select(Function(m) m.Message).ToList()
     End Function
 
-    ' ---- L14 ----
+    ' ---- curves and points ----
 
     <Fact>
-    Public Sub L14_PolylineWithArcIsSampledEveryDistanceAndOnlyItsArcIsSegmented()
+    Public Sub PolylineWithArcIsSampledEveryDistanceAndOnlyItsArcIsSegmented()
         Dim doc = TestDrawing.Open("curves.dwg", ArcPolyline)
         Dim id = doc.Database.GetObjectId(False, New Handle(&H2A), 0)
         Using ta = doc.Database.TransactionManager.StartTransaction()
@@ -67,7 +67,7 @@ Public Class LibraryCurvesTests
     End Sub
 
     <Fact>
-    Public Sub L14_SamplingByCountAndInPairsFollowsItsSpacingRules()
+    Public Sub SamplingByCountAndInPairsFollowsItsSpacingRules()
         Dim doc = TestDrawing.Open("pairs.dwg", ArcPolyline)
         Using ta = doc.Database.TransactionManager.StartTransaction()
             ' The segmented variant counts by parameter: the polyline's vertices, or the middles of its segments.
@@ -98,7 +98,7 @@ Public Class LibraryCurvesTests
     End Sub
 
     <Fact>
-    Public Sub L14_ArcSegmentingWalksAClockwiseArcFromItsEndAndHandsCirclesToTheDistanceSampling()
+    Public Sub ArcSegmentingWalksAClockwiseArcFromItsEndAndHandsCirclesToTheDistanceSampling()
         Dim doc = TestDrawing.Open("cw.dwg",
             "Polyline Handle=2A Vertices=0,0;4,0,-1;8,0",
             "Circle Handle=2B Center=0,0,0 Radius=1")
@@ -117,7 +117,7 @@ Public Class LibraryCurvesTests
     End Sub
 
     <Fact>
-    Public Sub L14_SegmentingWithoutExplodingReadsTheBulgesOfBothPolylineKinds()
+    Public Sub SegmentingWithoutExplodingReadsTheBulgesOfBothPolylineKinds()
         Dim doc = TestDrawing.Open("noexplode.dwg", ArcPolyline, "Polyline2d Handle=2B Vertices=0,0;4,0,1;8,0;12,0")
         ' The arc from its start every 1.0 (4 .. 10 along the polyline), the straight vertices as they are.
         For Each h In {"2A", "2B"}
@@ -130,7 +130,7 @@ Public Class LibraryCurvesTests
     End Sub
 
     <Fact>
-    Public Sub L14_SplineBecomesAPolylineThroughPointsEverySegmentDistance()
+    Public Sub SplineBecomesAPolylineThroughPointsEverySegmentDistance()
         Dim doc = TestDrawing.Open("spline.dwg",
             "Spline Handle=2A ControlPoints=0,0,0;10,0,0;10,10,0",
             "Polyline3d Handle=2B Vertices=0,0,0;1,0,0;1,1,0;1,1,1")
@@ -162,7 +162,7 @@ Public Class LibraryCurvesTests
     End Sub
 
     <Fact>
-    Public Sub L14_CurveLengthTangentClosednessProjectionAndLineLength()
+    Public Sub CurveLengthTangentClosednessProjectionAndLineLength()
         Dim doc = TestDrawing.Open("measure.dwg",
             ArcPolyline,
             "Polyline Handle=2B Vertices=0,0;10,0;10,10;0,10 Closed=True",
@@ -205,7 +205,7 @@ Public Class LibraryCurvesTests
     End Sub
 
     <Fact>
-    Public Sub L14_SplittingAPolylineOnItsArcGivesTwoPiecesAndDropsSplitPointsAtItsEnds()
+    Public Sub SplittingAPolylineOnItsArcGivesTwoPiecesAndDropsSplitPointsAtItsEnds()
         Dim doc = TestDrawing.Open("split.dwg", ArcPolyline)
         Dim db = doc.Database
         Using ta = db.TransactionManager.StartTransaction()
@@ -229,7 +229,7 @@ Public Class LibraryCurvesTests
     End Sub
 
     <Fact>
-    Public Sub L14_IntersectionsOfALineAndACircle()
+    Public Sub IntersectionsOfALineAndACircle()
         Dim doc = TestDrawing.Open("cross.dwg",
             "Line Handle=2A StartPoint=-10,0,0 EndPoint=10,0,0",
             "Circle Handle=2B Center=0,0,0 Radius=5",
@@ -251,17 +251,17 @@ Public Class LibraryCurvesTests
     End Sub
 
     <Fact>
-    Public Sub L14_CleaningDuplicatePointsKeepsPointsFartherThanTheToleranceFromTheLastKept()
+    Public Sub CleaningDuplicatePointsKeepsPointsFartherThanTheToleranceFromTheLastKept()
         Dim res = TORTERIOAcTools.cleanDuplicatePoints(Pts(0, 0, 0.5, 0, 1.2, 0, 1.2, 0.5), 1, False)
         Assert.Equal({0, 1.2}, res.Cast(Of Point3d).Select(Function(p) p.X))
         Dim ring = TORTERIOAcTools.cleanDuplicatePoints(Pts(0, 0, 5, 0, 5, 5, 0, 0.5), 1, True)
         Assert.Equal(3, ring.Count)
     End Sub
 
-    ' ---- L15 ----
+    ' ---- plane and 2D math ----
 
     <Fact>
-    Public Sub L15_ZFromThePlaneThroughThreePoints()
+    Public Sub ZFromThePlaneThroughThreePoints()
         ' P1 (1,1,0), P2 (0,0,1), P3 (0,1,2): at (0.5,0.5) the plane is at Z 0.5.
         Assert.Equal(0.5, TORTERIOAcTools.TORTERIOMath_ZfromPlane(1, 1, 0, 0, 0, 1, 0, 1, 2, 0.5, 0.5), 9)
         Assert.Equal(0.5, TORTERIOAcTools.TORTERIOMath_ZfromPlane(New Point3d(1, 1, 0), New Point3d(0, 0, 1), New Point3d(0, 1, 2), New Point3d(0.5, 0.5, 99)), 9)
@@ -274,7 +274,7 @@ Public Class LibraryCurvesTests
     End Sub
 
     <Fact>
-    Public Sub L15_AnglesAndPolarPointsAndTheNearestPoint()
+    Public Sub AnglesAndPolarPointsAndTheNearestPoint()
         Assert.Equal(5 * Math.PI / 4, TORTERIOAcTools.getAngle(Point3d.Origin, New Point3d(-1, -1, 7)), 9)
         Assert.Equal(3 * Math.PI / 2, TORTERIOAcTools.getAngle(Point2d.Origin, New Point2d(0, -2)), 9)
         Assert.Equal(Math.PI, TORTERIOAcTools.getAngle({1.0, 0}, {0.0, 0, 5}), 9)

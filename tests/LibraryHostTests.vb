@@ -37,7 +37,7 @@ Public Class LibraryHostTestCommands
     End Sub
 End Class
 
-''' <summary>L20 host glue, L21 the event wrappers, L22 the DWG thumbnail.</summary>
+''' <summary>Host glue, the event wrappers, the DWG thumbnail.</summary>
 Public Class LibraryHostTests
 
     Private Const TwoLines As String = "Line Handle=2A StartPoint=0,0,0 EndPoint=5,0,0"
@@ -62,10 +62,10 @@ Public Class LibraryHostTests
         Return out.ToString()
     End Function
 
-    ' ---- L20 ----
+    ' ---- host glue ----
 
     <Fact>
-    Public Sub L20_AMessageOnTheCommandLineAndACommandSentToTheHost()
+    Public Sub AMessageOnTheCommandLineAndACommandSentToTheHost()
         Dim doc = TestDrawing.Open("glue.dwg", TwoLines)
         Assert.True(TORTERIOAcConn.AcConnect())
         Assert.Same(doc, TORTERIOAcConn.AcadDocument_Current)
@@ -87,7 +87,7 @@ Public Class LibraryHostTests
     End Sub
 
     <Fact>
-    Public Sub L20_TheHostsVersionProfileCurrentObjectsAndExpertMode()
+    Public Sub TheHostsVersionProfileCurrentObjectsAndExpertMode()
         Dim doc = TestDrawing.Open("version.dwg", TwoLines)
         TORTERIOAcConn.AcDisConnect()
         Assert.False(TORTERIOAcConn.IsInitialized)
@@ -124,7 +124,7 @@ Public Class LibraryHostTests
     End Sub
 
     <Fact>
-    Public Sub L20_DocumentsAreOpenedAndClosedAndMissingFilesReported()
+    Public Sub DocumentsAreOpenedAndClosedAndMissingFilesReported()
         Dim first = TestDrawing.Open("first.dwg", TwoLines)
         Dim secondFile = IO.Path.Combine(TestDrawing.NewFolder(), "second.dwg")
         IO.File.WriteAllLines(secondFile, {SecondLine})
@@ -150,7 +150,7 @@ Public Class LibraryHostTests
     End Sub
 
     <Fact>
-    Public Sub L20_APaletteSetIsUndockedOntoTheMainWindowAndUnrolled()
+    Public Sub APaletteSetIsUndockedOntoTheMainWindowAndUnrolled()
         TestDrawing.Open("palette.dwg")
         Dim main = CoreApp.MainWindow
         Dim screen = System.Windows.Forms.Screen.PrimaryScreen.Bounds
@@ -170,10 +170,10 @@ Public Class LibraryHostTests
         Assert.False(pal.AutoRollUp)
     End Sub
 
-    ' ---- L21 ----
+    ' ---- event wrappers ----
 
     <Fact>
-    Public Sub L21_SelectionChangedIsRaisedOnceAfterTwoObjectsAreSelected()
+    Public Sub SelectionChangedIsRaisedOnceAfterTwoObjectsAreSelected()
         Dim doc = TestDrawing.Open("select.dwg", TwoLines, SecondLine)
         Host.LoadPlugin(GetType(LibraryHostTestCommands).Assembly)
         Dim watcher = TORTERIOAcDocED.SharedInit(doc)
@@ -190,7 +190,7 @@ Public Class LibraryHostTests
     End Sub
 
     <Fact>
-    Public Sub L21_SelectionsOutsideACommandRaiseAtOnceAndAFinishedOrDisabledWatcherIsSilent()
+    Public Sub SelectionsOutsideACommandRaiseAtOnceAndAFinishedOrDisabledWatcherIsSilent()
         Dim doc = TestDrawing.Open("select2.dwg", TwoLines, SecondLine)
         Host.LoadPlugin(GetType(LibraryHostTestCommands).Assembly)
         Dim first = TORTERIOAcDocED.SharedInit(doc)
@@ -224,7 +224,7 @@ Public Class LibraryHostTests
     End Sub
 
     <Fact>
-    Public Sub L21_DatabaseWatcherReportsModifiedObjectsOncePerCommandAppendedEntitiesAndSystemVariables()
+    Public Sub DatabaseWatcherReportsModifiedObjectsOncePerCommandAppendedEntitiesAndSystemVariables()
         Dim doc = TestDrawing.Open("dbevents.dwg", TwoLines, SecondLine)
         Host.LoadPlugin(GetType(LibraryHostTestCommands).Assembly)
         Dim watcher = TORTERIOAcDocDB.SharedInit(doc)
@@ -262,10 +262,10 @@ Public Class LibraryHostTests
         Assert.Equal(2, variables.Count)
     End Sub
 
-    ' ---- L22 ----
+    ' ---- DWG thumbnail ----
 
     <Fact>
-    Public Sub L22_TheThumbnailIsFollowedUpToTheHostsPreviewDrawing()
+    Public Sub TheThumbnailIsFollowedUpToTheHostsPreviewDrawing()
         Dim doc = TestDrawing.Open("thumb.dwg", TwoLines)
         Using f As New System.Windows.Forms.Form()
             Dim handle = f.Handle

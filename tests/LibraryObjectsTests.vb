@@ -4,7 +4,7 @@ Imports HostStandIn
 Imports TORTERIO.SolnoRel
 Imports TORTERIO.TORTERIOTools
 
-''' <summary>L16 objects by handle, L17 draw order and highlighting, L18 XData, L19 materials and transparency.</summary>
+''' <summary>Objects by handle, draw order and highlighting, XData, materials and transparency.</summary>
 Public Class LibraryObjectsTests
 
     Private Shared Function Id(db As Database, hexHandle As String) As ObjectId
@@ -31,10 +31,10 @@ Public Class LibraryObjectsTests
         Return out.ToString()
     End Function
 
-    ' ---- L16 ----
+    ' ---- objects by handle ----
 
     <Fact>
-    Public Sub L16_AnObjectIsFoundByItsHandle()
+    Public Sub AnObjectIsFoundByItsHandle()
         Dim doc = TestDrawing.Open("handles.dwg",
             "LayerTableRecord Name=WALL",
             "Line Handle=2A Layer=WALL StartPoint=0,0,0 EndPoint=5,0,0")
@@ -51,7 +51,7 @@ Public Class LibraryObjectsTests
     End Sub
 
     <Fact>
-    Public Sub L16_UnknownBadOrErasedHandlesGiveNothingWhileTheIdStillOpensErasedObjects()
+    Public Sub UnknownBadOrErasedHandlesGiveNothingWhileTheIdStillOpensErasedObjects()
         Dim doc = TestDrawing.Open("erased.dwg",
             "LayerTableRecord Name=WALL",
             "Line Handle=2A StartPoint=0,0,0 EndPoint=5,0,0",
@@ -82,10 +82,10 @@ Public Class LibraryObjectsTests
         End Using
     End Sub
 
-    ' ---- L17 ----
+    ' ---- draw order and highlighting ----
 
     <Fact>
-    Public Sub L17_DrawOrderQueuedUntilTheCommandEndsAsListShowsIt()
+    Public Sub DrawOrderQueuedUntilTheCommandEndsAsListShowsIt()
         Dim doc = TestDrawing.Open("order.dwg",
             "Line Handle=2A StartPoint=0,0,0 EndPoint=5,0,0",
             "Line Handle=2B StartPoint=0,1,0 EndPoint=5,1,0",
@@ -101,7 +101,7 @@ Public Class LibraryObjectsTests
     End Sub
 
     <Fact>
-    Public Sub L17_DrawOrderOfAGivenSpaceAndHighlighting()
+    Public Sub DrawOrderOfAGivenSpaceAndHighlighting()
         Dim doc = TestDrawing.Open("space.dwg",
             "Line Handle=2A StartPoint=0,0,0 EndPoint=5,0,0",
             "Line Handle=3A Owner=*Paper_Space StartPoint=0,0,0 EndPoint=5,0,0",
@@ -131,10 +131,10 @@ Public Class LibraryObjectsTests
         End Using
     End Sub
 
-    ' ---- L18 ----
+    ' ---- XData ----
 
     <Fact>
-    Public Sub L18_XDataOfOneApplicationIsListedAndRemovedFromAnEntity()
+    Public Sub XDataOfOneApplicationIsListedAndRemovedFromAnEntity()
         Dim doc = TestDrawing.Open("xdata.dwg",
             "Line Handle=2A StartPoint=0,0,0 EndPoint=5,0,0 XData=1001=TORTERIO|1000=Kabel|1070=3|1001=OTHER|1000=x")
         Dim db = doc.Database
@@ -161,7 +161,7 @@ Public Class LibraryObjectsTests
     End Sub
 
     <Fact>
-    Public Sub L18_RemovingStopsAtTheFirstObjectThatIsNoEntityAndListingSkipsObjectsWithoutXData()
+    Public Sub RemovingStopsAtTheFirstObjectThatIsNoEntityAndListingSkipsObjectsWithoutXData()
         Dim doc = TestDrawing.Open("xdata2.dwg",
             "LayerTableRecord Name=WALL XData=1001=TORTERIO|1000=a",
             "Line Handle=2A StartPoint=0,0,0 EndPoint=5,0,0 XData=1001=TORTERIO|1000=b",
@@ -197,10 +197,10 @@ Public Class LibraryObjectsTests
         Return out.ToString()
     End Function
 
-    ' ---- L19 ----
+    ' ---- materials and transparency ----
 
     <Fact>
-    Public Sub L19_AMaterialIsCreatedAndSet()
+    Public Sub AMaterialIsCreatedAndSet()
         Dim doc = TestDrawing.Open("material.dwg",
             "Line Handle=2A StartPoint=0,0,0 EndPoint=5,0,0",
             "Line Handle=2B StartPoint=0,1,0 EndPoint=5,1,0")
@@ -221,7 +221,7 @@ Public Class LibraryObjectsTests
     End Sub
 
     <Fact>
-    Public Sub L19_AKnownMaterialNameIsKeptAndTransparencyIsGivenInPercent()
+    Public Sub AKnownMaterialNameIsKeptAndTransparencyIsGivenInPercent()
         Dim doc = TestDrawing.Open("material2.dwg", "Line Handle=2A StartPoint=0,0,0 EndPoint=5,0,0")
         Dim db = doc.Database
         Dim fromId = LastMessageId()

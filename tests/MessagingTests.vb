@@ -1,7 +1,7 @@
 Imports TORTERIO.TORTERIOTools
 Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
 
-''' <summary>P4: the messaging module collects messages, F_MessagesMain shows and exports them.</summary>
+''' <summary>The messaging module collects messages, F_MessagesMain shows and exports them.</summary>
 Public Class MessagingTests
 
     <Fact>

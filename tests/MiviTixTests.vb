@@ -1,7 +1,7 @@
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports HostStandIn
 
-''' <summary>P1: MiviTix fills the title blocks before each save and each PLOT.</summary>
+''' <summary>MiviTix fills the title blocks before each save and each PLOT.</summary>
 Public Class MiviTixTests
 
     Private Shared ReadOnly Drawing As String() = {

@@ -5,7 +5,7 @@ Imports Autodesk.AutoCAD.Geometry
 Imports HostStandIn
 Imports NorveVio
 
-''' <summary>P2: the six commands of NorveVio's cLayoutGen, behind its licence check.</summary>
+''' <summary>The six commands of NorveVio's cLayoutGen, behind its licence check.</summary>
 Public Class NorveVioTests
 
     Private Shared ReadOnly Drawing As String() = {

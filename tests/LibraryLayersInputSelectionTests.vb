@@ -5,8 +5,8 @@ Imports HostStandIn
 Imports TORTERIO.SolnoRel
 Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
 
-''' <summary>L1–L5 of the library (TORTERIOAcTools): layers, other symbol tables, input, single picks, selection sets.</summary>
-Public Class LibraryL01to05Tests
+''' <summary>The library (TORTERIOAcTools): layers, other symbol tables, input, single picks, selection sets.</summary>
+Public Class LibraryLayersInputSelectionTests
 
     Friend Shared Function Id(db As Database, hexHandle As String) As ObjectId
         Return db.GetObjectId(False, New Handle(Convert.ToInt64(hexHandle, 16)), 0)
@@ -24,11 +24,11 @@ Public Class LibraryL01to05Tests
         Return If(ss Is Nothing, Nothing, Hs(ss.GetObjectIds()))
     End Function
 
-    ' ---- L1 layers ----
+    ' ---- layers ----
 
     <Fact>
-    Public Sub L1_LayersAreCreatedCopiedCleanedAndMadeCurrent()
-        Dim doc = TestDrawing.Open("l1.dwg",
+    Public Sub LayersAreCreatedCopiedCleanedAndMadeCurrent()
+        Dim doc = TestDrawing.Open("layers.dwg",
             "LayerTableRecord Name=ALT Color=5 IsFrozen=True IsOff=True",
             "Line Handle=20 StartPoint=0,0,0 EndPoint=10,0,0",
             "Circle Handle=21 Layer=ALT Center=0,0,0 Radius=1",
@@ -64,8 +64,8 @@ Public Class LibraryL01to05Tests
     End Sub
 
     <Fact>
-    Public Sub L1_CreateLayerRules()
-        Dim doc = TestDrawing.Open("l1r.dwg", "LayerTableRecord Name=DA Color=2")
+    Public Sub CreateLayerRules()
+        Dim doc = TestDrawing.Open("layers-r.dwg", "LayerTableRecord Name=DA Color=2")
         Dim db = doc.Database
         Dim before = MessagesLastID()
         ' A disallowed character: Null, a message, and no layer.
@@ -99,11 +99,11 @@ Public Class LibraryL01to05Tests
         Assert.Equal(New String() {"0", "DA", "RGB", "VORLAGE"}, TORTERIOAcTools.getLayerNameList(Nothing, db).Cast(Of String)().OrderBy(Function(n) n))
     End Sub
 
-    ' ---- L2 other symbol tables ----
+    ' ---- other symbol tables ----
 
     <Fact>
-    Public Sub L2_TextStylesLinetypesDimStylesAndBlocksAreFoundByName()
-        Dim doc = TestDrawing.Open("l2.dwg",
+    Public Sub TextStylesLinetypesDimStylesAndBlocksAreFoundByName()
+        Dim doc = TestDrawing.Open("tables.dwg",
             "LinetypeTableRecord Name=DASHED",
             "LinetypeTableRecord Name=XREF|DASHED",
             "DimStyleTableRecord Name=ISO-25",
@@ -128,8 +128,8 @@ Public Class LibraryL01to05Tests
     End Sub
 
     <Fact>
-    Public Sub L2_SymbolTableLookupSkipsAnErasedRecordAndMissingNames()
-        Dim doc = TestDrawing.Open("l2r.dwg", "LayerTableRecord Name=Tuer Color=1")
+    Public Sub SymbolTableLookupSkipsAnErasedRecordAndMissingNames()
+        Dim doc = TestDrawing.Open("tables-r.dwg", "LayerTableRecord Name=Tuer Color=1")
         Dim db = doc.Database
         Using ta = db.TransactionManager.StartTransaction()
             ' The record "Tuer" is erased and a new one "TUER" added: the table's lookup gives the erased
@@ -147,11 +147,11 @@ Public Class LibraryL01to05Tests
         End Using
     End Sub
 
-    ' ---- L3 input ----
+    ' ---- input ----
 
     <Fact>
-    Public Sub L3_PointsDistancesAnglesWindowsAndVectorsAreAskedFor()
-        Dim doc = TestDrawing.Open("l3.dwg")
+    Public Sub PointsDistancesAnglesWindowsAndVectorsAreAskedFor()
+        Dim doc = TestDrawing.Open("input.dwg")
         Dim ed = doc.Editor
         Dim v As Double
         Dim p As Point3d
@@ -178,8 +178,8 @@ Public Class LibraryL01to05Tests
     End Sub
 
     <Fact>
-    Public Sub L3_DistanceDefaultZeroAndNegativeRules()
-        Dim ed = TestDrawing.Open("l3d.dwg").Editor
+    Public Sub DistanceDefaultZeroAndNegativeRules()
+        Dim ed = TestDrawing.Open("input-d.dwg").Editor
         Dim v As Double = 7
         ' No default below 0: Enter cancels and the value stays.
         Host.Input.Enqueue("")
@@ -198,8 +198,8 @@ Public Class LibraryL01to05Tests
     End Sub
 
     <Fact>
-    Public Sub L3_CancelledAndRepeatedPicksGiveNothing()
-        Dim doc = TestDrawing.Open("l3c.dwg")
+    Public Sub CancelledAndRepeatedPicksGiveNothing()
+        Dim doc = TestDrawing.Open("input-c.dwg")
         Dim ed = doc.Editor
         Dim p As New Point3d(9, 9, 0)
         Dim ok As Boolean = True
@@ -220,7 +220,7 @@ Public Class LibraryL01to05Tests
         Assert.Equal({New Point3d(5, 5, 0), New Point3d(6, 6, 0)}, {p1, p2})
     End Sub
 
-    ' ---- L4 single picks ----
+    ' ---- single picks ----
 
     Private Shared ReadOnly PickDrawing As String() = {
         "LayerTableRecord Name=WAND",
@@ -234,8 +234,8 @@ Public Class LibraryL01to05Tests
         "BlockReference Handle=31 Block=FENSTER Position=30,0,0"}
 
     <Fact>
-    Public Sub L4_SinglePicksCheckTypeBlockNameAndClosedness()
-        Dim doc = TestDrawing.Open("l4.dwg", PickDrawing)
+    Public Sub SinglePicksCheckTypeBlockNameAndClosedness()
+        Dim doc = TestDrawing.Open("picks.dwg", PickDrawing)
         Dim db = doc.Database
         Using ta = db.TransactionManager.StartTransaction()
             ' A wrong pick is reported and asked again.
@@ -260,8 +260,8 @@ Public Class LibraryL01to05Tests
     End Sub
 
     <Fact>
-    Public Sub L4_CancelledPicksAndNamePatterns()
-        Dim doc = TestDrawing.Open("l4r.dwg", PickDrawing)
+    Public Sub CancelledPicksAndNamePatterns()
+        Dim doc = TestDrawing.Open("picks-r.dwg", PickDrawing)
         Dim db = doc.Database
         Using ta = db.TransactionManager.StartTransaction()
             Host.Input.Enqueue("ESC", "ESC", "", "ESC")
@@ -287,7 +287,7 @@ Public Class LibraryL01to05Tests
         Assert.Equal(0, Host.Input.Count)
     End Sub
 
-    ' ---- L5 selection sets ----
+    ' ---- selection sets ----
 
     Private Shared ReadOnly SelDrawing As String() = {
         "LayerTableRecord Name=A",
@@ -305,8 +305,8 @@ Public Class LibraryL01to05Tests
         "Line Handle=60 Owner=*Paper_Space Layer=A StartPoint=0,0,0 EndPoint=1,0,0"}
 
     <Fact>
-    Public Sub L5_FilteredSelectionSetsAndTheirConversions()
-        Dim doc = TestDrawing.Open("l5.dwg", SelDrawing)
+    Public Sub FilteredSelectionSetsAndTheirConversions()
+        Dim doc = TestDrawing.Open("selection.dwg", SelDrawing)
         Dim db = doc.Database
         Dim ed = doc.Editor
         Assert.Equal("20 21", Hs(TORTERIOAcTools.getSelectionSet(ed, "A", True, False, Nothing)))
@@ -332,8 +332,8 @@ Public Class LibraryL01to05Tests
     End Sub
 
     <Fact>
-    Public Sub L5_SelectionsByTheUser()
-        Dim doc = TestDrawing.Open("l5u.dwg", SelDrawing)
+    Public Sub SelectionsByTheUser()
+        Dim doc = TestDrawing.Open("selection-u.dwg", SelDrawing)
         Dim ed = doc.Editor
         Host.Input.Enqueue("20 22", "22", "21 30", "ALL", "ESC")
         Assert.Equal("20 22", Hs(TORTERIOAcTools.getSelectionSet_byUser(ed, "Objekte")))

@@ -4,11 +4,11 @@ Imports HostStandIn
 Imports TORTERIO.SolnoRel
 Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
 
-''' <summary>L6–L9 of the library: finding blocks, inserting from a drawing file, attributes, dynamic blocks and definitions.</summary>
-Public Class LibraryL06to09Tests
+''' <summary>The library: finding blocks, inserting from a drawing file, attributes, dynamic blocks and definitions.</summary>
+Public Class LibraryBlocksTests
 
     Private Shared Function Id(db As Database, hexHandle As String) As ObjectId
-        Return LibraryL01to05Tests.Id(db, hexHandle)
+        Return LibraryLayersInputSelectionTests.Id(db, hexHandle)
     End Function
 
     Private Shared Function Hs(ids As ObjectIdCollection) As String
@@ -23,11 +23,11 @@ Public Class LibraryL06to09Tests
         Return file
     End Function
 
-    ' ---- L6 finding blocks ----
+    ' ---- finding blocks ----
 
     <Fact>
-    Public Sub L6_BlockReferencesNamesDefinitionsAndFilesAreFound()
-        Dim doc = TestDrawing.Open("l6.dwg",
+    Public Sub BlockReferencesNamesDefinitionsAndFilesAreFound()
+        Dim doc = TestDrawing.Open("blocks.dwg",
             "BlockTableRecord Handle=50 Name=TUER DynamicProperties=Breite=900",
             "BlockTableRecord Name=*U1 DynamicMaster=TUER XData=""1001=AcDbBlockRepBTag|1070=1|1005=50""",
             "BlockTableRecord Name=FENSTER",
@@ -77,7 +77,7 @@ Public Class LibraryL06to09Tests
         Assert.Equal("b", TORTERIOAcTools.getFileName("/tmp/a/b.dwg", False))
     End Sub
 
-    ' ---- L7 insert from a drawing file ----
+    ' ---- insert from a drawing file ----
 
     Private Shared ReadOnly VentilFile As String() = {
         "Database Insbase=0,0,0",
@@ -87,8 +87,8 @@ Public Class LibraryL06to09Tests
         "AttributeDefinition Tag=HERST Prompt=Hersteller TextString=H Position=1,-2,0 Height=0.5 Constant=True"}
 
     <Fact>
-    Public Sub L7_BlockIsInsertedFromADrawingFileWithItsAttributes()
-        Dim doc = TestDrawing.Open("l7.dwg",
+    Public Sub BlockIsInsertedFromADrawingFileWithItsAttributes()
+        Dim doc = TestDrawing.Open("insert.dwg",
             "LayerTableRecord Name=ARMATUR",
             "BlockTableRecord Name=BIBLIOTHEK_ALT")
         Dim db = doc.Database
@@ -144,8 +144,8 @@ Public Class LibraryL06to09Tests
     End Sub
 
     <Fact>
-    Public Sub L7_MissingFileOrBlockInsertsNothing()
-        Dim doc = TestDrawing.Open("l7r.dwg", "BlockTableRecord Name=DA", "Circle Owner=DA Radius=3")
+    Public Sub MissingFileOrBlockInsertsNothing()
+        Dim doc = TestDrawing.Open("insert-r.dwg", "BlockTableRecord Name=DA", "Circle Owner=DA Radius=3")
         Dim db = doc.Database
         Dim folder = TestDrawing.NewFolder()
         Dim bibliothek = WriteDwg(folder, "Bibliothek.dwg", "BlockTableRecord Name=SCHIEBER")
@@ -161,7 +161,7 @@ Public Class LibraryL06to09Tests
         End Using
     End Sub
 
-    ' ---- L8 attributes ----
+    ' ---- attributes ----
 
     Private Shared ReadOnly SchildDrawing As String() = {
         "BlockTableRecord Handle=50 Name=SCHILD",
@@ -176,8 +176,8 @@ Public Class LibraryL06to09Tests
         "BlockReference Handle=31 Block=SCHILD Position=0,50,0"}
 
     <Fact>
-    Public Sub L8_AttributesAreReadAndWrittenByTagAndByPattern()
-        Dim doc = TestDrawing.Open("l8.dwg", SchildDrawing)
+    Public Sub AttributesAreReadAndWrittenByTagAndByPattern()
+        Dim doc = TestDrawing.Open("attributes.dwg", SchildDrawing)
         Dim db = doc.Database
         Using ta = db.TransactionManager.StartTransaction()
             Dim refId = Id(db, "30")
@@ -209,8 +209,8 @@ Public Class LibraryL06to09Tests
     End Sub
 
     <Fact>
-    Public Sub L8_MissingTagsAndUnchangedValues()
-        Dim doc = TestDrawing.Open("l8r.dwg", SchildDrawing)
+    Public Sub MissingTagsAndUnchangedValues()
+        Dim doc = TestDrawing.Open("attributes-r.dwg", SchildDrawing)
         Dim db = doc.Database
         Using ta = db.TransactionManager.StartTransaction()
             Dim refId = Id(db, "30")
@@ -231,11 +231,11 @@ Public Class LibraryL06to09Tests
         End Using
     End Sub
 
-    ' ---- L9 dynamic blocks and definitions ----
+    ' ---- dynamic blocks and definitions ----
 
     <Fact>
-    Public Sub L9_DynamicPropertiesStaticCopiesAndReplacedDefinitions()
-        Dim doc = TestDrawing.Open("l9.dwg",
+    Public Sub DynamicPropertiesStaticCopiesAndReplacedDefinitions()
+        Dim doc = TestDrawing.Open("definitions.dwg",
             "BlockTableRecord Handle=50 Name=TUER DynamicProperties=""Breite=900;Typ=Dreh;Basis!=0""",
             "Line Owner=TUER StartPoint=0,0,0 EndPoint=0.9,0,0",
             "Line Owner=TUER StartPoint=0,0,0 EndPoint=0,0.9,0 Visible=False",
@@ -275,8 +275,8 @@ Public Class LibraryL06to09Tests
     End Sub
 
     <Fact>
-    Public Sub L9_DefinitionsAreUpdatedFromDrawingFilesAndFailuresReported()
-        Dim doc = TestDrawing.Open("l9r.dwg",
+    Public Sub DefinitionsAreUpdatedFromDrawingFilesAndFailuresReported()
+        Dim doc = TestDrawing.Open("definitions-r.dwg",
             "BlockTableRecord Name=PUMPE",
             "Line Owner=PUMPE StartPoint=0,0,0 EndPoint=1,0,0",
             "BlockTableRecord Name=ANDERS",

@@ -6,8 +6,8 @@ Imports HostStandIn
 Imports TORTERIO.SolnoRel
 Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
 
-''' <summary>L23–L28 of the library: BPoly, KPoly, MPolygon, polylines and offsets, layouts, jigs.</summary>
-Public Class LibraryL23to28Tests
+''' <summary>The library: BPoly, KPoly, MPolygon, polylines and offsets, layouts, jigs.</summary>
+Public Class LibraryPolylinesLayoutsJigsTests
 
     Private Shared ReadOnly Tol As New Tolerance(0.000001, 0.000001)
 
@@ -41,7 +41,7 @@ Public Class LibraryL23to28Tests
         End Using
     End Function
 
-    ' ---------------- L23 BPoly ----------------
+    ' ---------------- BPoly ----------------
 
     Private Shared ReadOnly Crossing As String() = {
         "Line Handle=A1 StartPoint=0,-5,0 EndPoint=0,15,0",
@@ -54,7 +54,7 @@ Public Class LibraryL23to28Tests
     End Function
 
     <Fact>
-    Public Sub L23_OutlineAroundAPointInsideFourCrossingLines()
+    Public Sub OutlineAroundAPointInsideFourCrossingLines()
         Dim doc = TestDrawing.Open("bpoly.dwg", Crossing)
         Using ta = doc.TransactionManager.StartTransaction()
             Dim sel = TORTERIOAcBPoly.getBaseSelection(doc, ta, View(-20, -20, 30, 30), "*", "*")
@@ -70,7 +70,7 @@ Public Class LibraryL23to28Tests
     End Sub
 
     <Fact>
-    Public Sub L23_PolylineIsExplodedAndCircleSplitIntoArcs_PointOutsideEveryLoopGivesNothing()
+    Public Sub PolylineIsExplodedAndCircleSplitIntoArcs_PointOutsideEveryLoopGivesNothing()
         Dim doc = TestDrawing.Open("bpoly2.dwg",
             "Polyline Handle=B1 Closed=True Vertices=0,0;10,0;10,10;0,10",
             "Circle Handle=B2 Center=10,5,0 Radius=3",
@@ -88,7 +88,7 @@ Public Class LibraryL23to28Tests
     End Sub
 
     <Fact>
-    Public Sub L23_CreateBPolyCancelledAtThePickWritesNothing()
+    Public Sub CreateBPolyCancelledAtThePickWritesNothing()
         Dim doc = TestDrawing.Open("bpoly3.dwg", Crossing)
         Dim before = Host.ListDrawing(doc.Database)
         Dim id = MessagesLastID()
@@ -99,7 +99,7 @@ Public Class LibraryL23to28Tests
     End Sub
 
     <Fact>
-    Public Sub L23_CreateBPolyReadsTheViewAndEndsAtTheHostsNativePixelCall()
+    Public Sub CreateBPolyReadsTheViewAndEndsAtTheHostsNativePixelCall()
         Dim doc = TestDrawing.Open("bpoly4.dwg", Crossing)
         Dim before = Host.ListDrawing(doc.Database)
         Host.Input.Enqueue("3,4")
@@ -108,7 +108,7 @@ Public Class LibraryL23to28Tests
         Assert.Equal(before, Host.ListDrawing(doc.Database))
     End Sub
 
-    ' ---------------- L24 KPoly ----------------
+    ' ---------------- KPoly ----------------
 
     Private Shared Function PathLength(pts As IEnumerable(Of Point2d)) As Double
         Dim a = pts.ToArray()
@@ -116,7 +116,7 @@ Public Class LibraryL23to28Tests
     End Function
 
     <Fact>
-    Public Sub L24_CreateKPolyHangsChainsOfTheGivenLengthsFromPointToPoint()
+    Public Sub CreateKPolyHangsChainsOfTheGivenLengthsFromPointToPoint()
         Dim doc = TestDrawing.Open("kpoly.dwg")
         ' Points per span, first point, then per span its end point and target length; Enter ends the input.
         Host.Input.Enqueue("100", "0,0", "10,0", "12", "20,0", "11", "")
@@ -133,7 +133,7 @@ Public Class LibraryL23to28Tests
     End Sub
 
     <Fact>
-    Public Sub L24_KettenLinieHasTheLengthOrSagAskedFor_InThePlaneOfBothPoints()
+    Public Sub KettenLinieHasTheLengthOrSagAskedFor_InThePlaneOfBothPoints()
         TestDrawing.Open("kette.dwg")
         Dim chain = TORTERIOAcKPoly.getKettenLinie(New Point2d(0, 0), New Point2d(10, 2), 13, 0.01).Cast(Of Point2d)().ToArray()
         Assert.Equal(13, PathLength(chain), 4)
@@ -152,7 +152,7 @@ Public Class LibraryL23to28Tests
     End Sub
 
     <Fact>
-    Public Sub L24_KettenLinieRefusesShortLengthsAndVerticalSpans_TheCommandTooAndDrawsNothing()
+    Public Sub KettenLinieRefusesShortLengthsAndVerticalSpans_TheCommandTooAndDrawsNothing()
         Dim doc = TestDrawing.Open("kpoly2.dwg")
         Dim id = MessagesLastID()
         Assert.Empty(TORTERIOAcKPoly.getKettenLinie(New Point2d(0, 0), New Point2d(10, 0), 9, 0.1))
@@ -168,10 +168,10 @@ Public Class LibraryL23to28Tests
         Assert.Equal({"Fehler: gestreckte Länge > Ziellänge, Abbruch"}, MessagesSince(id))
     End Sub
 
-    ' ---------------- L25 MPolygon ----------------
+    ' ---------------- MPolygon ----------------
 
     <Fact>
-    Public Sub L25_PointInAnIslandOfTheOutlineIsOutside()
+    Public Sub PointInAnIslandOfTheOutlineIsOutside()
         TestDrawing.Open("mpoly.dwg")
         Dim outline = Sq(0, 0, 10, 10)
         Dim islands As New DBObjectCollection From {New Circle(New Point3d(5, 5, 0), Vector3d.ZAxis, 2), Sq(7, 7, 9, 9)}
@@ -190,7 +190,7 @@ Public Class LibraryL23to28Tests
     End Sub
 
     <Fact>
-    Public Sub L25_MPolygonOfAClockwiseOutlineIsTurnedToPositiveArea_OpenOrOtherCurvesGiveNothing()
+    Public Sub MPolygonOfAClockwiseOutlineIsTurnedToPositiveArea_OpenOrOtherCurvesGiveNothing()
         TestDrawing.Open("mpoly2.dwg")
         Dim cw = TORTERIOAcPLine.revertLwPoly(Sq(0, 0, 4, 2))
         Assert.Equal(8, TORTERIOAcMPolygon.getMPolyFromEnt(cw).Area, 9)
@@ -206,7 +206,7 @@ Public Class LibraryL23to28Tests
     End Sub
 
     <Fact>
-    Public Sub L25_OwnMPolygonFollowsArcs_AddedIslands_AndGivesTheArea()
+    Public Sub OwnMPolygonFollowsArcs_AddedIslands_AndGivesTheArea()
         TestDrawing.Open("mpoly3.dwg")
         Dim circle As New Circle(New Point3d(0, 0, 0), Vector3d.ZAxis, 10)
         Dim own As New MPolygon_TORTERIO(circle)
@@ -219,10 +219,10 @@ Public Class LibraryL23to28Tests
         Assert.Equal(-8, MPolygon_TORTERIO.getArea(TORTERIOAcPLine.revertLwPoly(Sq(0, 0, 4, 2))), 9)
     End Sub
 
-    ' ---------------- L26 polylines and offsets ----------------
+    ' ---------------- polylines and offsets ----------------
 
     <Fact>
-    Public Sub L26_PolyOffsetPutsAClosedPolylineOutwardsByOne()
+    Public Sub PolyOffsetPutsAClosedPolylineOutwardsByOne()
         Dim doc = TestDrawing.Open("offset.dwg")
         For Each poly In {Sq(0, 0, 10, 10), TORTERIOAcPLine.revertLwPoly(Sq(0, 0, 10, 10))}
             Dim res = TORTERIOAcPLine.PolyOffset(doc, poly, 1, True)
@@ -235,7 +235,7 @@ Public Class LibraryL23to28Tests
     End Sub
 
     <Fact>
-    Public Sub L26_ArcCircleLineAnd2dPolylineBecomeLightWeightPolylines()
+    Public Sub ArcCircleLineAnd2dPolylineBecomeLightWeightPolylines()
         Dim doc = TestDrawing.Open("lw.dwg", "Polyline2d Handle=D1 Closed=True Vertices=0,0;4,0,1;4,2")
         Dim quarter = TORTERIOAcPLine.createLwPolyWCS(New Arc(New Point3d(1, 1, 0), 2, 0, Math.PI / 2))
         AssertPts({New Point2d(3, 1), New Point2d(1, 3)}, Pts(quarter))
@@ -255,7 +255,7 @@ Public Class LibraryL23to28Tests
     End Sub
 
     <Fact>
-    Public Sub L26_RevertedPolylineRunsBackWithItsBulgesTurned()
+    Public Sub RevertedPolylineRunsBackWithItsBulgesTurned()
         TestDrawing.Open("revert.dwg")
         Dim pl As New Polyline()
         pl.AddVertexAt(0, New Point2d(0, 0), 0.5, 0, 0)
@@ -271,7 +271,7 @@ Public Class LibraryL23to28Tests
     End Sub
 
     <Fact>
-    Public Sub L26_PolyOffsetInwards_NotBeyondTheMiddle_OpenCurvesAsTheyCome_ZeroAsACopy()
+    Public Sub PolyOffsetInwards_NotBeyondTheMiddle_OpenCurvesAsTheyCome_ZeroAsACopy()
         Dim doc = TestDrawing.Open("offset2.dwg")
         Dim inner = CType(TORTERIOAcPLine.PolyOffset(doc, Sq(0, 0, 10, 10), -1, True)(0), Polyline)
         Assert.Equal(64, inner.Area, 9)
@@ -287,7 +287,7 @@ Public Class LibraryL23to28Tests
     End Sub
 
     <Fact>
-    Public Sub L26_OuterSignFollowsTheTurnOfTheOutline()
+    Public Sub OuterSignFollowsTheTurnOfTheOutline()
         Dim doc = TestDrawing.Open("offset3.dwg")
         Dim ccw = Sq(0, 0, 10, 10)
         Dim cw = TORTERIOAcPLine.revertLwPoly(Sq(0, 0, 10, 10))
@@ -299,7 +299,7 @@ Public Class LibraryL23to28Tests
     End Sub
 
     <Fact>
-    Public Sub L26_WidthCorrectionCutsSharpSpikesOfContinuousOrNewPolylines()
+    Public Sub WidthCorrectionCutsSharpSpikesOfContinuousOrNewPolylines()
         Dim doc = TestDrawing.Open("width.dwg",
             "Polyline Handle=E1 Vertices=0,0;10,0;0,1",
             "Polyline Handle=E2 Linetype=Continuous Vertices=0,0;10,0;0,1")
@@ -326,7 +326,7 @@ Public Class LibraryL23to28Tests
         End Using
     End Sub
 
-    ' ---------------- L27 layouts ----------------
+    ' ---------------- layouts ----------------
 
     Private Shared Function WriteTemplate() As String
         Dim file = IO.Path.Combine(TestDrawing.NewFolder(), "vorlage.dwg")
@@ -343,7 +343,7 @@ Public Class LibraryL23to28Tests
     End Function
 
     <Fact>
-    Public Sub L27_LayoutFromATemplateDrawingWithItsViewportAndFrozenLayers()
+    Public Sub LayoutFromATemplateDrawingWithItsViewportAndFrozenLayers()
         Dim doc = TestDrawing.Open("layout.dwg", "LayerTableRecord Handle=2A Name=HIDE Color=1")
         Dim regen As Boolean
         Assert.True(TORTERIOAcLayout.createLayoutFromTemplate(doc, WriteTemplate(), "Plan", "Neu", False, False, regen, False))
@@ -383,7 +383,7 @@ Public Class LibraryL23to28Tests
     End Function
 
     <Fact>
-    Public Sub L27_LocalCopyOrTemplateImport_ExistingNamesKeptOrMovedAside()
+    Public Sub LocalCopyOrTemplateImport_ExistingNamesKeptOrMovedAside()
         Dim doc = TestDrawing.Open("layout2.dwg",
             "BlockTableRecord Name=*Paper_Space1",
             "Layout LayoutName=Plan Block=*Paper_Space1 TabOrder=2",
@@ -409,7 +409,7 @@ Public Class LibraryL23to28Tests
     End Sub
 
     <Fact>
-    Public Sub L27_NewLayoutGetsRasterPlotSettings_GetAndDeleteByName()
+    Public Sub NewLayoutGetsRasterPlotSettings_GetAndDeleteByName()
         Dim doc = TestDrawing.Open("layout3.dwg")
         Dim db = doc.Database
         Dim id = TORTERIOAcLayout.createLayout(doc, "Raster", "Plotter.pc3", "A3 quer", False, True)
@@ -435,7 +435,7 @@ Public Class LibraryL23to28Tests
     End Sub
 
     <Fact>
-    Public Sub L27_ViewportFreezesTheNamedLayersThatExist_NotWithoutViewportData()
+    Public Sub ViewportFreezesTheNamedLayersThatExist_NotWithoutViewportData()
         Dim doc = TestDrawing.Open("layout4.dwg",
             "LayerTableRecord Handle=30 Name=A",
             "Viewport Handle=31 Owner=*Paper_Space XData=""1001=ACAD|1000=MVIEW""",
@@ -456,7 +456,7 @@ Public Class LibraryL23to28Tests
         Assert.Equal({"übergebene ViewPort-ObjectID nicht gültig"}, MessagesSince(id))
     End Sub
 
-    ' ---------------- L28 jigs ----------------
+    ' ---------------- jigs ----------------
 
     Private Shared ReadOnly Blocks As String() = {
         "LayerTableRecord Name=AUS IsOff=True",
@@ -481,7 +481,7 @@ Public Class LibraryL23to28Tests
     End Function
 
     <Fact>
-    Public Sub L28_BlockInsertedByTheJigWithItsAttributeValues()
+    Public Sub BlockInsertedByTheJigWithItsAttributeValues()
         Dim doc = TestDrawing.Open("jig.dwg", Blocks)
         ' Insertion point, then rotation in degrees.
         Host.Input.Enqueue("20,10", "90")
@@ -502,7 +502,7 @@ Public Class LibraryL23to28Tests
     End Sub
 
     <Fact>
-    Public Sub L28_DynamicBlockWithAttributeValuesIsInsertedOnce()
+    Public Sub DynamicBlockWithAttributeValuesIsInsertedOnce()
         Dim doc = TestDrawing.Open("jig2.dwg", Blocks)
         Host.Input.Enqueue("5,5")
         Dim id = InsertByJig(doc, "TUER", False, atts:="NR=7", dyn:="Breite=1000")
@@ -514,7 +514,7 @@ Public Class LibraryL23to28Tests
     End Sub
 
     <Fact>
-    Public Sub L28_JigCancelledOrOnAnOffLayerInsertsNothing()
+    Public Sub JigCancelledOrOnAnOffLayerInsertsNothing()
         Dim doc = TestDrawing.Open("jig3.dwg", Blocks)
         Dim before = Host.ListDrawing(doc.Database)
         Dim id = MessagesLastID()
@@ -528,7 +528,7 @@ Public Class LibraryL23to28Tests
     End Sub
 
     <Fact>
-    Public Sub L28_MoveEntDragsTheEntityFromTheBasePoint_EscKeepsThePoint()
+    Public Sub MoveEntDragsTheEntityFromTheBasePoint_EscKeepsThePoint()
         Dim doc = TestDrawing.Open("move.dwg", "Circle Handle=F1 Center=1,1,0 Radius=1")
         Using ta = doc.TransactionManager.StartTransaction()
             Dim c = CType(ta.GetObject(TestDrawing.Obj(Of Circle)(doc.Database, "F1").ObjectId, OpenMode.ForRead), Circle)
@@ -545,7 +545,7 @@ Public Class LibraryL23to28Tests
     End Sub
 
     <Fact>
-    Public Sub L28_MovRotScaleJigAsksOnlyForThePositionWhenTold()
+    Public Sub MovRotScaleJigAsksOnlyForThePositionWhenTold()
         Dim doc = TestDrawing.Open("move2.dwg", "Line Handle=F2 StartPoint=1,0,0 EndPoint=2,0,0")
         Using ta = doc.TransactionManager.StartTransaction()
             Dim jig As New TORTERIOAcJig.MovRotScaleJig(New Point3d(0, 0, 0), False, False)

@@ -3,13 +3,13 @@ Imports Autodesk.AutoCAD.Geometry
 Imports HostStandIn
 Imports TORTERIO.SolnoRel
 
-''' <summary>L10–L13 of the library: moving, scaling and rotating references, exploding, extents, text.</summary>
-Public Class LibraryL10to13Tests
+''' <summary>The library: moving, scaling and rotating references, exploding, extents, text.</summary>
+Public Class LibraryBlockRefsAndTextTests
 
     Private Shared ReadOnly Tol As New Tolerance(0.000001, 0.000001)
 
     Private Shared Function Id(db As Database, hexHandle As String) As ObjectId
-        Return LibraryL01to05Tests.Id(db, hexHandle)
+        Return LibraryLayersInputSelectionTests.Id(db, hexHandle)
     End Function
 
     Private Shared Sub Near(expected As Point3d, actual As Point3d)
@@ -26,11 +26,11 @@ Public Class LibraryL10to13Tests
         "AttributeReference Tag=NR TextString=7 Position=12,11,0 Height=1",
         "AttributeReference Tag=GEHEIM TextString=x Position=12,13,0 Height=1 Invisible=True"}
 
-    ' ---- L10 move, scale, rotate ----
+    ' ---- move, scale, rotate ----
 
     <Fact>
-    Public Sub L10_ReferenceIsMovedScaledAndRotatedWithItsAttributes()
-        Dim doc = TestDrawing.Open("l10.dwg", SchildDrawing)
+    Public Sub ReferenceIsMovedScaledAndRotatedWithItsAttributes()
+        Dim doc = TestDrawing.Open("move.dwg", SchildDrawing)
         Dim db = doc.Database
         Using ta = db.TransactionManager.StartTransaction()
             Dim br = CType(ta.GetObject(Id(db, "30"), OpenMode.ForWrite), BlockReference)
@@ -54,8 +54,8 @@ Public Class LibraryL10to13Tests
     End Sub
 
     <Fact>
-    Public Sub L10_InvalidFactorOrMissingArgumentsChangeNothing()
-        Dim doc = TestDrawing.Open("l10r.dwg", SchildDrawing)
+    Public Sub InvalidFactorOrMissingArgumentsChangeNothing()
+        Dim doc = TestDrawing.Open("move-r.dwg", SchildDrawing)
         Dim db = doc.Database
         Using ta = db.TransactionManager.StartTransaction()
             Dim br = CType(ta.GetObject(Id(db, "30"), OpenMode.ForRead), BlockReference)
@@ -70,15 +70,15 @@ Public Class LibraryL10to13Tests
         End Using
     End Sub
 
-    ' ---- L11 explode ----
+    ' ---- explode ----
 
     Private Shared ReadOnly HatchLoops As String() = {
         "Hatch Handle=40 Loops=""External+Polyline:0,0;10,0;10,10;0,10""",
         "Hatch Handle=41 Loops=""External:L 0,0,4,0;A 4,2,2,-1.5707963267948966,1.5707963267948966;L 4,4,0,4;L 0,4,0,0"""}
 
     <Fact>
-    Public Sub L11_BlocksAndHatchesAreExplodedIntoTheirEntities()
-        Dim doc = TestDrawing.Open("l11.dwg", SchildDrawing.Concat(HatchLoops).ToArray())
+    Public Sub BlocksAndHatchesAreExplodedIntoTheirEntities()
+        Dim doc = TestDrawing.Open("explode.dwg", SchildDrawing.Concat(HatchLoops).ToArray())
         Dim db = doc.Database
         Dim br = TestDrawing.Obj(Of BlockReference)(db, "30")
         ' The pieces land in model space; attributes become texts, invisible ones none.
@@ -115,11 +115,11 @@ Public Class LibraryL10to13Tests
         End Using
     End Sub
 
-    ' ---- L12 extents ----
+    ' ---- extents ----
 
     <Fact>
-    Public Sub L12_ExtentsOfDrawingEntitiesReferencesAndDefinitions()
-        Dim doc = TestDrawing.Open("l12.dwg", SchildDrawing.Concat({
+    Public Sub ExtentsOfDrawingEntitiesReferencesAndDefinitions()
+        Dim doc = TestDrawing.Open("extents.dwg", SchildDrawing.Concat({
             "Line Handle=20 StartPoint=0,0,0 EndPoint=10,5,0",
             "Circle Handle=21 Center=40,0,0 Radius=2"}).ToArray())
         Dim db = doc.Database
@@ -151,11 +151,11 @@ Public Class LibraryL10to13Tests
         End Using
     End Sub
 
-    ' ---- L13 text ----
+    ' ---- text ----
 
     <Fact>
-    Public Sub L13_TextPositionBorderAndReadableTurn()
-        Dim doc = TestDrawing.Open("l13.dwg", SchildDrawing.Concat({
+    Public Sub TextPositionBorderAndReadableTurn()
+        Dim doc = TestDrawing.Open("text.dwg", SchildDrawing.Concat({
             "Line Handle=20 StartPoint=0,0,0 EndPoint=10,5,0",
             "DBText Handle=60 TextString=Hallo Position=10,10,0 Height=2 Rotation=3.141592653589793",
             "DBText Handle=61 TextString=Mitte HorizontalMode=TextCenter Position=45,20,0 AlignmentPoint=50,20,0 Height=2"}).ToArray())
@@ -194,8 +194,8 @@ Public Class LibraryL10to13Tests
     End Sub
 
     <Fact>
-    Public Sub L12_L13_EmptyBlocksUnchangedReferencesAndTextThatNeedsNoTurn()
-        Dim doc = TestDrawing.Open("l1213.dwg", SchildDrawing.Concat({
+    Public Sub EmptyBlocksUnchangedReferencesAndTextThatNeedsNoTurn()
+        Dim doc = TestDrawing.Open("extents-text.dwg", SchildDrawing.Concat({
             "BlockTableRecord Handle=51 Name=LEER",
             "DBText Handle=60 TextString=Hallo Position=10,10,0 Height=2 Rotation=1.5707963267948966",
             "DBText Handle=61 TextString="" "" Position=0,0,0 Height=2 Rotation=3.141592653589793"}).ToArray())

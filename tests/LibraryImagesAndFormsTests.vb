@@ -5,8 +5,8 @@ Imports HostStandIn
 Imports TORTERIO.SolnoRel
 Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
 
-''' <summary>L29–L34: preview images, LISP, cycle quick-info, selection by area, raster images, the palette ComboBox.</summary>
-Public Class LibraryL29to34Tests
+''' <summary>The library: preview images, LISP, cycle quick-info, selection by area, raster images, the palette ComboBox.</summary>
+Public Class LibraryImagesAndFormsTests
 
     Private Shared Function IsDark(c As Color) As Boolean
         Return c.A > 0 AndAlso c.R < 128 AndAlso c.G < 128 AndAlso c.B < 128
@@ -16,7 +16,7 @@ Public Class LibraryL29to34Tests
         Return db.GetObjectId(False, New Handle(Convert.ToInt64(hexHandle, 16)), 0)
     End Function
 
-    ' ---- L29 images ----
+    ' ---- images ----
 
     <Fact>
     Public Sub GetImageOfABlockShowsItsLines()
@@ -104,7 +104,7 @@ Public Class LibraryL29to34Tests
         Assert.Equal("NR", TestDrawing.Obj(Of AttributeDefinition)(doc.Database, "B3").TextString)
     End Sub
 
-    ' ---- L30 LISP ----
+    ' ---- LISP ----
 
     <Fact>
     Public Sub LispEvalTakesTheNativePathAndLogsThatItCannotRun()
@@ -120,7 +120,7 @@ Public Class LibraryL29to34Tests
         TORTERIOAcadLisp.VLFinalize()
     End Sub
 
-    ' ---- L31 cycle quick-info ----
+    ' ---- cycle quick-info ----
 
     Private Shared Function NewQuickInfo(doc As Document) As TORTERIOAcCycleQuickInfo
         Return New TORTERIOAcCycleQuickInfo(doc, Function(ByRef id As ObjectId) As String
@@ -212,7 +212,7 @@ Public Class LibraryL29to34Tests
         End Using
     End Sub
 
-    ' ---- L32 selection by area ----
+    ' ---- selection by area ----
 
     ' A square outline (A0), an open line (A9); PUMPE blocks inside (A1, A2, A5 on layer ALT, A6 without attributes) and outside (A3); a VENTIL inside (A4).
     Private Shared Function OpenArea() As Document
@@ -287,7 +287,7 @@ Public Class LibraryL29to34Tests
         Assert.Equal(ObjectId.Null, TORTERIOAcSelect.getEntLast())
     End Sub
 
-    ' ---- L33 raster images ----
+    ' ---- raster images ----
 
     Private Shared Function ImageFile(folder As String) As String
         Dim file = IO.Path.Combine(folder, "plan.png")
@@ -350,7 +350,7 @@ Public Class LibraryL29to34Tests
         Assert.Null(InsertImage(doc, " ", Point3d.Origin, 4, 0))
     End Sub
 
-    ' ---- L34 the palette ComboBox ----
+    ' ---- the palette ComboBox ----
 
     <Fact>
     Public Sub ComboBoxOnAFormTakesAChoice()
