@@ -336,13 +336,13 @@ Public Class TORTERIOAcBPoly
             ' Screen Y grows downward, so the world minimum-Y corners come from the larger screen
             ' Y, for example cadMinXMinY from pntMinXMaxY.
             Dim cadMinXMinY As Point3d = TORTERIOAcConn.getWorldCoordsFromScreenCoords(pntMinXMaxY.X, pntMinXMaxY.Y)
-            Dim CadMaxXMaxY As Point3d = TORTERIOAcConn.getWorldCoordsFromScreenCoords(pntMaxXMaxY.X, pntMaxXMaxY.Y)
-            Dim CadMaxXMinY As Point3d = TORTERIOAcConn.getWorldCoordsFromScreenCoords(pntMaxXMinY.X, pntMaxXMinY.Y)
+            Dim CadMaxXMinY As Point3d = TORTERIOAcConn.getWorldCoordsFromScreenCoords(pntMaxXMaxY.X, pntMaxXMaxY.Y)
+            Dim CadMaxXMaxY As Point3d = TORTERIOAcConn.getWorldCoordsFromScreenCoords(pntMaxXMinY.X, pntMaxXMinY.Y)
             Dim CadMinXMaxY As Point3d = TORTERIOAcConn.getWorldCoordsFromScreenCoords(pntMinXMinY.X, pntMinXMinY.Y)
 
             retvalues.Add(cadMinXMinY)
-            retvalues.Add(CadMaxXMaxY)
             retvalues.Add(CadMaxXMinY)
+            retvalues.Add(CadMaxXMaxY)
             retvalues.Add(CadMinXMaxY)
 
         Catch ex As Exception
