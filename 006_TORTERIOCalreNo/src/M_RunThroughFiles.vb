@@ -87,22 +87,22 @@ Module M_RunThroughFiles
     End Sub
     Friend Sub outputLists()
 
-        Dim ii As New F_ShowList
-        showAttDefsAll(ii)
-        Autodesk.AutoCAD.ApplicationServices.Application.ShowModelessDialog(ii)
-        Dim jj As New F_ShowList
-        showBlockAttDefsAll(jj)
-        Autodesk.AutoCAD.ApplicationServices.Application.ShowModelessDialog(jj)
+        Dim frmAttDefsAll As New F_ShowList
+        showAttDefsAll(frmAttDefsAll)
+        Autodesk.AutoCAD.ApplicationServices.Application.ShowModelessDialog(frmAttDefsAll)
+        Dim frmBlockAttDefsAll As New F_ShowList
+        showBlockAttDefsAll(frmBlockAttDefsAll)
+        Autodesk.AutoCAD.ApplicationServices.Application.ShowModelessDialog(frmBlockAttDefsAll)
 
-        Dim kk As New F_ShowList
-        showBlockAttDefsErr01(kk)
-        Autodesk.AutoCAD.ApplicationServices.Application.ShowModelessDialog(kk)
-        Dim ll As New F_ShowList
-        showBlockAttDefsErr02(ll)
-        Autodesk.AutoCAD.ApplicationServices.Application.ShowModelessDialog(ll)
-        Dim mm As New F_ShowList
-        showLineTypeErr01(mm)
-        Autodesk.AutoCAD.ApplicationServices.Application.ShowModelessDialog(mm)
+        Dim frmBlockAttDefsErr01 As New F_ShowList
+        showBlockAttDefsErr01(frmBlockAttDefsErr01)
+        Autodesk.AutoCAD.ApplicationServices.Application.ShowModelessDialog(frmBlockAttDefsErr01)
+        Dim frmBlockAttDefsErr02 As New F_ShowList
+        showBlockAttDefsErr02(frmBlockAttDefsErr02)
+        Autodesk.AutoCAD.ApplicationServices.Application.ShowModelessDialog(frmBlockAttDefsErr02)
+        Dim frmLineTypeErr01 As New F_ShowList
+        showLineTypeErr01(frmLineTypeErr01)
+        Autodesk.AutoCAD.ApplicationServices.Application.ShowModelessDialog(frmLineTypeErr01)
 
     End Sub
     Friend Sub showAttDefsAll(ByRef DestForm As F_ShowList)
