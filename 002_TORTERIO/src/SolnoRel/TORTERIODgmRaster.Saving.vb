@@ -243,8 +243,6 @@ Namespace SolnoRel
 
                         'Recalculate Raster:
                         Call updateDgm_ALL(TrAct)
-
-                        setPoints = True
                     End If
                 Else
                     Call TORTERIOMessaging.MessageAdd2("Different number of points and radii: " & PntColl.Count & " points, " & RadiusColl.Count & " radii.", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
