@@ -533,12 +533,6 @@ Namespace SolnoRel
 					End If
 					If Not TrAc Is Nothing Then
 						TrAc.Commit()
-						TrAc.Dispose()
-						TrAc = Nothing
-					End If
-					If Not _acadDocLock Is Nothing Then
-						_acadDocLock.Dispose()
-						_acadDocLock = Nothing
 					End If
 				End If
 			Catch ex As Exception

@@ -453,16 +453,6 @@ Partial Public Class TORTERIOAcTools
 
             End If
 
-            If TrAct Is Nothing AndAlso Not TransActLoc Is Nothing Then
-                TransActLoc.Dispose()
-                TransActLoc = Nothing
-            End If
-
-            If Not DocLock Is Nothing Then
-                DocLock.Dispose()
-                DocLock = Nothing
-            End If
-
         Else
             TORTERIOTools.TORTERIOMessaging.MessageAdd2("Could not initiate TransAction", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.Exception, False, Nothing)
         End If
