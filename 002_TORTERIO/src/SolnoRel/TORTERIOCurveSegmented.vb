@@ -283,12 +283,9 @@ Public Class TORTERIOCurveSegmented
                             Case SegmentType.Empty
                                 Debug.Print("not handled yet")
                             Case SegmentType.Line
-                                Dim Pnt1 As Point3d = New Point3d(AcPL.GetPoint2dAt(i).X, AcPL.GetPoint2dAt(i).Y, AcPL.Elevation)
-                                Dim Pnt2 As Point3d = New Point3d(AcPL.GetPoint2dAt((i + 1) Mod AcPL.NumberOfVertices).X, AcPL.GetPoint2dAt((i + 1) Mod AcPL.NumberOfVertices).Y, AcPL.Elevation)
-                                If AcPL.Normal <> Vector3d.ZAxis Then
-                                    Pnt1 = Pnt1.TransformBy(ecs)
-                                    Pnt2 = Pnt2.TransformBy(ecs)
-                                End If
+                                ' GetPoint3dAt gives world points already, so no ECS transform is applied.
+                                Dim Pnt1 As Point3d = AcPL.GetPoint3dAt(i)
+                                Dim Pnt2 As Point3d = AcPL.GetPoint3dAt((i + 1) Mod AcPL.NumberOfVertices)
                                 addToPntToColl(Pnt1, RetPntColl, Tolerance)
                                 addToPntToColl(Pnt2, RetPntColl, Tolerance)
                             Case SegmentType.Point
