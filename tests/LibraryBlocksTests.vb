@@ -288,6 +288,8 @@ Public Class LibraryBlocksTests
         Dim folder = TestDrawing.NewFolder()
         WriteDwg(folder, IO.Path.Combine("unter", "PUMPE.DWG"), "Database Insbase=5,0,0", "Circle Center=5,0,0 Radius=1")
         WriteDwg(folder, "VENTIL.dwg", "Circle Center=0,0,0 Radius=2")
+        ' A drawing that cannot be read leaves its definition as it was.
+        WriteDwg(folder, "ANDERS.dwg", "keine Zeichnung")
         TORTERIOAcadTools_BlockTools.BlockDefUpdate(db, folder, True, False)
         Using ta = db.TransactionManager.StartTransaction()
             Dim pumpe = TORTERIOAcTools.getBlockDef(ta, db, "PUMPE", OpenMode.ForRead)

@@ -80,6 +80,13 @@ Public Class TORTERIOAcadTools_BlockTools
         Dim TrActDb As Autodesk.AutoCAD.DatabaseServices.Transaction = Nothing
 
         Try
+            'Open Database in foreground
+            Db = New Autodesk.AutoCAD.DatabaseServices.Database(False, True)
+            ' The side database has no default objects and no document. OpenTryForReadShare allows
+            ' reading a file that is open elsewhere. It is read before anything is erased, so an
+            ' unreadable file leaves the definition as it was.
+            Db.ReadDwgFile(SourceFileName, Autodesk.AutoCAD.DatabaseServices.FileOpenMode.OpenTryForReadShare, True, Nothing)
+
             'Delete all Entities in BlockDefintion
             For Each EntId In BlTabRec
                 ' Opening an erased object for write throws, so only live entities are erased. The
@@ -91,12 +98,6 @@ Public Class TORTERIOAcadTools_BlockTools
                     End If
                 End If
             Next
-
-            'Open Database in foreground
-            Db = New Autodesk.AutoCAD.DatabaseServices.Database(False, True)
-            ' The side database has no default objects and no document. OpenTryForReadShare allows
-            ' reading a file that is open elsewhere.
-            Db.ReadDwgFile(SourceFileName, Autodesk.AutoCAD.DatabaseServices.FileOpenMode.OpenTryForReadShare, True, Nothing)
 
             'Get Database-Manager
             TrActDb = Db.TransactionManager.StartTransaction()
