@@ -138,6 +138,11 @@ Public Class LibraryPolylinesLayoutsJigsTests
         Dim chain = TORTERIOAcKPoly.getKettenLinie(New Point2d(0, 0), New Point2d(10, 2), 13, 0.01).Cast(Of Point2d)().ToArray()
         Assert.Equal(13, PathLength(chain), 4)
         Assert.True(chain.Last().IsEqualTo(New Point2d(10, 2), Tol))
+        ' From right to left the same chain hangs, walked the other way.
+        Dim back = TORTERIOAcKPoly.getKettenLinie(New Point2d(10, 2), New Point2d(0, 0), 13, 0.01).Cast(Of Point2d)().ToArray()
+        Assert.Equal(13, PathLength(back), 4)
+        Assert.True(back.Last().IsEqualTo(New Point2d(0, 0), Tol))
+        Assert.Equal(chain.Min(Function(v) v.Y), back.Min(Function(v) v.Y), 3)
 
         ' By sag: the lowest point lies the given depth below the chord (within the search's 0.01).
         Dim sag = TORTERIOAcKPoly.getKettenLinie2(New Point2d(0, 0), New Point2d(10, 0), 2, 0.01).Cast(Of Point2d)()

@@ -122,19 +122,19 @@ Public Class TORTERIOAcKPoly
         End Function
 
         ''' <summary>
-        ''' Solves in normalized coordinates where the span runs from -1 to 1 (c is half the
-        ''' horizontal span), alternating between b and k until neither moves by more than
-        ''' Tolerance. It reads pk and pb as the starting guess, so callers reset them to 1 and 0
-        ''' first.
+        ''' Solves in normalized coordinates where the span runs from -1 at X1 to 1 at X2 (c is half
+        ''' the horizontal span, negative from right to left; heights and lengths are scaled by its
+        ''' size), alternating between b and k until neither moves by more than Tolerance. It reads pk
+        ''' and pb as the starting guess, so callers reset them to 1 and 0 first.
         ''' </summary>
         Private Shared Sub preCompute()
             Dim c As Double = (X2 - X1) / 2
-            Dim y As Double = (Y2 - Y1) / c
+            Dim y As Double = (Y2 - Y1) / Abs(c)
             Dim b, k As Double
             Dim i As Long
             While i < NMax
                 b = compute_b(pk, pb, y)
-                k = compute_k(pk, pb, DestLen / c)
+                k = compute_k(pk, pb, DestLen / Abs(c))
                 If Abs(pb - b) < Tolerance And Abs(pk - k) < Tolerance Then Exit While
                 pb = b
                 pk = k
@@ -143,7 +143,7 @@ Public Class TORTERIOAcKPoly
 
             'X und Y von grad auf königslinie skalieren
             pb = (X1 + X2) / 2 + b * c
-            pk = k / c
+            pk = k / Abs(c)
         End Sub
 
         Private Shared Function compute_b(ByVal k As Double, ByVal b As Double, ByVal y As Double) As Double
