@@ -349,7 +349,9 @@ Public Class LibraryPolylinesLayoutsJigsTests
 
     <Fact>
     Public Sub LayoutFromATemplateDrawingWithItsViewportAndFrozenLayers()
-        Dim doc = TestDrawing.Open("layout.dwg", "LayerTableRecord Handle=2A Name=HIDE Color=1")
+        ' The drawing already has a layout on the paper space block the template's count would name.
+        Dim doc = TestDrawing.Open("layout.dwg", "LayerTableRecord Handle=2A Name=HIDE Color=1",
+            "BlockTableRecord Name=*Paper_Space2", "Layout LayoutName=Alt Block=*Paper_Space2 TabOrder=2")
         Dim regen As Boolean
         Assert.True(TORTERIOAcLayout.createLayoutFromTemplate(doc, WriteTemplate(), "Plan", "Neu", False, False, regen, False))
         Assert.True(regen)

@@ -156,11 +156,15 @@ Public Class TORTERIOAcLayout
 
                                 'clone the blockreccords into current drawing's block table 
                                 Dim curdocbt As BlockTable = DirectCast(CurrentAcadDocTrAct.GetObject(AcadDoc.Database.BlockTableId, OpenMode.ForWrite), BlockTable)
-                                ' The number comes from the template's layout dictionary, not the
-                                ' current drawing's. For example, a template holding Model plus
-                                ' two layouts gives "*Paper_Space2".
+                                ' The number starts from the template's layout dictionary and counts
+                                ' on past names the current drawing already has. For example, a
+                                ' template holding Model plus two layouts gives "*Paper_Space2".
+                                Dim pPaperNr As Integer = LayouDic.Count - 1
+                                Do While curdocbt.Has("*Paper_Space" & CStr(pPaperNr))
+                                    pPaperNr += 1
+                                Loop
                                 Dim pbtrnew As BlockTableRecord = New BlockTableRecord With {
-                                    .Name = "*Paper_Space" & CStr(LayouDic.Count - 1)
+                                    .Name = "*Paper_Space" & CStr(pPaperNr)
                                 }
 
                                 curdocbt.Add(pbtrnew)
