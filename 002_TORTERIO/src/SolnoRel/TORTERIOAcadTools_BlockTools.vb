@@ -537,7 +537,7 @@ Public Class TORTERIOAcadTools_BlockTools
                     'Find the matching Anonymous Block and assign to BlkMasterId
                     If BlRef.IsDynamicBlock Then
                         'Append Shogula
-                        Dim Btr As Autodesk.AutoCAD.DatabaseServices.BlockTableRecord = TORTERIOAcTools.getModelSpace(TrActEmbedded, BlkMasterId.Database, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite)
+                        Dim Btr As Autodesk.AutoCAD.DatabaseServices.BlockTableRecord = TrActEmbedded.GetObject(Db.CurrentSpaceId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite)
                         ' A dynamic reference must be database-resident before its properties can
                         ' be set. After that it may point to an anonymous variant, so BlkMasterId
                         ' is switched and attribute definitions are read from that variant.
@@ -558,7 +558,7 @@ Public Class TORTERIOAcadTools_BlockTools
                         'Append Shogula
 
                         If Not BlRef.ObjectId.IsValid Then
-                            Dim Btr As Autodesk.AutoCAD.DatabaseServices.BlockTableRecord = TORTERIOAcTools.getModelSpace(TrActEmbedded, BlkMasterId.Database, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite)
+                            Dim Btr As Autodesk.AutoCAD.DatabaseServices.BlockTableRecord = TrActEmbedded.GetObject(Db.CurrentSpaceId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite)
                             Btr.AppendEntity(BlRef)
                             TrActEmbedded.AddNewlyCreatedDBObject(BlRef, True)
                         End If
