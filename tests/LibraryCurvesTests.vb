@@ -225,6 +225,10 @@ Public Class LibraryCurvesTests
 
             Assert.Equal(0, TORTERIOAcTools.getSplitCurves(ta, db, pl, New Point3dCollection, 0.001, 1).Count)
             Assert.Equal(0, TORTERIOAcTools.getSplitCurves(ta, db, Nothing, Pts(6, -2), 0.001, 1).Count)
+            ' A curve that cannot be exploded is split as a copy; the caller's own curve stays usable.
+            Dim kreis As New Circle(New Point3d(0, 0, 0), Vector3d.ZAxis, 5)
+            TORTERIOAcTools.getSplitCurves(ta, db, kreis, Pts(5, 0), 0.001, 1)
+            Assert.False(kreis.IsDisposed)
         End Using
     End Sub
 

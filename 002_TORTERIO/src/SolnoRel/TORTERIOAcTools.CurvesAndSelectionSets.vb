@@ -91,8 +91,8 @@ Partial Public Class TORTERIOAcTools
                 Else
                     Try
                         If Curve.GetType().Equals(GetType(Autodesk.AutoCAD.DatabaseServices.Line)) Then
-                            ' Lines and arcs are cloned, so the Finally block below disposes the
-                            ' copies and not the caller's curve.
+                            ' Lines and arcs are cloned, as is a curve that cannot be exploded, so
+                            ' the Finally block below disposes the copies and not the caller's curve.
                             ColCurves.Add(CType(Curve.Clone(), Autodesk.AutoCAD.DatabaseServices.Line))
                         ElseIf Curve.GetType().Equals(GetType(Autodesk.AutoCAD.DatabaseServices.Arc)) Then
                             ColCurves.Add(CType(Curve.Clone(), Autodesk.AutoCAD.DatabaseServices.Arc))
@@ -100,7 +100,7 @@ Partial Public Class TORTERIOAcTools
                             Curve.Explode(ColCurves)
                         End If
                     Catch ex As Exception
-                        ColCurves.Add(Curve)
+                        ColCurves.Add(CType(Curve.Clone(), Curve))
                     End Try
                 End If
 
