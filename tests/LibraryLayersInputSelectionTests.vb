@@ -155,7 +155,7 @@ Public Class LibraryLayersInputSelectionTests
         Dim ed = doc.Editor
         Dim v As Double
         Dim p As Point3d
-        Host.Input.Enqueue("", "3.5", "2,1", "4,5", "90", "0,0", "6,4", "1,1", "1,3")
+        Host.Input.Enqueue("", "3.5", "2,1", "4,5", "90", "ESC", "0,0", "6,4", "1,1", "1,3")
         Assert.True(TORTERIOAcTools.getDouble(ed, "Wert", 2.5, False, False, v))
         Assert.Equal(2.5, v)
         Assert.True(TORTERIOAcTools.getDistance(ed, "Abstand", -1, False, False, v))
@@ -165,6 +165,8 @@ Public Class LibraryLayersInputSelectionTests
         Assert.True(TORTERIOAcTools.getPoint(ed, "Zielpunkt", p, New Point3d(0, 0, 0)))
         Assert.Equal(New Point3d(4, 5, 0), p)
         Assert.Equal(Math.PI / 2, TORTERIOAcTools.getRotAngle(ed, "Drehung", p, True, -1), 9)
+        ' No angle given (Esc): NaN, not an angle.
+        Assert.True(Double.IsNaN(TORTERIOAcTools.getRotAngle(ed, "Drehung", p, True, -1)))
         Dim win As Point3dCollection = Nothing
         Assert.True(TORTERIOAcTools.getWindow(ed, "Ecke 1", "Ecke 2", win))
         Assert.Equal({New Point3d(0, 0, 0), New Point3d(6, 4, 0)}, win.Cast(Of Point3d)())

@@ -80,7 +80,8 @@ Namespace SolnoRel
 			ResAng = Editor.GetAngle(PtOpts)
 
 			'Den Angbase zuweisen
-			RetVal = ResAng.Value + Editor.Document.Database.Angbase
+			' Enter or Esc give NaN, so the caller can tell that no angle was picked.
+			RetVal = If(ResAng.Status = EditorInput.PromptStatus.OK, ResAng.Value + Editor.Document.Database.Angbase, Double.NaN)
 
 			If ReturnWCSAbsolutAngle Then
 				'UCS-Winkel auf Absolute Rotation umrechnen
