@@ -162,7 +162,8 @@ L1:
 
     ''' <summary>
     ''' CStr follows the current culture, so the first character not in t_numberset becomes "." and
-    ''' a second one ends the scan. Example: "1234,5" gives "1234.5".
+    ''' a second one ends the scan. Example: "1234,5" gives "1234.5". A number that CStr writes with
+    ''' an exponent is written out in full first, so 1E-05 gives "0.00001".
     ''' </summary>
     Public Function TORTERIO_DBL2SQL(Value As Object, Optional ByRef t_numberset As String = TORTERIO_NUMBERSET) As String
         Dim ret As String = ""
@@ -170,6 +171,7 @@ L1:
         Dim i As Integer
         Dim hasdot As Integer = 0
         str = CStr(Value)
+        If InStr(str, "E") > 0 Then str = CDbl(Value).ToString("0.############################")
         For i = 1 To Len(str)
             Dim k As String = Mid(str, i, 1)
             If InStr(t_numberset, k) > 0 Then
