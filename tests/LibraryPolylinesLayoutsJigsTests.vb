@@ -413,6 +413,9 @@ Public Class LibraryPolylinesLayoutsJigsTests
         ' A layout the template does not have: nothing is made.
         Assert.False(TORTERIOAcLayout.createLayoutFromTemplate(doc, template, "Fehlt", "Neu", False, False, regen, False))
         Assert.Equal({"Kopie", "Layout1", "Model", "Plan"}, LayoutNames(db))
+        ' Nor is an existing layout given up for it.
+        Assert.False(TORTERIOAcLayout.createLayoutFromTemplate(doc, template, "Fehlt", "Kopie", True, False, regen, False))
+        Assert.Equal({"Kopie", "Layout1", "Model", "Plan"}, LayoutNames(db))
     End Sub
 
     <Fact>

@@ -104,18 +104,15 @@ Public Class TORTERIOAcLayout
                         End If
                     End If
 
-                    '-> check existing destination layoutname in current & delete, if brute force "overwrite" is activated
                     DestLayoutId = LM.GetLayoutId(DestLayoutName)
-                    If DestLayoutId.IsValid AndAlso OverwriteExistingLayout Then
-                        LM.DeleteLayout(DestLayoutName)
-                    End If
 
                     '-> check, if neither source nor destination exists in current drawing
                     SourceLayoutId = LM.GetLayoutId(SourceLayoutName)
-                    ' The import runs only if both names are free. A destination that exists while
+                    ' The import runs only if the source name is free and the destination is free
+                    ' or to be overwritten. A destination that exists while
                     ' OverwriteExistingLayout is False leaves the drawing as it is, yet
                     ' returnValue is True.
-                    If Not SourceLayoutId.IsValid AndAlso Not LM.GetLayoutId(DestLayoutName).IsValid Then
+                    If Not SourceLayoutId.IsValid AndAlso (OverwriteExistingLayout OrElse Not DestLayoutId.IsValid) Then
 
                         Dim AcadDocDB As Database = Nothing
                         Dim AcadDocDBTrAct As Transaction = Nothing
@@ -138,6 +135,12 @@ Public Class TORTERIOAcLayout
 
                             Dim LayouDic As DBDictionary = DirectCast(AcadDocDBTrAct.GetObject(AcadDocDB.LayoutDictionaryId, OpenMode.ForRead), DBDictionary)
                             If LayouDic.Contains(SourceLayoutName) Then
+                                '-> check existing destination layoutname in current & delete, if brute force "overwrite" is activated
+                                ' Only once the template's layout is found, so an unreadable template or a
+                                ' layout it lacks leaves the existing one.
+                                If DestLayoutId.IsValid AndAlso OverwriteExistingLayout Then
+                                    LM.DeleteLayout(DestLayoutName)
+                                End If
                                 SourceLayoutId = LayouDic.GetAt(SourceLayoutName)
                                 Dim layout As Layout = DirectCast(SourceLayoutId.GetObject(OpenMode.ForRead), Layout)
                                 Dim pbtr As BlockTableRecord = DirectCast(AcadDocDBTrAct.GetObject(layout.BlockTableRecordId, OpenMode.ForRead), BlockTableRecord)
