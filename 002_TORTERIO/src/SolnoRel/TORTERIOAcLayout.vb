@@ -106,12 +106,10 @@ Public Class TORTERIOAcLayout
 
                     DestLayoutId = LM.GetLayoutId(DestLayoutName)
 
-                    '-> check, if neither source nor destination exists in current drawing
+                    '-> check, if source does not exist in current drawing and destination is free or to be overwritten
                     SourceLayoutId = LM.GetLayoutId(SourceLayoutName)
-                    ' The import runs only if the source name is free and the destination is free
-                    ' or to be overwritten. A destination that exists while
-                    ' OverwriteExistingLayout is False leaves the drawing as it is, yet
-                    ' returnValue is True.
+                    ' A destination that exists while OverwriteExistingLayout is False leaves the
+                    ' drawing as it is, yet returnValue is True.
                     If Not SourceLayoutId.IsValid AndAlso (OverwriteExistingLayout OrElse Not DestLayoutId.IsValid) Then
 
                         Dim AcadDocDB As Database = Nothing
