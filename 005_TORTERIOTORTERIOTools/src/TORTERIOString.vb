@@ -171,7 +171,7 @@ L1:
         Dim i As Integer
         Dim hasdot As Integer = 0
         str = CStr(Value)
-        If InStr(str, "E") > 0 Then str = CDbl(Value).ToString("0.############################")
+        If InStr(str, "E") > 0 AndAlso IsNumeric(Value) Then str = CDbl(Value).ToString("0.############################")
         For i = 1 To Len(str)
             Dim k As String = Mid(str, i, 1)
             If InStr(t_numberset, k) > 0 Then
